@@ -118,6 +118,10 @@ namespace CfdiEltavo.Clases
         private string[] _strIndicePagos33;
         private string[] _strIndiceEcc33;
         private string[] _strIndiceINE33;
+        private string _strEstatusListasNegras = String.Empty;
+        private ListasNegras _registroListasNegras;
+        private static string _strTokenListasNegras = String.Empty;
+        private static DateTime _dtimeTokenListasNegras = DateTime.MinValue;
 
 
         #endregion
@@ -745,6 +749,22 @@ namespace CfdiEltavo.Clases
         {
             get { return _strFormaPago; }
         }
+
+        /// <summary>
+        /// Propiedad pública para poder Obtener el estatus del contribuyente en las listas negras del SAT (Salida de datos)
+        /// </summary>
+        public string EstatusListasNegras
+        {
+            get { return _strEstatusListasNegras; }
+        }
+
+        /// <summary>
+        /// Propiedad pública para poder Obtener el registro del contribuyente en las listas negras del SAT; null si no aparece (Salida de datos)
+        /// </summary>
+        public ListasNegras RegistroListasNegras
+        {
+            get { return _registroListasNegras; }
+        }
         #region Metodos
 
 
@@ -1179,6 +1199,19 @@ namespace CfdiEltavo.Clases
                 #endregion Fase1-Duplicidad
 
                 #region Fase2-Listas Negras y validaciones grales
+                if (_boolValidaListaNegraSat)
+                {
+                    if (!validaListaNegra(_strRfcE))
+                    {
+                        _strArrValidacion[2, 12] = "0";
+                        return false;
+                    }
+                    if (!_strEstatusListasNegras.Equals("No consultado"))
+                    {
+                        _strArrValidacion[2, 12] = "1";
+                    }
+                }
+
                 if (!validaFecha())
                 {
                     _strArrValidacion[2, 3] = "0";
@@ -1295,7 +1328,7 @@ namespace CfdiEltavo.Clases
                     _strArrValidacion[2, 8] = "1";
                 }
 
-                if (_strVersionINE.Equals("1.1"))
+                if (_strVersionINE.Equals("1.1") && _strversion.Equals("3.3"))
                 {
                     if (!ValidaINE11())
                     {
@@ -2462,7 +2495,7 @@ namespace CfdiEltavo.Clases
 
             try
             {
-                PathCatalogos = System.AppDomain.CurrentDomain.BaseDirectory + "\\Catalogos\\";
+                if (String.IsNullOrEmpty(_strPathCatalogos)) PathCatalogos = System.AppDomain.CurrentDomain.BaseDirectory + "\\Catalogos\\";
                 if (!objCE10.ValidarComExt(cfdi.comprobante32, cfdi.comprobante32.Complemento.Any[_intIndiceCCE].OuterXml))
                 {
                     _strResultado = objCE10.Resultado.ToString().Replace("'", "").Replace("/", "").Replace(System.Environment.NewLine, " ");
@@ -2491,7 +2524,7 @@ namespace CfdiEltavo.Clases
         {
             try
             {
-                PathCatalogos = System.AppDomain.CurrentDomain.BaseDirectory + "\\Catalogos\\";
+                if (String.IsNullOrEmpty(_strPathCatalogos)) PathCatalogos = System.AppDomain.CurrentDomain.BaseDirectory + "\\Catalogos\\";
                 Clases.Complementos.ComercioExterior.Version11.ValComercioExt11 oCE11 = new Complementos.ComercioExterior.Version11.ValComercioExt11();
                 switch (_strversion)
                 {
@@ -4101,6 +4134,48 @@ namespace CfdiEltavo.Clases
                 }
                 _strErrorCode = "9024";
                 _strErrorMetodo = "validaVigenciaSat";
+                return true;
+            }
+        }
+
+        /// <summary>
+        /// Consulta el rfc en las listas negras del SAT con ListaNegraSAT. Regresa false si su estatus es definitivo.
+        /// Deja el estatus en EstatusListasNegras ("No consultado" si la consulta no se pudo hacer) y el registro en RegistroListasNegras.
+        /// El token del servicio se reutiliza durante TiempoToken minutos.
+        /// </summary>
+        public Boolean validaListaNegra(String strRfc)
+        {
+            _strErrorCode = "2301";
+            _strErrorMetodo = "validaListaNegra";
+            _strEstatusListasNegras = "No consultado";
+            _registroListasNegras = null;
+            try
+            {
+                ListaNegraSAT objLN = new ListaNegraSAT();
+                objLN.RfcEmisor = strRfc;
+                if (String.IsNullOrEmpty(_strTokenListasNegras) || DateTime.Now >= _dtimeTokenListasNegras.AddMinutes(objLN.TiempoToken))
+                {
+                    if (!objLN.obtenerTokenApi())
+                    {
+                        return true;
+                    }
+                    _strTokenListasNegras = objLN.Token;
+                    _dtimeTokenListasNegras = DateTime.Now;
+                }
+                objLN.Token = _strTokenListasNegras;
+
+                Boolean boolResultado = objLN.validarContribuyenteApi();
+                _strEstatusListasNegras = objLN.EstatusContibuyente;
+                _registroListasNegras = objLN.RegistroListasNegras;
+                if (!boolResultado)
+                {
+                    _strResultado = "Descripcion:<br>El RFC " + strRfc + " se encuentra con estatus de " + _strEstatusListasNegras + " en las Listas Negras del SAT";
+                    _strRechazoId = objLN.RechazoId;
+                }
+                return boolResultado;
+            }
+            catch (Exception)
+            {
                 return true;
             }
         }

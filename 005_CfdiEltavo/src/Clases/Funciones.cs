@@ -1,4 +1,3 @@
-using CFDIClasico.Clases;
 using CfdiEltavo.Sat;
 using System;
 using System.Collections.Generic;

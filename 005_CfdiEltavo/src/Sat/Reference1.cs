@@ -67,6 +67,7 @@ namespace CfdiEltavo.Sat {
 
 
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")]
+    [System.ServiceModel.ServiceContractAttribute(ConfigurationName="Sat.IConsultaCFDIService")]
     public interface IConsultaCFDIService
     {
         
