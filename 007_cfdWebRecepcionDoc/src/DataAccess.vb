@@ -276,4 +276,142 @@ Public Class DataAccess
             Return False
         End Try
     End Function
+
+    'Ejecuta una opcion de sp_othCfd con los pares nombre/valor dados y deja su resultado en dt.
+    Private Function othCfd(ByVal opcion As String, ByRef dt As DataTable, ByVal ParamArray valores() As Object) As Boolean
+        Dim params(valores.Length \ 2) As SqlParameter
+        _daError = String.Empty
+
+        Try
+            params(0) = New SqlParameter("@opcion", opcion)
+            For i As Integer = 0 To valores.Length - 2 Step 2
+                params(i \ 2 + 1) = New SqlParameter(CStr(valores(i)), CObj(valores(i + 1)))
+            Next
+
+            If db.SqlExecuteSp(_sqlConexion, "sp_othCfd", params, dt, 30) Then
+                Return True
+            Else
+                _daError = db._dbError
+                Return False
+            End If
+
+        Catch ex As Exception
+            _daError = ex.Message.Replace("'", "")
+            Return False
+        End Try
+    End Function
+
+    Public Function login(ByVal usuario As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("login", dt, "@usrUsuario", usuario)
+    End Function
+
+    Public Function getPermisos(ByVal usuario As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getPermisos", dt, "@usrUsuario", usuario)
+    End Function
+
+    Public Function getUsuarios(ByRef dt As DataTable) As Boolean
+        Return othCfd("getUsuarios", dt)
+    End Function
+
+    Public Function getUsuario(ByVal usuario As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getUsuario", dt, "@usrUsuario", usuario)
+    End Function
+
+    Public Function insUsuario(ByVal usuario As String, ByVal nombre As String, ByVal password As String, ByVal correo As String, ByVal cc As String, ByVal cco As String, ByVal rfcE As String, ByVal rfcR As String, ByVal buscar As Boolean, ByVal cargar As Boolean, ByVal vPdf As Boolean, ByVal vXml As Boolean, ByVal dPdf As Boolean, ByVal dXml As Boolean, ByVal admin As Boolean, ByVal estatus As String) As Boolean
+        Return othCfd("insUsuario", New DataTable, "@usrUsuario", usuario, "@usrNombre", nombre, "@usrPass", password, "@usrCorreo", correo, "@usrCc", cc, "@usrCco", cco, "@usrRfc", rfcE, "@usrRfc2", rfcR, _
+                      "@usrBuscar", buscar, "@usrCargar", cargar, "@usrVpdf", vPdf, "@usrVxml", vXml, "@usrDpdf", dPdf, "@usrDxml", dXml, "@usrAdmin", admin, "@usrEstatusListasNegras", estatus)
+    End Function
+
+    Public Function updUsuario(ByVal id As String, ByVal usuario As String, ByVal nombre As String, ByVal correo As String, ByVal cc As String, ByVal cco As String, ByVal rfcE As String, ByVal rfcR As String) As Boolean
+        Return othCfd("updUsuario", New DataTable, "@usrId", id, "@usrUsuario", usuario, "@usrNombre", nombre, "@usrCorreo", correo, "@usrCc", cc, "@usrCco", cco, "@usrRfc", rfcE, "@usrRfc2", rfcR)
+    End Function
+
+    Public Function getUsuarioFiltroRfc(ByVal id As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getUsuarioFiltroRfc", dt, "@usrId", id)
+    End Function
+
+    Public Function getUsuarioFiltroRfc2(ByVal id As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getUsuarioFiltroRfc2", dt, "@usrId", id)
+    End Function
+
+    Public Function buscarFiltroRFC(ByVal idUsuario As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("buscarFiltroRFC", dt, "@usrId", idUsuario)
+    End Function
+
+    Public Function getFacturas(ByVal serie As String, ByVal folio As String, ByVal rfcE As String, ByVal rfcR As String, ByVal fecha1 As String, ByVal fecha2 As String, ByVal orden As String, ByVal dir As String, ByRef dt As DataTable, ByVal estatusLN As String) As Boolean
+        Return othCfd("getFacturas", dt, "@cfdSerie", serie, "@cfdFolio", folio, "@cfdEmisorRfc", rfcE, "@cfdReceptorRfc", rfcR, "@fecha1", fecha1, "@fecha2", fecha2, "@orden", orden, "@dir", dir, "@estatusLN", estatusLN)
+    End Function
+
+    'Reporte de Excel (Viewer generarXLS)
+    Public Function getFacturas(ByVal anio As String, ByVal mes As String, ByVal fec_ini As String, ByVal fec_fin As String, ByVal id_acepta As String, ByVal id_empresa As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getFacturasXls", dt, "@anio", anio, "@mes", mes, "@fecha1", fec_ini, "@fecha2", fec_fin, "@idAcepta", id_acepta, "@idEmpresa", id_empresa)
+    End Function
+
+    Public Function insCfd(ByVal cadenaOriginal As String, ByVal xml As String, ByVal estatus As String, ByVal version As String, ByVal estatusLN As String) As Boolean
+        Return othCfd("insCfd", New DataTable, "@coDetalle", cadenaOriginal, "@xmlDoc", xml, "@cfdEstatusId", estatus, "@cfdVersion", version, "@cfdEstatusLN", estatusLN, "@usrUsuario", New Start().Session("usuario"))
+    End Function
+
+    Public Function insPdfExtra(ByVal cfdId As String, ByVal pdfCfd As Byte(), ByVal pdfExtra As Byte()) As Boolean
+        Return othCfd("insPdfExtra", New DataTable, "@cfdId", cfdId, "@pdfCfd", pdfCfd, "@pdfExtra", pdfExtra)
+    End Function
+
+    Public Function getPdfFile(ByVal id As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getPdfFile", dt, "@cfdId", id)
+    End Function
+
+    Public Function getPdf(ByVal id As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getPdf", dt, "@cfdId", id)
+    End Function
+
+    Public Function getOcFile(ByVal id As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getOcFile", dt, "@cfdId", id)
+    End Function
+
+    Public Function getXml(ByVal id As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getXml", dt, "@cfdId", id)
+    End Function
+
+    Public Function getQueryxmlcorreo(ByVal id As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getQueryxmlcorreo", dt, "@cfdId", id)
+    End Function
+
+    Public Function getReceptores(ByRef dt As DataTable) As Boolean
+        Return othCfd("getReceptores", dt)
+    End Function
+
+    Public Function insReceptor(ByVal rfc, ByVal razonS, ByVal licencia, ByVal smtpD, ByVal smtpP, ByVal mail, ByVal mailA, ByVal mailUser, ByVal mailPass, ByVal mailDominio) As Boolean
+        Return othCfd("insReceptor", New DataTable, "@recRfc", rfc, "@recRazonS", razonS, "@recLicencia", licencia, "@recSmtpD", smtpD, "@recSmtpP", smtpP, "@recMail", mail, "@recMailA", mailA, "@recMailUser", mailUser, "@recMailPass", mailPass, "@recMailDominio", mailDominio)
+    End Function
+
+    Public Function getReceptorCorreo(ByVal rfc As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getReceptorCorreo", dt, "@recRfc", rfc)
+    End Function
+
+    Public Function getLiencia(ByVal rfc As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getLiencia", dt, "@recRfc", rfc)
+    End Function
+
+    Public Function getdatosfiscales(ByVal rfc As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getdatosfiscales", dt, "@cfdEmisorRfc", rfc)
+    End Function
+
+    Public Function getdatosfiscalesMes(ByVal year As String, ByVal rfc As String, ByRef dt As DataTable) As Boolean
+        Return othCfd("getdatosfiscalesMes", dt, "@anio", year, "@cfdEmisorRfc", rfc)
+    End Function
+
+    Public Function getdatosfiscalesYear(ByRef dt As DataTable) As Boolean
+        Return othCfd("getdatosfiscalesYear", dt)
+    End Function
+
+    Public Function loadRfcEmisor(ByRef dt As DataTable) As Boolean
+        Return othCfd("loadRfcEmisor", dt)
+    End Function
+
+    Public Function loadYears(ByRef dt As DataTable) As Boolean
+        Return othCfd("loadYears", dt)
+    End Function
+
+    Public Function loadEstatusLN(ByRef dt As DataTable) As Boolean
+        Return othCfd("loadEstatusLN", dt)
+    End Function
 End Class

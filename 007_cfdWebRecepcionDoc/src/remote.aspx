@@ -1,0 +1,2 @@
+<%@ Page AutoEventWireup="false" Inherits="cfdWebRecepcionDoc.remote" %>
+<form id="form1" runat="server"></form>
