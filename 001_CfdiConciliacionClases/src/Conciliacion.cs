@@ -776,7 +776,7 @@ namespace CfdiConciliacion.Clases
                         if (!dataAccess.RollBackEgreso(this.arrCfdiRel[i].CfdId, this.arrCfdiRel[i].Monto))
                         {
                             strErrorClase = "DataAccess";
-                            strErrorMetodo = "ConciliaCRP";
+                            strErrorMetodo = "RollBackEgreso";
                             strErrorCodigo = "CRP150-1";
                             strResultado = dataAccess.Error;
                             return false;
