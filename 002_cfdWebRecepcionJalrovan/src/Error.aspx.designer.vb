@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Partial Public Class [Error]
+Partial Public Class _Error
 
     '''<summary>
     '''Link1 control.

@@ -6,7 +6,6 @@ Imports CfdiEltavo
 Imports System.IO
 Imports System.Web.Script.Serialization
 Imports System.Security.Cryptography
-Imports System.Drawing
 
 #Disable Warning BC42016 ' La conversion de tipo matricial 'Object' a 'Byte()' no es posible.
 #Disable Warning BC42016 ' La conversion de tipo matricial 'Object' a 'Byte()' no es posible.

@@ -520,7 +520,7 @@ Partial Public Class remote
                 Dim strAux As String = "?response=" & strRespuesta & "&secret=" & strSecret
                 Dim binData As Byte() = Encoding.UTF8.GetBytes(strAux)
 
-                Dim objRequest As WebRequest = WebRequest.Create("https://www.google.com/recaptcha/api/siteverify" & strAux)
+                Dim objRequest As WebRequest = WebRequest.Create(ConfigurationManager.AppSettings("urlCaptcha") & strAux)
                 objRequest.Method = "POST"
                 objRequest.ContentLength = binData.Length
                 Dim objStream As Stream = objRequest.GetRequestStream()
