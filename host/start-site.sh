@@ -1,9 +1,11 @@
 #!/usr/bin/env bash
 # Starts one ASP.NET WebForms site on 127.0.0.1: Debian's fastcgi-mono-server4 behind nginx-light.
-# Usage: host/start-site.sh <site root> <http port> <fastcgi port> <run folder>
+# Usage: host/start-site.sh <site root> <http port> <fastcgi port> <run folder> [page to wait for]
+# Does nothing when the http port already answers.
 # Both servers go to the background; their pids are written to <run folder>/*.pid.
 set -euo pipefail
-root=$(cd "$1" && pwd); port=$2; fcgi=$3; run=$(mkdir -p "$4" && cd "$4" && pwd)
+root=$(cd "$1" && pwd); port=$2; fcgi=$3; run=$(mkdir -p "$4" && cd "$4" && pwd); page=${5:-}
+(exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null && exit 0
 mkdir -p "$run/body" "$run/fcgi"
 cat > "$run/nginx.conf" <<CONF
 daemon off;
@@ -33,8 +35,9 @@ CONF
 MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$root"/ /socket=tcp:127.0.0.1:$fcgi > "$run/fastcgi.log" 2>&1 &
 echo $! > "$run/fastcgi.pid"
 nohup nginx -c "$run/nginx.conf" > "$run/nginx.log" 2>&1 &
-for _ in $(seq 60); do
-  curl -s -o /dev/null "http://127.0.0.1:$port/" && exit 0
+# The first request compiles the page: wait until it answers 200.
+for _ in $(seq 120); do
+  curl -sf -o /dev/null "http://127.0.0.1:$port/$page" && exit 0
   sleep 1
 done
 echo "site on port $port did not answer" >&2; exit 1

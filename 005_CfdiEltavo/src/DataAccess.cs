@@ -141,9 +141,7 @@ namespace CfdiEltavo
                 p[2] = new SqlParameter("@folio", folio);
                 p[3] = new SqlParameter("@rfc", rfcEmisor);
 
-                // This is the only method here that calls SqlExecuteQuery rather than
-                // SqlExecuteSp, with the same procedure name and parameters.
-                if (!db.SqlExecuteQuery(_sqlConexion, "sp_dllValidacion", p, ref dt, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, Convert.ToInt32(30)))
                 {
                     _error = db._dbError;
                     return false;

@@ -9,4 +9,7 @@ var builder = WebApplication.CreateBuilder();
 builder.Logging.ClearProviders();
 var app = builder.Build();
 app.MapGet("/", () => "stubs/Services");
+Licencia.Map(app, records);
+Sat.Map(app, records);
+ListaNegra.Map(app, records);
 app.Run($"http://127.0.0.1:{port}");

@@ -1839,7 +1839,7 @@ namespace CfdiEltavo.Clases
                     {
                         foreach (DataRow dr in objDt.Rows)
                         {
-                            if (dr["[103serie]"].ToString().Trim().Equals(_strSerie) && dr["[103noAprobacion]"].ToString().Trim().Equals(_strNoAp) && dr["[103anoAprobacion]"].ToString().Trim().Equals(_strAnioAp))
+                            if (dr["103serie"].ToString().Trim().Equals(_strSerie) && dr["103noAprobacion"].ToString().Trim().Equals(_strNoAp) && dr["103anoAprobacion"].ToString().Trim().Equals(_strAnioAp))
                             {
                                 boolEncntro = true;
 

@@ -1,0 +1,696 @@
+// Runs T-SQL statements on a database: control flow and variables here, every other statement
+// translated to SQLite and run there with the variables bound as SQLite parameters.
+using System.Text;
+using System.Text.RegularExpressions;
+using SQLitePCL;
+
+/// One result of a request: a result set, a row count, or an error.
+sealed class Res
+{
+    public List<Col> Cols;
+    public List<object[]> Filas;
+    public long Cuenta = -1;
+    public ErrorSql Error;
+}
+
+/// A result column. T: i integer (Tam bytes), b bit, f float, d decimal (Prec, Esc), t datetime,
+/// g uniqueidentifier, s text, y binary.
+sealed class Col
+{
+    public string Nombre;
+    public char T;
+    public byte Tam, Prec, Esc;
+}
+
+sealed class Ejecucion
+{
+    /// The value of a parameter sent as DEFAULT.
+    public static readonly object Defecto = new();
+
+    sealed class Var
+    {
+        public string Tipo;
+        public object Valor;
+    }
+
+    readonly Base b;
+    readonly List<Res> salida;
+    readonly Dictionary<string, Var> vars = new(StringComparer.OrdinalIgnoreCase);
+    long filas;   // @@ROWCOUNT
+    bool fin;     // RETURN was run
+    int estado;   // RETURN's value
+
+    public Ejecucion(Base b, List<Res> salida) { this.b = b; this.salida = salida; }
+
+    public void Lote(string sql) => Correr(Analizador.Lote(sql));
+
+    /// Runs a procedure, or sp_executesql, with the arguments (name or null, value) of an RPC or
+    /// EXEC, and gives back its return status.
+    public int Llamar(string nombre, List<(string Nombre, object Valor)> args)
+    {
+        Procedimiento pr;
+        if (nombre.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
+        {
+            if (args.Count == 0)
+                throw new ErrorSql(201, "Procedure or function 'sp_executesql' expects parameter '@statement', which was not supplied.");
+            pr = new Procedimiento
+            {
+                Nombre = nombre,
+                Cuerpo = Analizador.Lote(Valores.Texto(args[0].Valor)),
+                Params = Analizador.Params(args.Count > 1 ? Valores.Texto(args[1].Valor) : null),
+            };
+            args = args.Skip(2).ToList();
+        }
+        else pr = b.Proc(nombre) ?? throw new ErrorSql(2812, $"Could not find stored procedure '{nombre}'.");
+        var e = new Ejecucion(b, salida);
+        foreach (var d in pr.Params)
+            e.vars[d.Nombre] = new Var { Tipo = d.Tipo, Valor = d.Valor == null ? null : Valores.Convertir(e.Escalar(d.Valor), d.Tipo) };
+        for (int i = 0; i < args.Count; i++)
+        {
+            var (n, v) = args[i];
+            var d = string.IsNullOrEmpty(n) ? pr.Params.ElementAtOrDefault(i)
+                : pr.Params.Find(x => x.Nombre.Equals(n, StringComparison.OrdinalIgnoreCase));
+            if (d == null)
+                throw string.IsNullOrEmpty(n) ? new ErrorSql(8144, $"Procedure or function {pr.Nombre} has too many arguments specified.")
+                    : new ErrorSql(8145, $"{n} is not a parameter for procedure {pr.Nombre}.");
+            if (v != Defecto) e.vars[d.Nombre].Valor = Valores.Convertir(v, d.Tipo);
+        }
+        e.Correr(pr.Cuerpo);
+        filas = e.filas;
+        return e.estado;
+    }
+
+    void Correr(List<Sent> ss)
+    {
+        foreach (var s in ss)
+        {
+            if (fin) return;
+            Correr(s);
+        }
+    }
+
+    void Correr(Sent s)
+    {
+        switch (s.Tipo)
+        {
+            case "bloque":
+                Correr(s.Hijos);
+                break;
+            case "if":
+                if (Consulta("SELECT CASE WHEN " + Trad(s.T, 0, s.T.Count) + " THEN 1 ELSE 0 END").Filas[0][0] is 1L) Correr(s.Entonces);
+                else if (s.Sino != null) Correr(s.Sino);
+                break;
+            case "declare":
+                foreach (var d in s.Decl)
+                    vars[d.Nombre] = new Var { Tipo = d.Tipo, Valor = d.Valor == null ? null : Valores.Convertir(Escalar(d.Valor), d.Tipo) };
+                break;
+            case "set":
+                Asignar(s.Texto, Escalar(s.T));
+                break;
+            case "selvar":
+                SelVar(s.T);
+                break;
+            case "sql":
+                Sql(s.T);
+                break;
+            case "return":
+                if (s.T.Count > 0) estado = Convert.ToInt32(Valores.Convertir(Escalar(s.T), "int") ?? 0L);
+                fin = true;
+                break;
+            case "raiserror":
+                RaisError(s.T);
+                break;
+            case "exec":
+                Exec(s.T);
+                break;
+            case "tran":
+                b.Tran(s.T[0].S.ToUpperInvariant());
+                break;
+            case "proc":
+                b.GuardarProc(s.T[0].V, s.Texto);
+                break;
+        }
+    }
+
+    object Escalar(List<Tok> t)
+    {
+        var r = Consulta("SELECT " + Trad(t, 0, t.Count));
+        return r.Filas.Count > 0 ? r.Filas[0][0] : null;
+    }
+
+    void Asignar(string nombre, object valor)
+    {
+        if (!vars.TryGetValue(nombre, out var v)) throw new ErrorSql(137, $"Must declare the scalar variable \"{nombre}\".");
+        v.Valor = Valores.Convertir(valor, v.Tipo);
+    }
+
+    static int Seleccion(List<Tok> t)
+    {
+        int i = 1;
+        if (i < t.Count && (t[i].Es("DISTINCT") || t[i].Es("ALL"))) i++;
+        if (i < t.Count && t[i].Es("TOP")) i = t[i + 1].S == "(" ? Analizador.Cierre(t, i + 1) + 1 : i + 2;
+        return i;
+    }
+
+    // SELECT @a = expr, @b = expr FROM ...: the last row's values go into the variables.
+    void SelVar(List<Tok> t)
+    {
+        int i = Seleccion(t), desde = Buscar(t, i, t.Count, "FROM");
+        if (desde < 0) desde = t.Count;
+        var nuevas = t.Take(i).ToList();
+        var destino = new List<string>();
+        foreach (var (x, y) in Partes(t, i, desde))
+        {
+            if (t[x].K != 'v' || y - x < 3 || t[x + 1].S != "=") throw ErrorSql.Sintaxis(t[x].S);
+            if (destino.Count > 0) nuevas.Add(new Tok { K = 'o', S = "," });
+            destino.Add(t[x].S);
+            nuevas.AddRange(t.GetRange(x + 2, y - x - 2));
+        }
+        nuevas.AddRange(t.Skip(desde));
+        var r = Consulta(Trad(nuevas, 0, nuevas.Count));
+        if (r.Filas.Count > 0)
+            for (int k = 0; k < destino.Count; k++) Asignar(destino[k], r.Filas[^1][k]);
+        filas = r.Filas.Count;
+    }
+
+    void Sql(List<Tok> t)
+    {
+        string u = t[0].S.ToUpperInvariant();
+        if (u == "BULK")
+        {
+            Bulk(t);
+            return;
+        }
+        if (u == "DROP" && (t[1].Es("PROC") || t[1].Es("PROCEDURE")))
+        {
+            Analizador.Nombre(t, t[2].Es("IF") ? 4 : 2, out var proc);
+            b.BorrarProc(proc);
+            return;
+        }
+        string tabla = null;
+        (string Tipo, bool SinNombre)[] pistas = null;
+        string sql;
+        switch (u)
+        {
+            case "SELECT":
+                sql = Trad(t, 0, t.Count);
+                pistas = Pistas(t);
+                break;
+            case "INSERT":
+                sql = Insert(t);
+                break;
+            case "UPDATE":
+                sql = Update(t);
+                break;
+            case "DELETE":
+                sql = t[1].Es("FROM") ? Trad(t, 0, t.Count) : "DELETE FROM " + Trad(t, 1, t.Count);
+                break;
+            case "TRUNCATE":
+                sql = "DELETE FROM " + Trad(t, 2, t.Count);
+                break;
+            case "CREATE" when t[1].Es("TABLE"):
+                sql = CreateTable(t, out tabla);
+                break;
+            default:
+                if (u == "ALTER" && t[1].Es("TABLE")) Analizador.Nombre(t, 2, out tabla);
+                sql = Trad(t, 0, t.Count, u is "CREATE" or "ALTER" or "DROP");
+                break;
+        }
+        var r = Consulta(sql, pistas);
+        if (r.Cols != null)
+        {
+            foreach (var f in r.Filas)
+                for (int i = 0; i < f.Length; i++) f[i] = Valores.Net(f[i], r.Cols[i]);
+            filas = r.Cuenta = r.Filas.Count;
+            salida.Add(r);
+        }
+        else if (u is "INSERT" or "UPDATE" or "DELETE" or "TRUNCATE")
+        {
+            filas = raw.sqlite3_changes(b.Db);
+            salida.Add(new Res { Cuenta = filas });
+        }
+        else filas = 0;
+        if (u is "CREATE" or "ALTER" or "DROP") b.CambioEsquema(tabla);
+    }
+
+    // RAISERROR(message, severity, state [, arguments for %s and %d]): an error (severity 11 and up)
+    // or a message; the statements after it still run.
+    void RaisError(List<Tok> t)
+    {
+        int c = Analizador.Cierre(t, 1);
+        var a = Partes(t, 2, c).Select(x => Escalar(t.GetRange(x.Item1, x.Item2 - x.Item1))).ToList();
+        int k = 3;
+        string msg = Regex.Replace(Valores.Texto(a[0]) ?? "", @"%%|%[-+ 0#]*\d*(\.\d+)?(I64|h|l)?[sdiuxXo]",
+            m => m.Value == "%%" ? "%" : Valores.Texto(a.ElementAtOrDefault(k++)) ?? "(null)");
+        int clase = a.Count > 1 ? Convert.ToInt32(Valores.Convertir(a[1], "int") ?? 16L) : 16;
+        salida.Add(new Res { Error = new ErrorSql(50000, msg, (byte)Math.Clamp(clase, 0, 18)) });
+    }
+
+    // BULK INSERT t FROM 'file' [WITH (FIELDTERMINATOR = 'x', FIRSTROW = n, ...)]: the lines of the text
+    // file from FIRSTROW on, split at the field terminator (a tab unless named), go into the table's
+    // columns but the identity, in order; an empty field is NULL. The other options are not read.
+    void Bulk(List<Tok> t)
+    {
+        int i = Analizador.Nombre(t, 2, out var tabla);
+        if (i + 1 >= t.Count || !t[i].Es("FROM") || t[i + 1].K != 's') throw ErrorSql.Sintaxis(t[Math.Min(i, t.Count - 1)].S);
+        string archivo = t[i + 1].V, campo = "\t";
+        int primera = 1;
+        if (i + 3 < t.Count && t[i + 2].Es("WITH") && t[i + 3].S == "(")
+            foreach (var (x, y) in Partes(t, i + 4, Analizador.Cierre(t, i + 3)))
+            {
+                if (t[x].Es("FIELDTERMINATOR")) campo = Regex.Unescape(t[y - 1].V);
+                else if (t[x].Es("FIRSTROW")) primera = int.Parse(t[y - 1].S);
+            }
+        var cols = (b.Tabla(tabla) ?? throw new ErrorSql(208, $"Invalid object name '{tabla}'.")).Where(c => !c.Identidad).ToList();
+        if (!File.Exists(archivo))
+            throw new ErrorSql(4860, $"Cannot bulk load. The file \"{archivo}\" does not exist or you don't have file access rights.");
+        string sql = $"INSERT INTO {Q(tabla)} ({string.Join(", ", cols.Select(c => Q(c.Nombre)))}) VALUES ({string.Join(", ", cols.Select((c, k) => "@bulk" + k))})";
+        long n = 0;
+        foreach (var linea in File.ReadLines(archivo).Skip(primera - 1).Where(l => l.Length > 0))
+        {
+            var campos = linea.Split(campo);
+            for (int k = 0; k < cols.Count; k++)
+                vars["@bulk" + k] = new Var { Tipo = "nvarchar", Valor = k < campos.Length && campos[k].Length > 0 ? campos[k] : null };
+            Consulta(sql);
+            n++;
+        }
+        filas = n;
+        salida.Add(new Res { Cuenta = n });
+    }
+
+    // EXEC name [@p =] value, ...
+    void Exec(List<Tok> t)
+    {
+        int i = Analizador.Nombre(t, 0, out var nombre);
+        var args = new List<(string, object)>();
+        foreach (var (x, y) in Partes(t, i, t.Count))
+        {
+            int z = x, w = y;
+            string n = null;
+            if (t[x].K == 'v' && x + 1 < y && t[x + 1].S == "=") { n = t[x].S; z = x + 2; }
+            if (t[w - 1].Es("OUTPUT") || t[w - 1].Es("OUT")) w--;
+            args.Add((n, w == z + 1 && t[z].Es("DEFAULT") ? Defecto : Escalar(t.GetRange(z, w - z))));
+        }
+        Llamar(nombre, args);
+    }
+
+    // Runs one SQLite statement with the variables bound. Values stay as SQLite gives them.
+    Res Consulta(string sql, (string Tipo, bool SinNombre)[] pistas = null)
+    {
+        var db = b.Db;
+        if (raw.sqlite3_prepare_v2(db, sql, out sqlite3_stmt st) != raw.SQLITE_OK) throw b.Error(sql);
+        using (st)
+        {
+            for (int i = 1; i <= raw.sqlite3_bind_parameter_count(st); i++)
+            {
+                string n = raw.sqlite3_bind_parameter_name(st, i).utf8_to_string();
+                if (!vars.TryGetValue(n, out var v)) throw new ErrorSql(137, $"Must declare the scalar variable \"{n}\".");
+                switch (v.Valor)
+                {
+                    case long l: raw.sqlite3_bind_int64(st, i, l); break;
+                    case double d: raw.sqlite3_bind_double(st, i, d); break;
+                    case string s: raw.sqlite3_bind_text(st, i, s); break;
+                    case byte[] y: raw.sqlite3_bind_blob(st, i, y); break;
+                    default: raw.sqlite3_bind_null(st, i); break;
+                }
+            }
+            int nc = raw.sqlite3_column_count(st), rc;
+            var filas = new List<object[]>();
+            while ((rc = raw.sqlite3_step(st)) == raw.SQLITE_ROW)
+            {
+                var f = new object[nc];
+                for (int i = 0; i < nc; i++)
+                    f[i] = raw.sqlite3_column_type(st, i) switch
+                    {
+                        raw.SQLITE_INTEGER => raw.sqlite3_column_int64(st, i),
+                        raw.SQLITE_FLOAT => raw.sqlite3_column_double(st, i),
+                        raw.SQLITE_TEXT => raw.sqlite3_column_text(st, i).utf8_to_string(),
+                        raw.SQLITE_BLOB => raw.sqlite3_column_blob(st, i).ToArray(),
+                        _ => null,
+                    };
+                filas.Add(f);
+            }
+            if (rc != raw.SQLITE_DONE) throw b.Error(sql);
+            if (nc == 0) return new Res();
+            var cols = new List<Col>();
+            for (int i = 0; i < nc; i++)
+            {
+                var p = pistas?.ElementAtOrDefault(i);
+                cols.Add(Tipar(p?.SinNombre == true ? "" : raw.sqlite3_column_name(st, i).utf8_to_string(),
+                    raw.sqlite3_column_decltype(st, i).utf8_to_string() ?? p?.Tipo, filas, i));
+            }
+            return new Res { Cols = cols, Filas = filas };
+        }
+    }
+
+    static readonly Regex estampa = new(@"^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3}$");
+
+    // The column's type from its declared type, or else from its values.
+    static Col Tipar(string nombre, string tipo, List<object[]> filas, int i)
+    {
+        var c = new Col { Nombre = nombre, T = 's' };
+        var vals = filas.Select(f => f[i]).Where(v => v != null).ToList();
+        if (tipo != null)
+        {
+            var (t, p, e) = Valores.Partir(tipo);
+            switch (t)
+            {
+                case "tinyint": c.T = 'i'; c.Tam = 1; break;
+                case "smallint": c.T = 'i'; c.Tam = 2; break;
+                case "int": case "integer": c.T = 'i'; c.Tam = 4; break;
+                case "bigint": c.T = 'i'; c.Tam = 8; break;
+                case "bit": c.T = 'b'; break;
+                case "decimal": case "numeric": c.T = 'd'; c.Prec = (byte)(p ?? 18); c.Esc = (byte)(e ?? 0); break;
+                case "money": c.T = 'd'; c.Prec = 19; c.Esc = 4; break;
+                case "smallmoney": c.T = 'd'; c.Prec = 10; c.Esc = 4; break;
+                case "float": case "real": case "double": c.T = 'f'; break;
+                case "datetime": case "smalldatetime": case "datetime2": case "date": c.T = 't'; break;
+                case "uniqueidentifier": c.T = 'g'; break;
+                case "varbinary": case "binary": case "image": case "blob": c.T = 'y'; break;
+            }
+        }
+        else if (vals.Count > 0)
+        {
+            if (vals.All(v => v is long)) { c.T = 'i'; c.Tam = 4; }
+            else if (vals.All(v => v is long or double)) c.T = 'f';
+            else if (vals.All(v => v is string s && estampa.IsMatch(s))) c.T = 't';
+            else if (vals.All(v => v is byte[])) c.T = 'y';
+        }
+        long max = c.Tam switch { 1 => byte.MaxValue, 2 => short.MaxValue, 4 => int.MaxValue, _ => long.MaxValue };
+        if (c.T == 'i' && vals.Any(v => v is long l && (l > max || l < (c.Tam == 1 ? 0 : -max - 1)))) c.Tam = 8;
+        return c;
+    }
+
+    // --- Translation ---
+
+    static string Q(string nombre) => "\"" + nombre.Replace("\"", "\"\"") + "\"";
+
+    static int Buscar(List<Tok> t, int a, int b, params string[] palabras)
+    {
+        for (int i = a, n = 0; i < b; i++)
+        {
+            if (t[i].S == "(") n++;
+            else if (t[i].S == ")") n--;
+            else if (n == 0 && palabras.Any(t[i].Es)) return i;
+        }
+        return -1;
+    }
+
+    // The comma-separated parts of [a, b), as ranges.
+    static List<(int, int)> Partes(List<Tok> t, int a, int b)
+    {
+        var r = new List<(int, int)>();
+        if (a >= b) return r;
+        int ini = a;
+        for (int i = a, n = 0; i < b; i++)
+        {
+            if (t[i].S == "(") n++;
+            else if (t[i].S == ")") n--;
+            else if (n == 0 && t[i].S == ",") { r.Add((ini, i)); ini = i + 1; }
+        }
+        r.Add((ini, b));
+        return r;
+    }
+
+    // The target type of CAST(x AS type) or CONVERT(type, x [, style]) between f and its closing c.
+    static string TipoConversion(List<Tok> t, int f, int c, out int a, out int b)
+    {
+        int x, y;
+        if (t[f].Es("CAST"))
+        {
+            a = f + 2;
+            b = c - 1;
+            for (int i = a, n = 0; i < c; i++)
+            {
+                if (t[i].S == "(") n++;
+                else if (t[i].S == ")") n--;
+                else if (n == 0 && t[i].Es("AS")) b = i;
+            }
+            (x, y) = (b + 1, c);
+        }
+        else
+        {
+            var p = Partes(t, f + 2, c);
+            (x, y) = p[0];
+            (a, b) = p.Count > 1 ? p[1] : p[0];
+        }
+        return string.Concat(t.Skip(x).Take(y - x).Select(k => k.V ?? k.S)).ToLowerInvariant();
+    }
+
+    // What the select list tells of each result column: the type of a variable, CAST or CONVERT,
+    // which SQLite can't type, and whether it is an expression without a name.
+    (string Tipo, bool SinNombre)[] Pistas(List<Tok> t)
+    {
+        int i = Seleccion(t), desde = Buscar(t, i, t.Count, "FROM");
+        var r = new List<(string, bool)>();
+        foreach (var (x, y) in Partes(t, i, desde < 0 ? t.Count : desde))
+        {
+            if (t[y - 1].S == "*") return null;
+            bool alias = y - x > 1 && (t[y - 1].EsNombre || t[y - 1].K == 's') && !t[y - 1].Es("END")
+                && (t[y - 2].S == ")" || (t[y - 2].K != 'o' && t[y - 2].K != 'x'));
+            bool columna = t[y - 1].EsNombre && (y - x == 1 || (y - x == 3 && t[x + 1].S == "."));
+            int fin = alias ? (t[y - 2].Es("AS") ? y - 2 : y - 1) : y;
+            string tipo = null;
+            if (t[x].K == 'v' && fin == x + 1 && vars.TryGetValue(t[x].S, out var v)) tipo = v.Tipo;
+            else if ((t[x].Es("CAST") || t[x].Es("CONVERT")) && x + 1 < fin && t[x + 1].S == "(" && Analizador.Cierre(t, x + 1) == fin - 1)
+                tipo = TipoConversion(t, x, fin - 1, out _, out _);
+            r.Add((tipo, !alias && !columna));
+        }
+        return r.ToArray();
+    }
+
+    // T-SQL tokens [a, b) as SQLite text. ddl: in table definitions string literals keep their collation.
+    string Trad(List<Tok> t, int a, int b, bool ddl = false)
+    {
+        var sb = new StringBuilder();
+        string limite = null;
+        for (int i = a; i < b; i++)
+        {
+            var k = t[i];
+            string u = k.K == 'w' ? k.S.ToUpperInvariant() : "";
+            bool llamada = k.K == 'w' && i + 1 < b && t[i + 1].S == "(";
+            if (k.EsNombre && k.V.Equals("dbo", StringComparison.OrdinalIgnoreCase) && i + 2 < b && t[i + 1].S == ".") { i++; continue; }
+            if (k.S == "(")
+            {
+                int c = Analizador.Cierre(t, i);
+                sb.Append('(').Append(Trad(t, i + 1, c, ddl)).Append(')');
+                i = c;
+            }
+            else if (u == "SELECT")
+            {
+                // SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n at the end of its level.
+                sb.Append("SELECT ");
+                if (i + 1 < b && (t[i + 1].Es("DISTINCT") || t[i + 1].Es("ALL"))) sb.Append(t[++i].S);
+                if (i + 1 < b && t[i + 1].Es("TOP"))
+                {
+                    i += 2;
+                    int c = t[i].S == "(" ? Analizador.Cierre(t, i) : i;
+                    limite = Trad(t, i, c + 1);
+                    i = c;
+                }
+            }
+            else if (u == "WITH" && i + 1 < b && t[i + 1].S == "(") { i = Analizador.Cierre(t, i + 1); continue; } // table hints, index options
+            else if (u is "CLUSTERED" or "NONCLUSTERED") continue;
+            else if (u is "ON" or "TEXTIMAGE_ON" && i + 1 < b && t[i + 1].EsNombre && t[i + 1].V.Equals("PRIMARY", StringComparison.OrdinalIgnoreCase)) { i++; continue; }
+            else if (u == "COLLATE" && i + 1 < b) { sb.Append("COLLATE NOCASE"); i++; }
+            else if (llamada && u is "CAST" or "CONVERT")
+            {
+                int c = Analizador.Cierre(t, i + 1);
+                string tipo = TipoConversion(t, i, c, out int x, out int y);
+                var estilo = u == "CONVERT" ? Partes(t, i + 2, c).Skip(2).FirstOrDefault() : default;
+                sb.Append("tsql_cast(").Append(Trad(t, x, y)).Append(", '").Append(tipo).Append('\'');
+                if (estilo != default) sb.Append(", ").Append(Trad(t, estilo.Item1, estilo.Item2));
+                sb.Append(')');
+                i = c;
+            }
+            else if (llamada && u is "DATEADD" or "DATEDIFF")
+            {
+                int c = Analizador.Cierre(t, i + 1);
+                sb.Append(u.ToLowerInvariant()).Append("('").Append(t[i + 2].S.ToLowerInvariant()).Append('\'').Append(Trad(t, i + 3, c)).Append(')');
+                i = c;
+            }
+            else if (llamada && u == "ISNULL") sb.Append("ifnull");
+            else if (llamada && u == "SCOPE_IDENTITY") sb.Append("last_insert_rowid");
+            else if (u == "CURRENT_TIMESTAMP") sb.Append("getdate()");
+            else if (k.K == 'v') sb.Append(Variable(k.S));
+            else if (k.K == 's')
+            {
+                sb.Append('\'').Append(k.V.Replace("'", "''")).Append('\'');
+                if (!ddl && !(i > a && t[i - 1].Es("AS"))) sb.Append(" COLLATE NOCASE"); // compares as SQL Server's _CI_ collations
+            }
+            else if (k.K == 'q') sb.Append(Q(k.V));
+            else if (k.K == 'x') sb.Append("X'").Append(k.S.Length % 2 == 1 ? "0" : "").Append(k.S[2..]).Append('\'');
+            else if (k.S == "+" && i > a && i + 1 < b && (TextoAntes(t, i - 1, a) || TextoDespues(t, i + 1, b))) sb.Append("||");
+            else sb.Append(k.S);
+            sb.Append(' ');
+        }
+        if (limite != null) sb.Append("LIMIT ").Append(limite);
+        return sb.ToString();
+    }
+
+    string Variable(string n) => n.ToUpperInvariant() switch
+    {
+        "@@ROWCOUNT" => filas.ToString(),
+        "@@IDENTITY" => "last_insert_rowid()",
+        "@@ERROR" => "0",
+        "@@TRANCOUNT" => b.Transacciones.ToString(),
+        _ => n,
+    };
+
+    // Whether the operand that ends at j (or begins at j) is a string: a literal, a string variable
+    // or column, or a function that gives a string. Then '+' joins strings.
+    bool TextoAntes(List<Tok> t, int j, int a)
+    {
+        if (t[j].S != ")") return Operando(t[j]);
+        int p = j;
+        for (int n = 0; p >= a; p--)
+        {
+            if (t[p].S == ")") n++;
+            else if (t[p].S == "(" && --n == 0) break;
+        }
+        if (p > a && t[p - 1].K == 'w') return FuncionTexto(t, p - 1, j);
+        return p >= a && TextoDespues(t, p + 1, j);
+    }
+
+    bool TextoDespues(List<Tok> t, int j, int b)
+    {
+        var k = t[j];
+        if (k.S == "(") return j + 1 < b && TextoDespues(t, j + 1, b);
+        if (k.K == 'w' && j + 1 < b && t[j + 1].S == "(") return FuncionTexto(t, j, Analizador.Cierre(t, j + 1));
+        if (k.EsNombre && j + 2 < b && t[j + 1].S == ".") return TextoDespues(t, j + 2, b);
+        return Operando(k);
+    }
+
+    bool Operando(Tok k) => k.K switch
+    {
+        's' => true,
+        'v' => vars.TryGetValue(k.S, out var v) && Valores.EsTexto(v.Tipo),
+        'w' or 'q' => b.EsColumnaTexto(k.V),
+        _ => false,
+    };
+
+    bool FuncionTexto(List<Tok> t, int f, int c) => t[f].S.ToUpperInvariant() switch
+    {
+        "CAST" or "CONVERT" => Valores.EsTexto(TipoConversion(t, f, c, out _, out _)),
+        "ISNULL" or "COALESCE" => f + 2 < c && TextoDespues(t, f + 2, c),
+        "CONCAT" or "SUBSTRING" or "LEFT" or "RIGHT" or "UPPER" or "LOWER" or "LTRIM" or "RTRIM" or "TRIM" or "REPLACE"
+            or "CHAR" or "NCHAR" or "SPACE" or "REPLICATE" or "NEWID" or "REVERSE" => true,
+        _ => false,
+    };
+
+    // INSERT [INTO] t [(columns)] VALUES/SELECT ...; without columns, every column but the identity.
+    string Insert(List<Tok> t)
+    {
+        int i = Analizador.Nombre(t, t[1].Es("INTO") ? 2 : 1, out var tabla);
+        string cols = "";
+        if (i < t.Count && t[i].S == "(")
+        {
+            int c = Analizador.Cierre(t, i);
+            cols = "(" + Trad(t, i + 1, c, true) + ")";
+            i = c + 1;
+        }
+        else if (i < t.Count && !t[i].Es("DEFAULT"))
+            cols = "(" + string.Join(", ", (b.Tabla(tabla) ?? throw new ErrorSql(208, $"Invalid object name '{tabla}'."))
+                .Where(c => !c.Identidad).Select(c => Q(c.Nombre))) + ")";
+        return $"INSERT INTO {Q(tabla)} {cols} {Trad(t, i, t.Count)}";
+    }
+
+    // UPDATE t SET [t.]c = ... [FROM t [alias] [[INNER] JOIN u ON cond ...]] [WHERE ...]: the target
+    // leaves the FROM list and a join's condition goes into the WHERE, as SQLite wants it.
+    string Update(List<Tok> t)
+    {
+        int n = t.Count;
+        int i = Analizador.Nombre(t, 1, out var destino);
+        if (t[i].Es("WITH") && t[i + 1].S == "(") i = Analizador.Cierre(t, i + 1) + 1;
+        if (!t[i].Es("SET")) throw ErrorSql.Sintaxis(t[i].S);
+        int desde = Buscar(t, i + 1, n, "FROM"), donde = Buscar(t, i + 1, n, "WHERE");
+        int finSet = desde >= 0 ? desde : donde >= 0 ? donde : n, finFrom = donde >= 0 ? donde : n;
+        var sets = Partes(t, i + 1, finSet).Select(x => Trad(t, x.Item2 - x.Item1 > 3 && t[x.Item1 + 1].S == "." ? x.Item1 + 2 : x.Item1, x.Item2));
+        string tabla = destino, alias = null, from = null, cond = donde >= 0 ? Trad(t, donde + 1, n) : null;
+        if (desde >= 0)
+        {
+            int j = Analizador.Nombre(t, desde + 1, out var primera);
+            if (j < finFrom && t[j].Es("AS")) j++;
+            string al = j < finFrom && t[j].EsNombre && !(t[j].Es("INNER") || t[j].Es("JOIN") || t[j].Es("LEFT")) ? t[j++].V : null;
+            if (destino.Equals(primera, StringComparison.OrdinalIgnoreCase) || destino.Equals(al, StringComparison.OrdinalIgnoreCase))
+            {
+                tabla = primera;
+                alias = al;
+                if (j < finFrom && t[j].S == ",") from = Trad(t, j + 1, finFrom);
+                else if (j < finFrom)
+                {
+                    if (t[j].Es("INNER")) j++;
+                    int on = Buscar(t, j, finFrom, "ON");
+                    if (!t[j].Es("JOIN") || on < 0) throw ErrorSql.Sintaxis(t[j].S);
+                    int sig = Buscar(t, on + 1, finFrom, "JOIN", "INNER", "LEFT");
+                    if (sig < 0) sig = finFrom;
+                    from = Trad(t, j + 1, on) + Trad(t, sig, finFrom);
+                    cond = "(" + Trad(t, on + 1, sig) + ")" + (cond != null ? " AND (" + cond + ")" : "");
+                }
+            }
+            else from = Trad(t, desde + 1, finFrom);
+        }
+        return $"UPDATE {Q(tabla)}{(alias != null ? " AS " + Q(alias) : "")} SET {string.Join(", ", sets)}"
+            + (from != null ? " FROM " + from : "") + (cond != null ? " WHERE " + cond : "");
+    }
+
+    // CREATE TABLE with T-SQL types kept as the declared types. An IDENTITY column becomes SQLite's
+    // INTEGER PRIMARY KEY AUTOINCREMENT; string columns compare without case.
+    string CreateTable(List<Tok> t, out string tabla)
+    {
+        int i = Analizador.Nombre(t, 2, out tabla);
+        var partes = Partes(t, i + 1, Analizador.Cierre(t, i));
+        string identidad = partes.Where(x => Buscar(t, x.Item1, x.Item2, "IDENTITY") >= 0).Select(x => t[x.Item1].V).FirstOrDefault();
+        var defs = new List<string>();
+        foreach (var (x, y) in partes)
+        {
+            int z = t[x].Es("CONSTRAINT") ? x + 2 : x;
+            if (t[z].Es("PRIMARY"))
+            {
+                int o = t.FindIndex(z, y - z, k => k.S == "(");
+                int c = Analizador.Cierre(t, o);
+                var claves = Partes(t, o + 1, c);
+                if (identidad != null && claves.Count == 1 && t[claves[0].Item1].V.Equals(identidad, StringComparison.OrdinalIgnoreCase)) continue;
+                defs.Add((identidad != null ? "UNIQUE " : "PRIMARY KEY ") + Trad(t, o, c + 1, true));
+                continue;
+            }
+            if (t[z].Es("UNIQUE") || t[z].Es("FOREIGN") || t[z].Es("CHECK")) { defs.Add(Trad(t, x, y, true)); continue; }
+            var col = t.GetRange(x, y - x);
+            string nombre = col[0].V, tipo = col[1].V.ToLowerInvariant();
+            int k = 2;
+            if (k < col.Count && col[k].S == "(")
+            {
+                int e = Analizador.Cierre(col, k);
+                string args = string.Concat(col.Skip(k + 1).Take(e - k - 1).Select(q => q.S));
+                if (!args.Equals("max", StringComparison.OrdinalIgnoreCase)) tipo += "(" + args + ")";
+                k = e + 1;
+            }
+            bool esIdentidad = nombre.Equals(identidad, StringComparison.OrdinalIgnoreCase);
+            var resto = new List<Tok>();
+            for (; k < col.Count; k++)
+            {
+                if (col[k].Es("IDENTITY")) { if (k + 1 < col.Count && col[k + 1].S == "(") k = Analizador.Cierre(col, k + 1); }
+                else if (col[k].Es("PRIMARY"))
+                {
+                    k++;
+                    if (!esIdentidad) resto.Add(new Tok { K = 'w', S = identidad == null ? "PRIMARY KEY" : "UNIQUE", V = "" });
+                }
+                else if (col[k].Es("COLLATE")) k++;
+                else if (col[k].Es("DEFAULT") && k + 2 < col.Count && col[k + 1].K == 'w' && col[k + 2].S == "(")
+                {
+                    // DEFAULT getdate() needs parentheses in SQLite.
+                    int e = Analizador.Cierre(col, k + 2);
+                    resto.Add(col[k]);
+                    resto.Add(new Tok { K = 'o', S = "(" });
+                    resto.AddRange(col.GetRange(k + 1, e - k));
+                    resto.Add(new Tok { K = 'o', S = ")" });
+                    k = e;
+                }
+                else resto.Add(col[k]);
+            }
+            defs.Add(Q(nombre) + (esIdentidad ? " INTEGER PRIMARY KEY AUTOINCREMENT " : " " + tipo + (Valores.EsTexto(tipo) ? " COLLATE NOCASE " : " "))
+                + Trad(resto, 0, resto.Count, true));
+        }
+        return $"CREATE TABLE {Q(tabla)} ({string.Join(", ", defs)})";
+    }
+}
