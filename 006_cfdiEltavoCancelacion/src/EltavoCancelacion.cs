@@ -506,7 +506,7 @@ namespace cfdiEltavoCancelacion
                         respuesta = "{ success:true, msg:'0|Tipo de archivo inválido en Certificado CER<br><br>No es Certificado de Sello Digital<br>Favor de Validar'}";
                         return respuesta;
                     }
-                    for (int i = 0; i <= (objDetalle.Datos[0].NoCertificado.Length / 2 - 1); i++)
+                    for (int i = 0, n = objDetalle.Datos[0].NoCertificado.Length / 2; i < n; i++)
                     {
                         objDetalle.Datos[0].NoCertificado = objDetalle.Datos[0].NoCertificado.Remove(i, 1);
                     }
@@ -721,7 +721,7 @@ namespace cfdiEltavoCancelacion
             var rsaKey = new RSACryptoServiceProvider();
             rsaKey.ImportParameters(rsaParameters);
             RSAofPrivateKey = rsaKey;
-            certificado.PrivateKey = RSAofPrivateKey;
+            certificado = f.asignaLlavePrivada(certificado, RSAofPrivateKey);
             xmlCancelacion = f.generaXmlCancelacion(oAceptacionRechazo.RfcReceptor, oAceptacionRechazo.Uuid, oAceptacionRechazo.Respuesta);
             xmlCancelacion = f.SignXml(xmlCancelacion, certificado);
             oAceptacionRechazo.XmlCancelacion = xmlCancelacion;
@@ -986,7 +986,7 @@ namespace cfdiEltavoCancelacion
                                 var rsaKey = new RSACryptoServiceProvider();
                                 rsaKey.ImportParameters(rsaParameters);
                                 RSAofPrivateKey = rsaKey;
-                                certificado.PrivateKey = RSAofPrivateKey;
+                                certificado = f.asignaLlavePrivada(certificado, RSAofPrivateKey);
                                 certificados.Add(oAceptacionRechazo.AceptacionRechazo[i].RfcReceptor, certificado);
                             }
                             if (!credencialesPac.ContainsKey(oAceptacionRechazo.AceptacionRechazo[i].RfcReceptor))

@@ -9,6 +9,7 @@ var builder = WebApplication.CreateBuilder();
 builder.Logging.ClearProviders();
 var app = builder.Build();
 app.MapGet("/", () => "stubs/Services");
+Pac.Map(app, records);
 Licencia.Map(app, records);
 Sat.Map(app, records);
 ListaNegra.Map(app, records);

@@ -62,7 +62,7 @@ namespace cfdiEltavoCancelacion.Clases
                 {
                     try
                     {
-                        certificadoBase64.PrivateKey = (System.Security.Cryptography.AsymmetricAlgorithm)rsaKey;
+                        certificadoBase64 = asignaLlavePrivada(certificadoBase64, rsaKey);
                     }
                     catch (Exception ex)
                     {
@@ -79,6 +79,14 @@ namespace cfdiEltavoCancelacion.Clases
                 error = "Error al cargar el certificado.<br>" + excepcion.Message.ToString().Replace("'", " ").Replace("\"", "").Replace(Environment.NewLine, " ");
             }
             return estatus;
+        }
+
+        // Asocia la llave privada al certificado; como el setter de PrivateKey, exige que corresponda a su llave pública
+        public X509Certificate2 asignaLlavePrivada(X509Certificate2 cer, System.Security.Cryptography.RSA llave)
+        {
+            if (cer.PublicKey.Key.ToXmlString(false) != llave.ToXmlString(false))
+                throw new System.Security.Cryptography.CryptographicException("La llave privada no corresponde al certificado.");
+            return cer.CopyWithPrivateKey(llave);
         }
 
         public string generaXmlCancelacion(string rfcReceptor, string uuid, string respuesta)

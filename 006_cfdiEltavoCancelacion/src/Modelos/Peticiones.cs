@@ -1,0 +1,10 @@
+using System.Collections.Generic;
+
+namespace cfdiEltavoCancelacion.Modelos
+{
+    // Varias respuestas a peticiones de cancelación
+    public class Peticiones
+    {
+        public List<AceptacionRechazo> AceptacionRechazo { get; set; }
+    }
+}
