@@ -125,6 +125,7 @@ namespace CfdiConciliacion.Clases
             DataTable dt = new DataTable();
             bool ok = EjecutarSp(strConexion, new SqlParameter[] { new SqlParameter("@opcion", "ValidarCRP"), new SqlParameter("@uuid", idDocumento),
                 new SqlParameter("@parcialidadPago", numParcialidad), new SqlParameter("@montoPago", impPagado) }, ref dt);
+            if (ok && dt.Rows.Count == 0) { strError = "No existe la factura con UUID " + idDocumento; ok = false; }
             cfdId = ok ? dt.Rows[0]["cfdId"].ToString() : String.Empty;
             return ok;
         }
@@ -147,6 +148,7 @@ namespace CfdiConciliacion.Clases
             DataTable dt = new DataTable();
             bool ok = EjecutarSp(strConexion, new SqlParameter[] { new SqlParameter("@opcion", "ValidarEgreso"), new SqlParameter("@uuid", uuidRelacionado),
                 new SqlParameter("@montoEgreso", monto) }, ref dt);
+            if (ok && dt.Rows.Count == 0) { strError = "No existe la factura con UUID " + uuidRelacionado; ok = false; }
             cfdId = ok ? dt.Rows[0]["cfdId"].ToString() : String.Empty;
             return ok;
         }

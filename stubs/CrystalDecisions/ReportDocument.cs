@@ -80,7 +80,7 @@ namespace CrystalDecisions.CrystalReports.Engine
             return doc;
         }
 
-        // Writes lines top down, wrapping them at the margin and starting new pages as needed.
+        // Writes lines top down, cut every so many characters as wide as "W" fit the width, starting new pages as needed.
         private sealed class Page : IDisposable
         {
             private readonly PdfDocument _doc;
@@ -91,32 +91,14 @@ namespace CrystalDecisions.CrystalReports.Engine
 
             public void Write(string text, XFont font)
             {
-                double width = _g.PageSize.Width - 2 * Margin;
+                int chars = Math.Max(1, (int)((_g.PageSize.Width - 2 * Margin) / _g.MeasureString("W", font).Width));
                 double height = font.GetHeight() * 1.2;
-                int start = 0;
-                do
+                for (int start = 0; start == 0 || start < text.Length; start += chars)
                 {
-                    int end = Fit(text, start, font, width);
                     if (_y + height > _g.PageSize.Height - Margin) NewPage();
-                    _g.DrawString(text.Substring(start, end - start), font, XBrushes.Black, Margin, _y, XStringFormats.TopLeft);
+                    _g.DrawString(text.Substring(start, Math.Min(chars, text.Length - start)), font, XBrushes.Black, Margin, _y, XStringFormats.TopLeft);
                     _y += height;
-                    start = end;
-                    while (start < text.Length && text[start] == ' ') start++;
-                } while (start < text.Length);
-            }
-
-            // The end of the longest piece from start that fits the width, broken after a space where it can be.
-            private int Fit(string text, int start, XFont font, double width)
-            {
-                int end = start, lastSpace = -1;
-                while (end < text.Length && _g.MeasureString(text.Substring(start, end - start + 1), font).Width <= width)
-                {
-                    if (text[end] == ' ') lastSpace = end;
-                    end++;
                 }
-                if (end == text.Length) return end;
-                if (lastSpace > start) return lastSpace + 1;
-                return Math.Max(end, start + 1);
             }
 
             private void NewPage()

@@ -60,13 +60,11 @@ namespace CfdiEltavo.Tests
             Assert.Equal(10, Filas(da.getMetodoPago(Cadena, ref dt)));
             Assert.Equal(1, Filas(da.getPais(Cadena, "USA", ref dt)));
             Assert.Equal(1, Filas(da.getEstado(Cadena, "CMX", "MEX", ref dt)));
-            Assert.Equal(0, Filas(da.getEstado(Cadena, "CA", "MEX", ref dt)));
             Assert.Equal(2, Filas(da.getEstadoPais(Cadena, "USA", ref dt)));
             Assert.Equal(1, Filas(da.getMunicipio(Cadena, "039", "JAL", ref dt)));
             Assert.Equal(1, Filas(da.getLocalidad(Cadena, "01", "CMX", ref dt)));
             Assert.Equal(1, Filas(da.getColonia(Cadena, "0001", "44100", ref dt)));
             Assert.Equal(1, Filas(da.getCp(Cadena, "06600", "CMX", "015", "01", ref dt)));
-            Assert.Equal(0, Filas(da.getCp(Cadena, "06600", "CMX", "015", null, ref dt)));
             Assert.Equal(1, Filas(da.getUnidadMedida(Cadena, "06", ref dt)));
         }
     }

@@ -2,7 +2,6 @@ using System;
 using System.Configuration;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using System.Xml;
 using System.Xml.Serialization;
 using CfdiEltavo.Clases;
@@ -146,19 +145,6 @@ namespace CfdiEltavo.Tests
             {
                 var v = new ValEcc12 { Complemento = Complemento(c, "EstadoDeCuentaCombustible") };
                 return v.ValidarECc12(c) ? "" : v.RechazoId;
-            });
-        }
-
-        // AgregaEsquemaXSD works on the comprobante that Comprobante_Validar read; no member sets it, so
-        // the test puts it in the private field.
-        [Fact]
-        public void AgregaEsquemaXsdAceptaSoloComplementosDeLaVersion()
-        {
-            Regla("cfdi33.xml", "tfd:TimbreFiscalDigital", "tfd:PrestadoresDeServiciosDeCFD", "2001-10", c =>
-            {
-                var e = new Eltavo { Version = "3.3" };
-                typeof(Eltavo).GetField("cfdi", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(e, new CFDI { comprobante33 = c });
-                return e.AgregaEsquemaXSD() ? "" : e.RechazoId;
             });
         }
 

@@ -84,6 +84,7 @@ namespace cfdiEltavoCancelacion.Tests
             Peticion(a, receptor, "20240110");
             Peticion(Uuid(), receptor, "20240220");
             Peticion(Uuid(), "OTR010101AAA", "20240115");
+            Sql("UPDATE recepcion_PeticionCancelacion SET ESTATUSID = 2 WHERE ID = @p0", int.Parse(Peticion(Uuid(), receptor, "20240115")));
             var e = Ejecuta("loadCancelaciones", "{\"txtBusquedaUuid\":\"\",\"cmbBusquedaEstatus\":\"1\",\"fechaInicio\":\"20240101\",\"fechaFinal\":\"20240131\"}", receptor);
             Assert.True(e.BoolProceso, e.Error);
             Assert.StartsWith("{\"totalCount\":\"1\",\"data\":[{", e.Respuesta);

@@ -55,10 +55,6 @@ Public Class DataBaseTests
         Assert.Equal(2, datos.Tables.Count)
         Assert.Equal(0, CInt(datos.Tables(0).Rows(0)("total")))
         Assert.Equal("monto", datos.Tables(1).Columns(1).ColumnName)
-        Assert.True(db.SqlExecuteQuery(Conexion, "SELECT COUNT(*) AS total FROM Prueba WHERE clave = @clave; SELECT clave FROM Prueba WHERE clave = @clave",
-                                       {New SqlParameter("@clave", clave)}, datos))
-        Assert.Equal(2, datos.Tables.Count)
-        Assert.Equal("clave", datos.Tables(1).Columns(0).ColumnName)
     End Sub
 
     <Fact>

@@ -1328,7 +1328,7 @@ namespace CfdiEltavo.Clases
                     _strArrValidacion[2, 8] = "1";
                 }
 
-                if (_strVersionINE.Equals("1.1") && _strversion.Equals("3.3"))
+                if (_strVersionINE.Equals("1.1"))
                 {
                     if (!ValidaINE11())
                     {
@@ -2495,7 +2495,7 @@ namespace CfdiEltavo.Clases
 
             try
             {
-                if (String.IsNullOrEmpty(_strPathCatalogos)) PathCatalogos = System.AppDomain.CurrentDomain.BaseDirectory + "\\Catalogos\\";
+                PathCatalogos = System.AppDomain.CurrentDomain.BaseDirectory + "\\Catalogos\\";
                 if (!objCE10.ValidarComExt(cfdi.comprobante32, cfdi.comprobante32.Complemento.Any[_intIndiceCCE].OuterXml))
                 {
                     _strResultado = objCE10.Resultado.ToString().Replace("'", "").Replace("/", "").Replace(System.Environment.NewLine, " ");
@@ -2524,7 +2524,7 @@ namespace CfdiEltavo.Clases
         {
             try
             {
-                if (String.IsNullOrEmpty(_strPathCatalogos)) PathCatalogos = System.AppDomain.CurrentDomain.BaseDirectory + "\\Catalogos\\";
+                PathCatalogos = System.AppDomain.CurrentDomain.BaseDirectory + "\\Catalogos\\";
                 Clases.Complementos.ComercioExterior.Version11.ValComercioExt11 oCE11 = new Complementos.ComercioExterior.Version11.ValComercioExt11();
                 switch (_strversion)
                 {

@@ -1,3 +1,4 @@
+using CFDIClasico.Clases;
 using CfdiEltavo.Sat;
 using System;
 using System.Collections.Generic;

@@ -17,7 +17,6 @@ namespace dllCatCCE
     /// </summary>
     public class Enumeracion
     {
-        private static Dictionary<string, List<string[]>> dicCatalogos = new Dictionary<string, List<string[]>>();
         private string _strPathCatalogos = string.Empty;
 
         public string PathCatalogos
@@ -78,20 +77,9 @@ namespace dllCatCCE
             return indice < fila.Length ? fila[indice].Trim() : string.Empty;
         }
 
-        // Lee el archivo una vez por ruta; las lecturas siguientes usan las filas guardadas.
-        private List<string[]> Leer(string catalogo)
+        private IEnumerable<string[]> Leer(string catalogo)
         {
-            string strArchivo = _strPathCatalogos + catalogo + ".txt";
-            lock (dicCatalogos)
-            {
-                List<string[]> filas;
-                if (!dicCatalogos.TryGetValue(strArchivo, out filas))
-                {
-                    filas = File.ReadAllLines(strArchivo, Encoding.UTF8).Skip(1).Where(l => l.Trim().Length > 0).Select(l => l.Split('\t')).ToList();
-                    dicCatalogos.Add(strArchivo, filas);
-                }
-                return filas;
-            }
+            return File.ReadAllLines(_strPathCatalogos + catalogo + ".txt", Encoding.UTF8).Skip(1).Where(l => l.Trim().Length > 0).Select(l => l.Split('\t'));
         }
     }
 }

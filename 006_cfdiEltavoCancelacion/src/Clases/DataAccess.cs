@@ -52,7 +52,7 @@ namespace cfdiEltavoCancelacion.Clases
 
         public bool getCancelaciones(string cadena, Busqueda oBusqueda, ref DataTable dt)
         {
-            return ejecutaSp(cadena, "getCancelaciones", ref dt, new SqlParameter("@uuid", oBusqueda.Uuid), new SqlParameter("@estatusId", oBusqueda.Estatus),
+            return ejecutaSp(cadena, "getCancelaciones", ref dt, new SqlParameter("@uuid", oBusqueda.Uuid), new SqlParameter("@estatus", oBusqueda.Estatus),
                 new SqlParameter("@fechaInicio", oBusqueda.FechaInicio), new SqlParameter("@fechaFinal", oBusqueda.FechaFinal), new SqlParameter("@rfc", oBusqueda.FiltroCancelaciones));
         }
 

@@ -5,6 +5,7 @@ using System.Xml.Serialization;
 using System.Xml;
 using System.Text.RegularExpressions;
 using System.IO;
+using CatCCE;
 using System.Data;
 
 namespace CfdiEltavo.Clases.Complementos.ComercioExterior.Version10

@@ -12,6 +12,7 @@ using CfdiEltavo.Clases.Comprobante33;
 using dllCatCCE;
 
 using System.Data.SqlClient;
+using sql;
 using System.Data;
 
 namespace CfdiEltavo.Clases.Complementos.ComercioExterior.Version11
