@@ -347,8 +347,45 @@ Public Class DataAccess
         Return othCfd("getFacturasXls", dt, "@anio", anio, "@mes", mes, "@fecha1", fec_ini, "@fecha2", fec_fin, "@idAcepta", id_acepta, "@idEmpresa", id_empresa)
     End Function
 
+    'Guarda el comprobante con los datos de su XML que muestran las consultas y deja su id en Session("cfdid")
     Public Function insCfd(ByVal cadenaOriginal As String, ByVal xml As String, ByVal estatus As String, ByVal version As String, ByVal estatusLN As String) As Boolean
-        Return othCfd("insCfd", New DataTable, "@coDetalle", cadenaOriginal, "@xmlDoc", xml, "@cfdEstatusId", estatus, "@cfdVersion", version, "@cfdEstatusLN", estatusLN, "@usrUsuario", New Start().Session("usuario"))
+        Dim doc As New System.Xml.XmlDocument
+        Dim dt As New DataTable
+        Dim st As New Start
+
+        Try
+            doc.LoadXml(xml)
+        Catch ex As Exception
+            _daError = ex.Message.Replace("'", "")
+            Return False
+        End Try
+
+        If Not othCfd("insCfd", dt, "@coDetalle", cadenaOriginal, "@xmlDoc", xml, "@cfdEstatusId", estatus, "@cfdVersion", version, "@cfdEstatusLN", estatusLN, "@usrUsuario", st.Session("usuario"), _
+                      "@cfdSerie", atributo(doc, "/*", "serie"), "@cfdFolio", atributo(doc, "/*", "folio"), "@cfdFecha", atributo(doc, "/*", "fecha"), "@cfdTotal", atributo(doc, "/*", "total"), _
+                      "@cfdMetodoPago", atributo(doc, "/*", "MetodoPago", "metodoDePago"), "@cfdNoCertificado", atributo(doc, "/*", "noCertificado"), "@cfdSello", atributo(doc, "/*", "sello"), _
+                      "@cfdEmisorRfc", atributo(doc, "/*/*[local-name()='Emisor']", "rfc"), "@cfdEmisorNombre", atributo(doc, "/*/*[local-name()='Emisor']", "nombre"), _
+                      "@cfdReceptorRfc", atributo(doc, "/*/*[local-name()='Receptor']", "rfc"), "@cfdReceptorNombre", atributo(doc, "/*/*[local-name()='Receptor']", "nombre"), _
+                      "@cfdUUID", atributo(doc, "//*[local-name()='TimbreFiscalDigital']", "UUID"), "@cfdFechaTimbrado", atributo(doc, "//*[local-name()='TimbreFiscalDigital']", "FechaTimbrado"), _
+                      "@cfdNoCertificadoSat", atributo(doc, "//*[local-name()='TimbreFiscalDigital']", "noCertificadoSAT"), "@sesatDetalle", atributo(doc, "//*[local-name()='TimbreFiscalDigital']", "selloSAT")) Then
+            Return False
+        End If
+
+        If dt.Rows.Count > 0 Then st.Session("cfdid") = dt.Rows(0)("cfdId").ToString
+        Return True
+    End Function
+
+    'Valor del primer atributo nombrado (sin distinguir mayusculas) del nodo de la ruta, o vacio
+    Private Shared Function atributo(ByVal doc As System.Xml.XmlDocument, ByVal ruta As String, ByVal ParamArray nombres() As String) As String
+        Dim nodo As System.Xml.XmlNode = doc.SelectSingleNode(ruta)
+
+        If nodo IsNot Nothing Then
+            For Each nombre As String In nombres
+                For Each a As System.Xml.XmlAttribute In nodo.Attributes
+                    If a.LocalName.Equals(nombre, StringComparison.OrdinalIgnoreCase) Then Return a.Value
+                Next
+            Next
+        End If
+        Return String.Empty
     End Function
 
     Public Function insPdfExtra(ByVal cfdId As String, ByVal pdfCfd As Byte(), ByVal pdfExtra As Byte()) As Boolean
@@ -379,8 +416,8 @@ Public Class DataAccess
         Return othCfd("getReceptores", dt)
     End Function
 
-    Public Function insReceptor(ByVal rfc, ByVal razonS, ByVal licencia, ByVal smtpD, ByVal smtpP, ByVal mail, ByVal mailA, ByVal mailUser, ByVal mailPass, ByVal mailDominio) As Boolean
-        Return othCfd("insReceptor", New DataTable, "@recRfc", rfc, "@recRazonS", razonS, "@recLicencia", licencia, "@recSmtpD", smtpD, "@recSmtpP", smtpP, "@recMail", mail, "@recMailA", mailA, "@recMailUser", mailUser, "@recMailPass", mailPass, "@recMailDominio", mailDominio)
+    Public Function insReceptor(ByVal rfc, ByVal razonS, ByVal licencia, ByVal smtpD, ByVal smtpP, ByVal mail, ByVal mailP, ByVal mailA, ByVal mailUser, ByVal mailPass, ByVal mailDominio) As Boolean
+        Return othCfd("insReceptor", New DataTable, "@recRfc", rfc, "@recRazonS", razonS, "@recLicencia", licencia, "@recSmtpD", smtpD, "@recSmtpP", smtpP, "@recMail", mail, "@recMailP", mailP, "@recMailA", mailA, "@recMailUser", mailUser, "@recMailPass", mailPass, "@recMailDominio", mailDominio)
     End Function
 
     Public Function getReceptorCorreo(ByVal rfc As String, ByRef dt As DataTable) As Boolean

@@ -4,8 +4,7 @@ Public Class _Error
     Protected Version As String = String.Empty
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        ' A "version" session entry is required, or ToString throws on Nothing.
-        Version = Session().Item("version").ToString().Trim().ToLower()
+        Version = Convert.ToString(Session().Item("version")).Trim().ToLower()
     End Sub
 
 End Class

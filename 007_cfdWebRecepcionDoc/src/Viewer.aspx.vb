@@ -368,6 +368,10 @@ Public Class Viewer
             Dim dt_file As New DataTable
             Dim arrayFilesPdf() As String = New String(items.Split("&").Length - 1) {}
 
+            If Not Directory.Exists(pathFiles) Then
+                Directory.CreateDirectory(pathFiles)
+            End If
+
             For i = 0 To items.Split("&").Length - 1
                 If DataAccess.getPdfFile(items.Split("&")(i), dt_file) Then
                     If dt_file.Rows.Count > 0 Then
@@ -415,10 +419,6 @@ Public Class Viewer
                                     xmlDoc = xmlDoc.Insert(xmlDoc.IndexOf("sello") - 1, " selloSat=""" & sello_sat & """")
                                 End If
 
-                            End If
-
-                            If Not Directory.Exists(pathFiles) Then
-                                Directory.CreateDirectory(pathFiles)
                             End If
 
                             pathActual = pathFiles + RfcEmisor & "_" & items.Split("&")(i).ToString().Trim() & ".pdf"

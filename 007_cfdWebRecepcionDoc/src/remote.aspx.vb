@@ -117,7 +117,7 @@ Public Class remote
 
         If DataAccess.login(Usuario, DtDatos) Then
             If DtDatos.Rows.Count > 0 Then
-                If String.Compare(Pass, encrypt.encryption.Decrypt(DtDatos.Rows(0)("usrPassword"), "<passphrase>", "<salt>", "SHA1", 2, "<init-vector>", 256)) = 0 Then
+                If String.Compare(Pass, encrypt.encryption.Decrypt(DtDatos.Rows(0)("usrPassword"), "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)) = 0 Then
 
                     'cargar variables de session
                     LcSession.Session("id") = DtDatos.Rows(0)("usrId").ToString.Trim
@@ -189,7 +189,7 @@ Public Class remote
                 sb.Append("usrBuscarT:" & DtDatos.Rows(0)("usrBuscarT").ToString.Trim.ToLower & " ")
                 sb.Append("}")
             Else
-                Resultado = "{ success:false, msg:'No se encontraron datos'}"
+                sb.Append("{ success:false, msg:'No se encontraron datos'}")
             End If
 
             Response.Write(sb.ToString)
@@ -318,7 +318,7 @@ Public Class remote
                 sb.Append("usrRfc2:'" + DtDatos.Rows(0)("usrRfc2") + "' ")
                 sb.Append("}")
             Else
-                Resultado = "{ success:false, msg:'No se encontraron datos'}"
+                sb.Append("{ success:false, msg:'No se encontraron datos'}")
             End If
 
             Dim result As String = sb.ToString
@@ -358,7 +358,7 @@ Public Class remote
         Dim dXml As String = Request.Params("dXml").Trim.ToLower
         Dim admin As String = Request.Params("admin").Trim.ToLower
 
-        pass = encrypt.encryption.Encrypt(pass, "<passphrase>", "<salt>", "SHA1", 2, "<init-vector>", 256)
+        pass = encrypt.encryption.Encrypt(pass, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
 
 
         Dim Resultado As String = String.Empty
@@ -497,7 +497,7 @@ Public Class remote
         msg.Append("</table>")
 
         Dim Resultado As String = String.Empty
-        real_password = encrypt.encryption.Encrypt(real_password, "<passphrase>", "<salt>", "SHA1", 2, "<init-vector>", 256)
+        real_password = encrypt.encryption.Encrypt(real_password, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
 
         If DataAccess.updPassword(id, real_password) Then
             Resultado = "{ success:true, msg:'Usuario actualizado correctamente'}"
@@ -871,7 +871,7 @@ Public Class remote
         End If
 
         encript = str + "|" + str2
-        encript = encrypt.encryption.Encrypt(encript, "<passphrase>", "<salt>", "SHA1", 2, "<init-vector>", 256)
+        encript = encrypt.encryption.Encrypt(encript, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
         encript = encript.Replace("+", "-")
         resultado = "{ success:true, msg:'" + encript + "'}"
         Response.ContentType = "application/json; charset=utf-8"
@@ -952,7 +952,7 @@ Public Class remote
         End If
 
         If file1valido Then
-            Resultado = "{ success:false, msg:'Archivos almacenados correctamente'}"
+            Resultado = "{ success:true, msg:'Archivos almacenados correctamente'}"
         Else
             Resultado = "{ success:false, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
             logE.ErrorProceso = "Cargar pdf extra"
@@ -1041,7 +1041,7 @@ Public Class remote
 
         Dim Resultado As String = String.Empty
 
-        If DataAccess.insReceptor(rfc, razonS, licencia, smtpD, smtpP, mail, mailA, mailUser, mailPass, mailDominio) Then
+        If DataAccess.insReceptor(rfc, razonS, licencia, smtpD, smtpP, mail, mailP, mailA, mailUser, mailPass, mailDominio) Then
             Resultado = "{ success:true, msg:'Receptor registrado correctamente'}"
         Else
             Resultado = "{ success:false, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
@@ -1128,7 +1128,7 @@ Public Class remote
                 logE.logTxt("1")
             End If
         Catch ex As Exception
-            Resultado = "{ success:true, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
+            Resultado = "{ success:false, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
             logE.ErrorProceso = "FTP"
             logE.ErrorModulo = "Remote"
             logE.ErrorMetodo = "uploadFtpF"
@@ -1159,7 +1159,7 @@ Public Class remote
                 logE.logTxt("1")
             End If
         Catch ex As Exception
-            Resultado = "{ success:true, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
+            Resultado = "{ success:false, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
             logE.ErrorProceso = "FTP"
             logE.ErrorModulo = "Remote"
             logE.ErrorMetodo = "uploadFtpC"
@@ -1216,7 +1216,7 @@ Public Class remote
         msg.Append("</table>")
 
         Dim Resultado As String = String.Empty
-        pass = encrypt.encryption.Encrypt(pass, "<passphrase>", "<salt>", "SHA1", 2, "<init-vector>", 256)
+        pass = encrypt.encryption.Encrypt(pass, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
 
         If DataAccess.updPassword(id, pass) Then
             Resultado = "{ success:true, msg:'Usuario actualizado correctamente'}"

@@ -2,7 +2,8 @@
 // that System.Data.SqlClient (Mono's managed one) talks to unchanged. Each database, the connection
 // string's Initial Catalog, is one SQLite file <Database>.sqlite in the data folder, made on first
 // use from the T-SQL script <Database>.sql found in the script folders (batches split on GO lines)
-// and made again when that script has changed. Any SQL login is accepted.
+// and made again when that script has changed. Any SQL login is accepted. A script line ":r <file>"
+// (the SQLCMD include) stands for the text of that file, from the script's folder.
 // Usage: dotnet SqlServer.dll <port> <script folder>... <data folder>
 //
 // The T-SQL it understands (database scripts, procedures and the project's SQL):
@@ -103,7 +104,8 @@ sealed class Base
             string script = Carpetas.Where(Directory.Exists).SelectMany(c => Directory.GetFiles(c, "*.sql"))
                 .FirstOrDefault(f => Path.GetFileNameWithoutExtension(f).Equals(nombre, StringComparison.OrdinalIgnoreCase));
             if (script == null) throw new ErrorSql(4060, $"Cannot open database \"{nombre}\" requested by the login. The login failed.", 11);
-            string texto = File.ReadAllText(script);
+            string texto = Regex.Replace(File.ReadAllText(script), @"^[ \t]*:r[ \t]+(\S+)[ \t]*\r?$", m =>
+                File.ReadAllText(Path.Combine(Path.GetDirectoryName(script), m.Groups[1].Value)), RegexOptions.Multiline | RegexOptions.IgnoreCase);
             string huella = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(texto)));
             string archivo = Path.Combine(Datos, nombre + ".sqlite");
             b = new Base(nombre, archivo);
