@@ -13,4 +13,5 @@ Pac.Map(app, records);
 Licencia.Map(app, records);
 Sat.Map(app, records);
 ListaNegra.Map(app, records);
+Zoho.Map(app, records);
 app.Run($"http://127.0.0.1:{port}");
