@@ -81,7 +81,6 @@ Partial Public Class DataAccess
         Dim stQuery As New StringBuilder
         Dim strFolioFiscal As New StringBuilder
         Dim dtDatos As New DataTable
-        Dim db As New dataBase.dataBase
 
         Try
             ' If the user already has a permission row it is updated, otherwise one is inserted.
@@ -199,7 +198,7 @@ Partial Public Class DataAccess
     End Function
 
     ''' <summary>
-    ''' The date is passed as text, unchanged, so its format must match what the updPagoVoucherCfd
+    ''' The date is passed as text, unchanged, so its format must match what the pagoVoucherCfd
     ''' branch of sp_othCfd expects.
     ''' </summary>
     Public Function updPago(ByVal fecha As String, ByVal cfdId As String) As Boolean

@@ -124,17 +124,29 @@ Partial Public Class DataAccess
     End Function
 
     ''' <summary>
-    ''' params son los valores del formulario separados por "|"; usuarioId recibe el id creado.
+    ''' params son los valores del formulario personalizado en el orden de sus controles
+    ''' (loadPermisosExtraUsuario_AppId_Alta): 0 la operacion, 1 usuario, 2 nombre, 3 y 4 apellidos,
+    ''' 5 correo, 6 cc, 7 cco, 8 rfc (cadena), 9 administrador, 10 a 12 permisos extra; al cambiar,
+    ''' el ultimo es el id del usuario. usuarioId recibe el id creado.
     ''' </summary>
     Public Function insUsuarioRecepcionServicioPersonalizada(ByVal bdId As String, ByVal appId As String, ByVal cadena As String, ByVal params() As String, ByVal password As String, ByRef usuarioId As String) As Boolean
         Dim dt As New DataTable
-        If Not ejecutarOpcion(_sqlConexionLic, "insUsuarioRecepcionServicioPersonalizada", dt, "@idLic", bdId, "@idAp", appId, "@cadena", cadena, "@params", String.Join("|", params), "@password", password) Then Return False
+        Dim valores As New List(Of Object) From {"@idLic", bdId, "@idAp", appId, "@rfc", cadena, "@password", password}
+        valores.AddRange(camposPersonalizados(params))
+        If Not ejecutarOpcion(_sqlConexionLic, "insUsuarioRecepcionServicioPersonalizada", dt, valores.ToArray()) Then Return False
         usuarioId = dt.Rows(0)(0).ToString.Trim
         Return True
     End Function
 
     Public Function updPermisosUsuarioRecepcionServicioPersonalizada(ByVal params() As String) As Boolean
-        Return ejecutarOpcion(_sqlConexionLic, "updPermisosUsuarioRecepcionServicioPersonalizada", Nothing, "@params", String.Join("|", params))
+        Dim valores As New List(Of Object) From {"@usrId", params(params.Length - 1), "@rfc", params(8)}
+        valores.AddRange(camposPersonalizados(params))
+        Return ejecutarOpcion(_sqlConexionLic, "updPermisosUsuarioRecepcionServicioPersonalizada", Nothing, valores.ToArray())
+    End Function
+
+    Private Shared Function camposPersonalizados(ByVal params() As String) As Object()
+        Return {"@usuario", params(1), "@nombre", params(2), "@apellidoP", params(3), "@apellidoM", params(4), "@correo", params(5), "@cc", params(6), "@cco", params(7),
+                "@pAdministrador", params(9), "@pExtra1", params(10), "@pExtra2", params(11), "@pExtra3", params(12)}
     End Function
 
     Public Function updUsuarioIdPorPassGenerico(ByVal usrId As String, ByVal password As String, ByRef dt As DataTable) As Boolean
@@ -213,7 +225,7 @@ Partial Public Class DataAccess
     End Function
 
     Public Function insPdfOc(ByVal cfdId As String, ByVal pdf() As Byte, ByVal oc() As Byte) As Boolean
-        Return ejecutarOpcion(_sqlConexion, "insPdfOc", Nothing, "@cfdId", cfdId, "@pdf", pdf, "@oc", oc)
+        Return ejecutarOpcion(_sqlConexion, "insPdfOc", Nothing, "@cfdId", cfdId, "@pdf", pdf, "@pdfOc", oc)
     End Function
 
     Public Function insComment(ByVal cfdId As String, ByVal usuario As String, ByVal comentario As String) As Boolean

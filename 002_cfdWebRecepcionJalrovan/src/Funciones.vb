@@ -169,6 +169,7 @@ Public Class Funciones
             Else
                 Return False
             End If
+            Return True
         Catch ex As Exception
             Debug.Write(ex.Message)
             Return False

@@ -60,7 +60,7 @@
         Id (vacio para un usuario nuevo) <input type="text" name="usrId" /> <input type="submit" value="Permisos personalizados" />
     </form>
     <form method="post" action="remote.aspx?opcion=insUpdUsuarioPermisosExtraRecepcionServicioPersonalizada">
-        Valores separados por | (1 alta o 2 cambio|usuario|...|correo|cc|cco|...|id) <input type="text" name="valoresPermisosUsuarioRecepcionServicionPersonalizada" size="60" />
+        Valores separados por | (1 alta o 2 cambio|usuario|nombre|apellido paterno|apellido materno|correo|cc|cco|rfc|administrador|aceptado comercial|pagar|carga de notas de credito, true o false|id al cambiar) <input type="text" name="valoresPermisosUsuarioRecepcionServicionPersonalizada" size="60" />
         Carga de pagos <input type="text" name="usrCargaPago" value="false" /> Bloqueado <input type="text" name="usrBloqueado" value="false" />
         Regla comercial <input type="text" name="usrAplicarReglaC" value="false" />
         <input type="submit" value="Guardar usuario personalizado" />

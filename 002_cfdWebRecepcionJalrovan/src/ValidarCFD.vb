@@ -133,8 +133,8 @@ Public Class ValidarCFD
             _dllValidacion.ValidaListaNegraSat = System.Configuration.ConfigurationManager.AppSettings("validaListasNegras").ToString.Trim.ToLower.Equals("true")
             _dllValidacion.PathEsquema = _strPathEsquema
             _dllValidacion.PathEstilos = _strPathEstilos
-            ' Los catalogos del SAT que consulta el componente estan en la conexion cadenaSat.
-            _dllValidacion.SqlConexion = DataAccess._sqlConexionSat
+            ' Duplicados, certificados y catalogos del SAT: sp_dllValidacion de la base de comprobantes.
+            _dllValidacion.SqlConexion = DataAccess._sqlConexion
             _dllValidacion.SqlTimeout = _strSqlTimeOut
 
             Return True

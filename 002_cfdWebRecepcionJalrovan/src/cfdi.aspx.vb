@@ -278,8 +278,9 @@ Partial Public Class remote
             If Not Me.DataAccess.updEstatus(idEgreso, "1") Then
                 msg = Me.DataAccess._daError
                 ok = False
+            Else
+                msg = "Montos cargados correctamente"
             End If
-            msg = "Montos cargados correctamente"
         End If
 
         responseData = "{ success:" & ok.ToString().ToLower() & ", msg:'" & msg & "'}"

@@ -239,7 +239,7 @@ Partial Public Class remote
         If DataAccess.delVouchers(voucher) Then
             _Result = "{ success:true, msg:'Voucher Eliminado correctamente.'}"
         Else
-            _Result = "{ success:true, msg:'Voucher Actualizado Correctamente.'}"
+            _Result = "{ success:false, msg:'" & DataAccess._daError.Replace("'", "") & "'}"
         End If
 
         Response.ContentType = "text/html"

@@ -327,6 +327,7 @@ Partial Public Class remote
 
                                     Session.Add("xmlVal", String.Empty)
                                     Session("xmlVal") = dValidacion._strXMLCorreo
+                                    Session("cfdId") = If(dt1.Rows.Count > 0, dt1.Rows(0).Item(2).ToString.Trim, String.Empty)
 
                                     If Not DataAccess.insXmlVal(Session.Item("cfdId").ToString.Trim, Session.Item("xmlVal").ToString.Trim) Then
                                         escribirLog("1")

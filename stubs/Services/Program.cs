@@ -14,4 +14,5 @@ Licencia.Map(app, records);
 Sat.Map(app, records);
 ListaNegra.Map(app, records);
 Zoho.Map(app, records);
+Captcha.Map(app, records);
 app.Run($"http://127.0.0.1:{port}");

@@ -1,0 +1,41 @@
+''' <summary>
+''' Entrada al sitio (loginLic contra CfdLicencias), salida, fin de sesion por credenciales y cambio de password.
+''' </summary>
+Public Class SesionTests
+
+    <Fact>
+    Public Sub Login_ConPasswordCorrecto_Entra_ConOtroONinguno_No()
+        Dim n As New Navegador With {.Usuario = Navegador.Alta()}
+        Assert.Equal("True|Password incorrecto", Navegador.Json(n.Remote("login", "user", n.Usuario, "pass", "clave123@"))("msg"))
+        Assert.Equal("False|Usuario o password incorrecto", Navegador.Json(n.Remote("login", "user", "nadie" & n.Usuario, "pass", Navegador.Clave))("msg"))
+        ' Sin el parametro pass la pagina falla, sin dar sesion.
+        Assert.ThrowsAny(Of Exception)(Function() n.Remote("login", "user", n.Usuario))
+        Assert.Contains("La Session del Usuario ha finalizado", n.Remote("ValidaUsuario"))
+        Dim r = Navegador.Json(n.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
+        Assert.True(CBool(r("success")))
+        Assert.Equal("True|Correcto", r("msg"))
+        Assert.Equal("{ success:true}", n.Remote("ValidaUsuario"))
+    End Sub
+
+    <Fact>
+    Public Sub Logout_LogoutUser_Y_CambioPass_GobiernanLaSesionAbierta()
+        Dim n = Navegador.Entrar()
+        Dim otro As New Navegador With {.Usuario = n.Usuario}
+        ' Con la sesion abierta no se entra de nuevo hasta que logoutUser la termina con las credenciales.
+        Assert.Contains("ya tiene una sesion activa", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
+        Assert.Contains("credenciales proporcionadas", otro.Remote("logoutUser", "user", n.Usuario, "pass", "otra", "pass2", "", "captcha", ""))
+        Assert.Contains("ha sido finalizada correctamente", otro.Remote("logoutUser", "user", n.Usuario, "pass", Navegador.Clave, "pass2", "", "captcha", ""))
+        Assert.Contains("success:true", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
+
+        Assert.Contains("son diferentes", otro.Remote("cambioPass", "passActual", Navegador.Clave, "passNuevo1", "Nueva123#", "passNuevo2", "Nueva123$"))
+        Assert.Contains("estructura del Password es Incorrecta", otro.Remote("cambioPass", "passActual", Navegador.Clave, "passNuevo1", "nueva123#", "passNuevo2", "nueva123#"))
+        Assert.Contains("password actual es incorrecto", otro.Remote("cambioPass", "passActual", "Otra123#", "passNuevo1", "Nueva123#", "passNuevo2", "Nueva123#"))
+        Assert.Contains("success:true", otro.Remote("cambioPass", "passActual", Navegador.Clave, "passNuevo1", "Nueva123#", "passNuevo2", "Nueva123#"))
+
+        ' logout cierra la sesion: se vuelve a entrar, ya con el password nuevo.
+        Assert.Contains("success:true", otro.Remote("logout"))
+        Assert.Contains("Password incorrecto", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
+        Assert.Contains("success:true", otro.Remote("login", "user", n.Usuario, "pass", "Nueva123#"))
+    End Sub
+
+End Class
