@@ -185,7 +185,7 @@ Partial Public Class DataAccess
     End Function
 
     Public Function getFacturasImpuestos(ByVal fecInicial As String, ByVal fecFinal As String, ByVal estatus As String, ByVal filtro As String, ByVal dia As String, ByVal mes As String, ByVal columnas As String, ByVal orden As String, ByVal buscar As String, ByVal tipoBuscar As String, ByVal usrRfc As String, ByVal usrRfc2 As String, ByVal usrAdmin As String, ByVal usuario As String, ByVal usrAceptar As String, ByVal row As String, ByRef dt As DataTable) As Boolean
-        Return ejecutarOpcion(_sqlConexion, "getFacturasImpuestos", dt, "@fecha1", fecInicial, "@fecha2", fecFinal, "@estatus", estatus, "@filtro", filtro, "@dia", dia, "@mes", mes, "@sort", columnas, "@dir", orden, "@buscar", buscar, "@tipoBuscar", tipoBuscar, "@usrRfc", usrRfc, "@usrRfc2", usrRfc2, "@usrAdmin", usrAdmin, "@usuario", usuario, "@usrAceptar", usrAceptar, "@row", row)
+        Return ejecutarOpcion(_sqlConexion, "getFacturasImpuestos", dt, "@fecha1", fecInicial, "@fecha2", fecFinal, "@estatus", estatus, "@sort", columnas, "@dir", orden, "@usrRfc", usrRfc, "@usrRfc2", usrRfc2, "@usrAdmin", usrAdmin, "@usuario", usuario, "@usrAceptar", usrAceptar)
     End Function
 
     Public Function getNCPagos(ByVal serie As String, ByVal folio As String, ByVal rfcE As String, ByVal rfcR As String, ByVal fecha1 As String, ByVal fecha2 As String, ByVal sort As String, ByVal dir As String, ByVal tipoComprobante As String, ByVal estatus As String, ByVal voucher As String, ByRef dt As DataTable) As Boolean
@@ -193,7 +193,7 @@ Partial Public Class DataAccess
     End Function
 
     Public Function getNCPagosImpuestos(ByVal serie As String, ByVal folio As String, ByVal estatus As String, ByVal filtro As String, ByVal fecha As String, ByVal fechaPago As String, ByVal columnas As String, ByVal orden As String, ByVal dia As String, ByVal mes As String, ByVal numFactura As String, ByRef dt As DataTable) As Boolean
-        Return ejecutarOpcion(_sqlConexion, "getNCPagosImpuestos", dt, "@serie", serie, "@folio", folio, "@estatus", estatus, "@filtro", filtro, "@fecha1", fecha, "@fechaPago", fechaPago, "@sort", columnas, "@dir", orden, "@dia", dia, "@mes", mes, "@numFactura", numFactura)
+        Return ejecutarOpcion(_sqlConexion, "getNCPagosImpuestos", dt, "@serie", serie, "@folio", folio, "@estatus", estatus, "@fecha1", fecha, "@sort", columnas, "@dir", orden)
     End Function
 
     Public Function loadRelacionados(ByVal cfdId As String, ByRef dt As DataTable) As Boolean

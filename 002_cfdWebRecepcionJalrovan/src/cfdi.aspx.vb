@@ -301,7 +301,7 @@ Partial Public Class remote
         parametro2 = Request.Params("param2").Trim
         paramCripto = parametro1 & "|" & parametro2
 
-        encriptado = encrypt.encryption.Encrypt(paramCripto, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV_16_CHARS_HERE", 256)
+        encriptado = encrypt.encryption.Encrypt(paramCripto, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
         encriptado = encriptado.Replace("+", "-")
 
         responseData = "{ success:true, msg:'" & encriptado & "'}"

@@ -245,7 +245,8 @@ BEGIN
     IF @opcion = 'insXmlVal'
         UPDATE recepcion_xml SET xmlValidacion = @xmlVal WHERE xmlCfdId = @cfdId
 
-    IF @opcion IN ('getFacturas', 'getNCPagos')
+    -- The Viewer's reports (the *Impuestos options fill the EPO VF template) list the same columns.
+    IF @opcion IN ('getFacturas', 'getNCPagos', 'getFacturasImpuestos', 'getNCPagosImpuestos')
         SELECT c.cfdId AS ID, c.cfdSerie AS SERIE, c.cfdFolio AS FOLIO, c.cfdVersion AS VERSION, c.cfdEmisorNombre AS NOMBRE_EMISOR,
             c.cfdEmisorRfc AS RFC_EMISOR, c.cfdReceptorNombre AS NOMBRE_RECEPTOR, c.cfdReceptorRfc AS RFC_RECEPTOR, c.cfdFecha AS FECHA_EMISION,
             c.cfdFecha AS FECHA, c.cfdFechaRecepcion AS FECHA_RECEPCION, c.cfdTotal AS TOTAL, c.cfdUsuario AS USUARIO, e.descripcion AS ESTATUS,
@@ -262,7 +263,7 @@ BEGIN
             AND (ISNULL(@estatusPago, '') = '' OR c.estatusPagoEncId = @estatusPago) AND (ISNULL(@voucher, '') = '' OR c.cfdVoucher = @voucher)
             -- getNCPagos lists credit notes and payment receipts; a user who is not an administrator sees
             -- only the issuer of his filter.
-            AND (@opcion = 'getFacturas' OR (ISNULL(@tipoComprobante, '') = '' AND c.cfdTipoComprobante IN ('E', 'P')) OR c.cfdTipoComprobante = @tipoComprobante)
+            AND (@opcion IN ('getFacturas', 'getFacturasImpuestos') OR (ISNULL(@tipoComprobante, '') = '' AND c.cfdTipoComprobante IN ('E', 'P')) OR c.cfdTipoComprobante = @tipoComprobante)
             AND (ISNULL(@usrAdmin, 'true') = 'true' OR ISNULL(@usrRfc, '') = '' OR c.cfdEmisorRfc = @usrRfc)
         ORDER BY CASE WHEN @sort = 'TOTAL' AND @dir = 'DESC' THEN c.cfdTotal END DESC, CASE WHEN @sort = 'TOTAL' THEN c.cfdTotal END,
             CASE WHEN @dir = 'DESC' THEN CASE @sort WHEN 'SERIE' THEN c.cfdSerie WHEN 'FOLIO' THEN c.cfdFolio WHEN 'FECHA' THEN c.cfdFecha

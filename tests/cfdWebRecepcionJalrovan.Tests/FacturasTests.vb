@@ -5,7 +5,7 @@ Imports System.Text
 ''' </summary>
 Public Class FacturasTests
 
-    Private Shared Function Cfdi33(ByVal tipo As String, ByVal uuid As String) As Byte()
+    Friend Shared Function Cfdi33(ByVal tipo As String, ByVal uuid As String) As Byte()
         Return Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""UTF-8""?><cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/3"" Version=""3.3"" Serie=""A"" Folio=""10"" " &
             "Fecha=""2024-01-05T10:00:00"" Sello=""c2VsbG8="" NoCertificado=""30001000000400000001"" SubTotal=""100.00"" Moneda=""MXN"" Total=""116.00"" TipoDeComprobante=""" & tipo & """ " &
             "MetodoPago=""PUE"" LugarExpedicion=""06600""><cfdi:Emisor Rfc=""AAA010101AAA"" Nombre=""EMISOR"" RegimenFiscal=""601""/><cfdi:Receptor Rfc=""JAL010101AB1"" Nombre=""RECEPTOR"" UsoCFDI=""G03""/>" &

@@ -138,11 +138,11 @@ Public Class Navegador
     ''' Guarda una factura como DataAccess.insCfd (sp_othCfd insCfd) y da su id y su UUID.
     ''' </summary>
     Public Shared Function Factura(ByVal serie As String, ByVal folio As String, ByVal fecha As String, ByVal total As Decimal, Optional ByVal tipo As String = "I",
-                                   Optional ByVal rfcE As String = "AAA010101AAA", Optional ByVal estatus As String = "1") As String()
+                                   Optional ByVal rfcE As String = "AAA010101AAA", Optional ByVal estatus As String = "1", Optional ByVal xml As String = "<cfdi/>", Optional ByVal version As String = "3.3") As String()
         Dim uuid = Guid.NewGuid().ToString().ToUpper()
         Dim dt = Sql("CfdRecepcion", "EXEC sp_othCfd @opcion = 'insCfd', @uuid = @p0, @serie = @p1, @folio = @p2, @fecha = @p3, @total = @p4, @tipoComprobante = @p5, " &
-                     "@rfcEmisor = @p6, @estatusId = @p7, @version = '3.3', @nombreEmisor = 'EMISOR', @rfcReceptor = 'JAL010101AB1', @nombreReceptor = 'RECEPTOR', " &
-                     "@moneda = 'MXN', @usuario = 'pruebas', @archivo = 'f.xml', @xmlDoc = '<cfdi/>'", uuid, serie, folio, fecha, total, tipo, rfcE, estatus)
+                     "@rfcEmisor = @p6, @estatusId = @p7, @version = @p9, @nombreEmisor = 'EMISOR', @rfcReceptor = 'JAL010101AB1', @nombreReceptor = 'RECEPTOR', " &
+                     "@moneda = 'MXN', @usuario = 'pruebas', @archivo = 'f.xml', @xmlDoc = @p8", uuid, serie, folio, fecha, total, tipo, rfcE, estatus, xml, version)
         Return {dt.Rows(0)("cfdId").ToString(), uuid}
     End Function
 
@@ -171,6 +171,34 @@ Public Class Navegador
 
     Public Function Pagina(ByVal url As String) As String
         Return Texto(cliente.GetAsync(url).Result)
+    End Function
+
+    ' Un documento de Viewer.aspx por la liga que da encriptarParams
+    Public Function Viewer(ByVal tipo As String, ByVal item As String) As HttpResponseMessage
+        Return Viewer(Json(Remote("encriptarParams", "param1", tipo, "param2", item))("msg").ToString())
+    End Function
+
+    Public Function Viewer(ByVal liga As String) As HttpResponseMessage
+        Return cliente.GetAsync("Viewer.aspx?params=" & Uri.EscapeDataString(liga)).Result
+    End Function
+
+    ''' <summary>
+    ''' El texto que dibujan las paginas de un PDF: sus contenidos van comprimidos (FlateDecode, tras
+    ''' dos bytes de cabecera zlib), con el texto en literales "(...) Tj".
+    ''' </summary>
+    Public Shared Function TextoPdf(ByVal pdf As Byte()) As String
+        Dim s = Text.Encoding.GetEncoding(28591).GetString(pdf), texto As New Text.StringBuilder
+        Dim i = s.IndexOf("stream" & vbLf)
+        While i >= 0
+            Dim fin = s.IndexOf("endstream", i), o = s.LastIndexOf(" obj", i)
+            If s.IndexOf("/FlateDecode", o, i - o) > 0 Then
+                Using z As New Compression.DeflateStream(New MemoryStream(pdf, i + 9, fin - i - 9), Compression.CompressionMode.Decompress), r As New StreamReader(z, Text.Encoding.GetEncoding(28591))
+                    texto.Append(r.ReadToEnd())
+                End Using
+            End If
+            i = s.IndexOf("stream" & vbLf, fin + 9)
+        End While
+        Return texto.ToString()
     End Function
 
 End Class
