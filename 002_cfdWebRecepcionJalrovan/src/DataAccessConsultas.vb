@@ -177,7 +177,7 @@ Partial Public Class DataAccess
     ''' Guarda el comprobante validado; dt recibe el registro guardado, con el cfdId en la columna 2.
     ''' </summary>
     Public Function insCfd(ByVal cfd As Global.CfdiEltavo.Clases.Eltavo, ByVal xml As String, ByVal estatus As String, ByVal voucher As String, ByVal usuario As String, ByVal archivo As String, ByRef dt As DataTable) As Boolean
-        Return ejecutarOpcion(_sqlConexion, "insCfd", dt, "@xmlDoc", xml, "@cadenaOriginal", cfd.CadenaOriginal, "@estatusId", estatus, "@version", cfd.Version, "@tipoComprobante", cfd.TipoComprobante, "@serie", cfd.Serie, "@folio", cfd.Folio, "@fecha", cfd.Fecha.ToString("yyyyMMdd"), "@uuid", cfd.Uuid, "@rfcEmisor", cfd.RfcEmisor, "@nombreEmisor", cfd.NombreEmisor, "@rfcReceptor", cfd.RfcReceptor, "@nombreReceptor", cfd.NombreReceptor, "@total", cfd.Total, "@moneda", cfd.Moneda, "@voucher", voucher, "@usuario", usuario, "@archivo", archivo)
+        Return ejecutarOpcion(_sqlConexion, "insCfd", dt, "@xmlDoc", xml, "@cadenaOriginal", cfd.CadenaOriginal, "@estatusId", estatus, "@version", cfd.Version, "@tipoComprobante", cfd.TipoComprobante, "@serie", cfd.Serie, "@folio", cfd.Folio, "@fecha", cfd.Fecha.ToString("yyyyMMdd"), "@uuid", cfd.Uuid, "@rfcEmisor", cfd.RfcEmisor, "@nombreEmisor", cfd.NombreEmisor, "@rfcReceptor", cfd.RfcReceptor, "@nombreReceptor", cfd.NombreReceptor, "@total", If(cfd.Total = "", "0", cfd.Total), "@moneda", cfd.Moneda, "@voucher", voucher, "@usuario", usuario, "@archivo", archivo)
     End Function
 
     Public Function getFacturas(ByVal serie As String, ByVal folio As String, ByVal rfcE As String, ByVal rfcR As String, ByVal fecha1 As String, ByVal fecha2 As String, ByVal sort As String, ByVal dir As String, ByVal oc As String, ByVal estatus As String, ByVal usrRfc As String, ByVal usrRfc2 As String, ByVal usrAdmin As String, ByVal usuario As String, ByVal usrAceptar As String, ByVal estatusPago As String, ByRef dt As DataTable) As Boolean
@@ -301,7 +301,7 @@ Partial Public Class DataAccess
     End Function
 
     ''' <summary>
-    ''' modo 1: el voucher existe; 2: existe con fecha de pago; 3: existe sin fecha de pago.
+    ''' modo: estatus del voucher; 1: cargado, 2: asignado a una factura, 3: pagado.
     ''' </summary>
     Public Function getVouchersByID(ByVal voucher As String, ByRef dt As DataTable, ByVal modo As String) As Boolean
         Return ejecutarOpcion(_sqlConexion, "getVouchersByID", dt, "@voucher", voucher, "@modo", modo)

@@ -7,7 +7,7 @@ Public Class Mail
     Public _mailError As String = String.Empty
 
     ''' <summary>
-    ''' Los adjuntos vacios se omiten; con borrarAdjuntos los archivos adjuntos se borran despues del envio.
+    ''' Solo se adjunta archivoAdjunto (los llamadores no usan los otros dos); con borrarAdjuntos se borra despues del envio.
     ''' </summary>
     Public Function sendMail(ByVal html As String, _
                              ByVal asunto As String, _
@@ -21,7 +21,6 @@ Public Class Mail
 
         Dim cSmtpClient As System.Net.Mail.SmtpClient
         Dim cMailMessaje As System.Net.Mail.MailMessage
-        Dim adjuntos() As String = {archivoAdjunto, archivoAdjunto2, archivoAdjunto3}
         Dim usrName As String = System.Configuration.ConfigurationManager.AppSettings("mailUserName")
         Dim usrPass As String = System.Configuration.ConfigurationManager.AppSettings("mailUserPass")
         Dim usrDo As String = System.Configuration.ConfigurationManager.AppSettings("mailUserDom")
@@ -41,30 +40,21 @@ Public Class Mail
 
             cMailMessaje.Body = html
 
-            For Each adjunto As String In adjuntos
-                If Not String.IsNullOrEmpty(adjunto) AndAlso System.IO.File.Exists(adjunto) Then
-                    cMailMessaje.Attachments.Add(New System.Net.Mail.Attachment(adjunto))
-                End If
-            Next
+            If archivoAdjunto.Length > 0 AndAlso System.IO.File.Exists(archivoAdjunto) Then
+                cMailMessaje.Attachments.Add(New System.Net.Mail.Attachment(archivoAdjunto))
+            End If
 
-            ' Sin usuario configurado el servidor se usa sin autenticacion.
-            If Not String.IsNullOrEmpty(usrName) Then
-                If String.IsNullOrEmpty(usrDo) Then
-                    cSmtpClient.Credentials = New System.Net.NetworkCredential(usrName, usrPass)
-                Else
-                    cSmtpClient.Credentials = New System.Net.NetworkCredential(usrName, usrPass, usrDo)
-                End If
+            If String.IsNullOrEmpty(usrDo) Then
+                cSmtpClient.Credentials = New System.Net.NetworkCredential(usrName, usrPass)
+            Else
+                cSmtpClient.Credentials = New System.Net.NetworkCredential(usrName, usrPass, usrDo)
             End If
             cSmtpClient.EnableSsl = CBool(System.Configuration.ConfigurationManager.AppSettings("mailSSL"))
 
             cSmtpClient.Send(cMailMessaje)
             cMailMessaje.Attachments.Dispose()
 
-            If borrarAdjuntos Then
-                For Each adjunto As String In adjuntos
-                    If Not String.IsNullOrEmpty(adjunto) AndAlso System.IO.File.Exists(adjunto) Then System.IO.File.Delete(adjunto)
-                Next
-            End If
+            If archivoAdjunto.Length > 0 AndAlso borrarAdjuntos Then System.IO.File.Delete(archivoAdjunto)
 
             Return True
         Catch ex As Exception

@@ -28,7 +28,6 @@ Public Class ValidarCFD
     Public _strXMLCorreo As String = String.Empty
     Public _strEstatus As String = String.Empty
     Public _strRfcEmisor As String = String.Empty
-    Public _strRfcReceptor As String = String.Empty
     Public _arrValidacion(,) As String
     Public _boolProceso As Boolean = True
     Public _dbError As String = String.Empty

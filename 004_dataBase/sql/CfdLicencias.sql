@@ -44,7 +44,8 @@ CREATE TABLE T201_Usuario (
     [201CCO] nvarchar(250) NOT NULL DEFAULT '',
     [201RFC] nvarchar(13) NOT NULL DEFAULT '',
     [201estatusId] int NOT NULL DEFAULT 1,
-    [201ESTATUSSESION] int NOT NULL DEFAULT 0
+    [201ESTATUSSESION] int NOT NULL DEFAULT 0,
+    UNIQUE ([201idLic], [201USUARIO])
 )
 GO
 
@@ -235,30 +236,23 @@ BEGIN
     END
 
     IF @opcion IN ('insUsuario', 'insUsuarioRecepcionServicioPersonalizada')
-        AND EXISTS (SELECT [201ID] FROM T201_Usuario WHERE [201idLic] = @idLic AND [201USUARIO] = @usuario)
-    BEGIN
-        RAISERROR('El usuario %s ya existe', 16, 1, @usuario)
-        RETURN
-    END
-
-    IF @opcion IN ('insUsuario', 'insUsuarioRecepcionServicioPersonalizada')
     BEGIN
         INSERT INTO T201_Usuario ([201USUARIO], [201idLic], [201idAp], [201PASSWORD], [201NOMBRE], [201APELLIDOP], [201APELLIDOM],
             [201CORREOELECTRONICO], [201CC], [201CCO], [201RFC])
-        VALUES (@usuario, @idLic, @idAp, @password, @nombre, ISNULL(@apellidoP, ''), ISNULL(@apellidoM, ''), @correo, ISNULL(@cc, ''), ISNULL(@cco, ''), ISNULL(@rfc, ''))
+        VALUES (@usuario, @idLic, @idAp, @password, @nombre, @apellidoP, @apellidoM, @correo, @cc, @cco, @rfc)
         SET @usrId = SCOPE_IDENTITY()
     END
 
     IF @opcion = 'insUsuario'
         INSERT INTO T204_UsuarioPermisoRecepcion ([204usuarioId], [204pCarga], [204pDescarga], [204pVer], [204pAceptar], [204fRfcEmisor],
             [204pConciliaPagos], [204pBloqueado], [204pBloqueoAutomatico])
-        VALUES (@usrId, @pCarga, @pDescarga, @pVer, @pAceptar, UPPER(ISNULL(@fRfcEmisor, '')), @pConciliaPagos, @pBloqueado, @pBloqueoAutomatico)
+        VALUES (@usrId, @pCarga, @pDescarga, @pVer, @pAceptar, UPPER(@fRfcEmisor), @pConciliaPagos, @pBloqueado, @pBloqueoAutomatico)
 
     -- The custom form (see T206): its user data and its extra permissions ('true' or '1' grant one).
     IF @opcion = 'updPermisosUsuarioRecepcionServicioPersonalizada'
     BEGIN
-        UPDATE T201_Usuario SET [201USUARIO] = @usuario, [201NOMBRE] = @nombre, [201APELLIDOP] = ISNULL(@apellidoP, ''), [201APELLIDOM] = ISNULL(@apellidoM, ''),
-            [201CORREOELECTRONICO] = @correo, [201CC] = ISNULL(@cc, ''), [201CCO] = ISNULL(@cco, ''), [201RFC] = ISNULL(@rfc, '')
+        UPDATE T201_Usuario SET [201USUARIO] = @usuario, [201NOMBRE] = @nombre, [201APELLIDOP] = @apellidoP, [201APELLIDOM] = @apellidoM,
+            [201CORREOELECTRONICO] = @correo, [201CC] = @cc, [201CCO] = @cco, [201RFC] = @rfc
         WHERE [201ID] = @usrId
         DELETE FROM T207_UsuarioPermisoExtra WHERE [207usuarioId] = @usrId
     END

@@ -111,17 +111,6 @@ CREATE TABLE recepcion_voucher (
 )
 GO
 
--- User audit (DataAccess.AuditoriaUser inserts without a column list, in this order).
-CREATE TABLE recepcion_logAuditoriaUsuarios (
-    audFecha varchar(8) NOT NULL,
-    audHora varchar(6) NOT NULL,
-    audTipo nvarchar(50) NOT NULL,
-    audDescripcionNew nvarchar(max) NOT NULL,
-    audDescripcionOld nvarchar(max) NOT NULL,
-    audUsuario nvarchar(50) NOT NULL
-)
-GO
-
 -- Payments published by the customer (layout loaded by PublicarPago).
 CREATE TABLE recepcion_pagoPublicado (
     ppId bigint IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -233,7 +222,7 @@ BEGIN
     BEGIN
         INSERT INTO recepcion_cfd (cfdUUID, cfdTotal, cfdEstatusId, peTotalInsoluto, cfdVersion, cfdTipoComprobante, cfdSerie, cfdFolio, cfdFecha,
             cfdEmisorRfc, cfdEmisorNombre, cfdReceptorRfc, cfdReceptorNombre, cfdMoneda, cfdVoucher, cfdUsuario, cfdArchivo, cfdHoraRecepcion)
-        VALUES (ISNULL(@uuid, ''), ISNULL(@total, 0), @estatusId, ISNULL(@total, 0), @version, @tipoComprobante, @serie, @folio, @fecha,
+        VALUES (ISNULL(@uuid, ''), @total, @estatusId, @total, @version, @tipoComprobante, @serie, @folio, @fecha,
             @rfcEmisor, @nombreEmisor, @rfcReceptor, @nombreReceptor, @moneda, ISNULL(@voucher, ''), @usuario, @archivo,
             REPLACE(SUBSTRING(CONVERT(varchar(19), GETDATE(), 120), 12, 8), ':', ''))
         SET @cfdId = SCOPE_IDENTITY()
@@ -383,14 +372,17 @@ BEGIN
         SELECT '0' AS resultado, xmlCfdId AS cfdid, xmlValidacion FROM recepcion_xml WHERE xmlCfdId = @cfdId
 
     -- Vouchers: the ten columns of ExcelProcessor.headersInfoVouchers, in order.
-    IF @opcion IN ('getVouchersByStatusId', 'getVouchersByRFC', 'getVouchersByRFCNC')
-        SELECT voucher, vouFactura, vouFechaFactura, vouIhsupno, vouRfc, vouMontoTotal, vouMoneda,
-            vouTerminosPago, vouFechaVencimiento, vouIhtype
-        FROM recepcion_voucher
-        WHERE (@opcion = 'getVouchersByStatusId' AND vouEstatus = @estatus)
-            OR (@opcion <> 'getVouchersByStatusId' AND vouEstatus = 1 AND (@admin = 1 OR vouRfc = @rfc)
-                AND (CASE WHEN vouIhtype = 'NC' THEN 'getVouchersByRFCNC' ELSE 'getVouchersByRFC' END) = @opcion)
-        ORDER BY voucher
+    IF @opcion = 'getVouchersByStatusId'
+        SELECT voucher, vouFactura, vouFechaFactura, vouIhsupno, vouRfc, vouMontoTotal, vouMoneda, vouTerminosPago, vouFechaVencimiento, vouIhtype
+        FROM recepcion_voucher WHERE vouEstatus = @estatus ORDER BY voucher
+
+    IF @opcion = 'getVouchersByRFC'
+        SELECT voucher, vouFactura, vouFechaFactura, vouIhsupno, vouRfc, vouMontoTotal, vouMoneda, vouTerminosPago, vouFechaVencimiento, vouIhtype
+        FROM recepcion_voucher WHERE vouEstatus = 1 AND vouIhtype <> 'NC' AND (@admin = 1 OR vouRfc = @rfc) ORDER BY voucher
+
+    IF @opcion = 'getVouchersByRFCNC'
+        SELECT voucher, vouFactura, vouFechaFactura, vouIhsupno, vouRfc, vouMontoTotal, vouMoneda, vouTerminosPago, vouFechaVencimiento, vouIhtype
+        FROM recepcion_voucher WHERE vouEstatus = 1 AND vouIhtype = 'NC' AND (@admin = 1 OR vouRfc = @rfc) ORDER BY voucher
 
     IF @opcion IN ('selVoucher', 'delVouchers') AND NOT EXISTS (SELECT voucher FROM recepcion_voucher WHERE voucher = @voucher)
         RAISERROR('No existe el voucher %s', 16, 1, @voucher)

@@ -12,7 +12,7 @@ CREATE TABLE recepcion_cfd (
     cfdReceptorRfc nvarchar(13) NULL,
     cfdReceptorNombre nvarchar(300) NULL,
     cfdVersion nvarchar(5) NULL,
-    cfdFecha datetime NULL,
+    cfdFecha datetime NOT NULL,
     cfdTotal decimal(18,2) NULL,
     cfdMetodoPago nvarchar(50) NULL,
     cfdNoCertificado nvarchar(20) NULL,
@@ -265,7 +265,7 @@ BEGIN
             cfdFecha, cfdTotal, cfdMetodoPago, cfdNoCertificado, cfdSello, cfdNoCertificadoSat, cfdFechaTimbrado, sesatDetalle, coDetalle,
             xmlDoc, cfdEstatusId, cfdEstatusLN, cfdUsuario)
         VALUES (NULLIF(@cfdUUID, ''), @cfdSerie, @cfdFolio, @cfdEmisorRfc, @cfdEmisorNombre, @cfdReceptorRfc, @cfdReceptorNombre, @cfdVersion,
-            NULLIF(@cfdFecha, ''), NULLIF(@cfdTotal, ''), @cfdMetodoPago, @cfdNoCertificado, @cfdSello, @cfdNoCertificadoSat,
+            @cfdFecha, NULLIF(@cfdTotal, ''), @cfdMetodoPago, @cfdNoCertificado, @cfdSello, @cfdNoCertificadoSat,
             NULLIF(@cfdFechaTimbrado, ''), @sesatDetalle, @coDetalle, @xmlDoc, @cfdEstatusId, @cfdEstatusLN, @usrUsuario)
         SELECT CAST(SCOPE_IDENTITY() AS int) AS cfdId
     END
@@ -295,13 +295,17 @@ BEGIN
             CONVERT(varchar(19), cfdFecha, 120) AS fechaEmision
         FROM recepcion_cfd WHERE cfdId = @cfdId
 
-    -- The invoice grid, filtered; sorted by the grid column named in @orden, then by ID
+    -- The invoice grid, filtered; sorted by the grid column named in @orden (its text in ORDEN, TOTAL as a number), then by ID
     IF @opcion = 'getFacturas'
         SELECT * FROM (
             SELECT cfdId AS ID, cfdSerie AS SERIE, cfdFolio AS FOLIO, cfdVersion AS VERSION, cfdEmisorNombre AS NOMBRE,
                 cfdEmisorRfc AS RFC, cfdReceptorNombre AS NOMBRE2, cfdReceptorRfc AS RFC2, CONVERT(varchar(8), cfdFecha, 112) AS FECHA,
                 CONVERT(varchar(8), cfdFechaRecepcion, 112) AS FECHA2, cfdTotal AS TOTAL, cfdMetodoPago AS METODOPAGO, cfdUUID AS UUID,
-                cfdUsuario AS USUARIO, cfdEstatusLN AS ESTATUSIDLN
+                cfdUsuario AS USUARIO, cfdEstatusLN AS ESTATUSIDLN,
+                CASE @orden WHEN 'SERIE' THEN cfdSerie WHEN 'FOLIO' THEN cfdFolio WHEN 'VERSION' THEN cfdVersion WHEN 'NOMBRE' THEN cfdEmisorNombre
+                    WHEN 'RFC' THEN cfdEmisorRfc WHEN 'NOMBRE2' THEN cfdReceptorNombre WHEN 'RFC2' THEN cfdReceptorRfc WHEN 'FECHA' THEN CONVERT(varchar(8), cfdFecha, 112)
+                    WHEN 'FECHA2' THEN CONVERT(varchar(8), cfdFechaRecepcion, 112) WHEN 'METODOPAGO' THEN cfdMetodoPago WHEN 'UUID' THEN cfdUUID
+                    WHEN 'USUARIO' THEN cfdUsuario WHEN 'ESTATUSIDLN' THEN cfdEstatusLN END AS ORDEN
             FROM recepcion_cfd
             WHERE (ISNULL(@cfdSerie, '') = '' OR cfdSerie = @cfdSerie) AND (ISNULL(@cfdFolio, '') = '' OR cfdFolio = @cfdFolio)
                 AND (ISNULL(@cfdEmisorRfc, '') = '' OR cfdEmisorRfc = @cfdEmisorRfc)
@@ -310,17 +314,8 @@ BEGIN
                 AND (ISNULL(@fecha2, '') = '' OR CONVERT(varchar(8), cfdFecha, 112) <= @fecha2)
                 AND (ISNULL(@estatusLN, '') = '' OR cfdEstatusLN = @estatusLN)
         ) f
-        ORDER BY
-            CASE WHEN @dir = 'DESC' THEN NULL WHEN @orden = 'ID' THEN NULL WHEN @orden = 'TOTAL' THEN NULL
-                ELSE CASE @orden WHEN 'SERIE' THEN SERIE WHEN 'FOLIO' THEN FOLIO WHEN 'VERSION' THEN VERSION WHEN 'NOMBRE' THEN NOMBRE
-                    WHEN 'RFC' THEN RFC WHEN 'NOMBRE2' THEN NOMBRE2 WHEN 'RFC2' THEN RFC2 WHEN 'FECHA' THEN FECHA WHEN 'FECHA2' THEN FECHA2
-                    WHEN 'METODOPAGO' THEN METODOPAGO WHEN 'UUID' THEN UUID WHEN 'USUARIO' THEN USUARIO WHEN 'ESTATUSIDLN' THEN ESTATUSIDLN END END,
-            CASE WHEN @dir = 'DESC' AND @orden <> 'ID' AND @orden <> 'TOTAL'
-                THEN CASE @orden WHEN 'SERIE' THEN SERIE WHEN 'FOLIO' THEN FOLIO WHEN 'VERSION' THEN VERSION WHEN 'NOMBRE' THEN NOMBRE
-                    WHEN 'RFC' THEN RFC WHEN 'NOMBRE2' THEN NOMBRE2 WHEN 'RFC2' THEN RFC2 WHEN 'FECHA' THEN FECHA WHEN 'FECHA2' THEN FECHA2
-                    WHEN 'METODOPAGO' THEN METODOPAGO WHEN 'UUID' THEN UUID WHEN 'USUARIO' THEN USUARIO WHEN 'ESTATUSIDLN' THEN ESTATUSIDLN END END DESC,
-            CASE WHEN @orden = 'TOTAL' AND @dir <> 'DESC' THEN TOTAL END,
-            CASE WHEN @orden = 'TOTAL' AND @dir = 'DESC' THEN TOTAL END DESC,
+        ORDER BY CASE WHEN @dir = 'DESC' THEN ORDEN END DESC, ORDEN,
+            CASE WHEN @orden = 'TOTAL' AND @dir = 'DESC' THEN TOTAL END DESC, CASE WHEN @orden = 'TOTAL' THEN TOTAL END,
             CASE WHEN @dir = 'DESC' THEN ID END DESC, ID
 
     -- The Excel report: the invoices of a year and month, or of a date range (yyyy/MM/dd), of a receiver and a status

@@ -22,11 +22,7 @@ static class Captcha
         {
             var form = request.HasFormContentType ? await request.ReadFormAsync() : null;
             string Valor(string n) => request.Query[n].FirstOrDefault() ?? form?[n].FirstOrDefault() ?? "";
-            if (Valor("secret") != secreto)
-                return Results.Json(new Dictionary<string, object> { ["success"] = false, ["error-codes"] = new[] { "invalid-input-secret" } });
-            if (!Emitidas.TryRemove(Valor("response"), out _))
-                return Results.Json(new Dictionary<string, object> { ["success"] = false, ["error-codes"] = new[] { "invalid-input-response" } });
-            return Results.Json(new Dictionary<string, object> { ["success"] = true, ["challenge_ts"] = DateTime.UtcNow.ToString("s") + "Z", ["hostname"] = "127.0.0.1" });
+            return Results.Json(new { success = Valor("secret") == secreto && Emitidas.TryRemove(Valor("response"), out _) });
         });
     }
 }

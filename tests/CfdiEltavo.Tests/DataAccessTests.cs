@@ -28,7 +28,7 @@ namespace CfdiEltavo.Tests
             string uuid = Guid.NewGuid().ToString().ToUpper();
             Sql("INSERT INTO sat_Certificados (rfc, no_Serie, fec_inicial_cert, fec_final_cert) VALUES (@p0, '30001000000400000001', '20170101', '20270101')", rfc);
             Sql("INSERT INTO T103_Folios ([103rfc], [103serie], [103noAprobacion], [103anoAprobacion], [103folioInicial], [103folioFinal]) VALUES (@p0, 'A', '123', '2009', 1, 500)", rfc);
-            Sql("INSERT INTO recepcion_cfd (cfdUUID, cfdSerie, cfdFolio, cfdEmisorRfc) VALUES (@p0, 'A', '7', @p1)", uuid, rfc);
+            Sql("INSERT INTO recepcion_cfd (cfdUUID, cfdSerie, cfdFolio, cfdEmisorRfc, cfdFecha) VALUES (@p0, 'A', '7', @p1, '20190510')", uuid, rfc);
             var da = new DataAccess();
 
             Assert.True(da.Certificados(rfc, "30001000000400000001", Cadena, "", out DataTable dt), da.Error);

@@ -5,7 +5,7 @@ Imports Xunit
 ' Las paginas del sitio 007 por HTTP, sin sesion iniciada; el sitio corre en 127.0.0.1:8087
 ' (007_cfdWebRecepcionDoc/start.sh). Cada prueba tiene su propia cookie de sesion.
 Public Class PaginasTests
-    Private ReadOnly cliente As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = New CookieContainer}) With {.BaseAddress = New Uri("http://127.0.0.1:8087/src/")}
+    Private ReadOnly cliente As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = New CookieContainer}) With {.BaseAddress = New Uri(Sitio.Base)}
 
     Private Function Pedir(ByVal pagina As String) As HttpResponseMessage
         Return cliente.GetAsync(pagina).Result
@@ -60,7 +60,7 @@ Public Class PaginasTests
     End Sub
 
     <Fact>
-    Public Sub Remote_atiende_la_opcion_pedida()
+    Public Sub BtnSoporte_responde_que_el_soporte_esta_activo()
         Assert.Equal("{ success:true, msg:'1'}", Texto("remote.aspx?opcion=btnSoporte"))
     End Sub
 End Class

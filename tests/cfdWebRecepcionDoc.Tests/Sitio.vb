@@ -1,47 +1,22 @@
-Imports System.Data
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
-Imports System.Net.Http.Headers
 Imports System.Text
 Imports Xunit
 
 ' Un navegador del sitio 007 (127.0.0.1:8087, 007_cfdWebRecepcionDoc/start.sh) con su propia sesion, y los
 ' datos que preparan las pruebas: usuarios y receptores por remote.aspx, facturas por sp_othCfd como las
-' guarda DataAccess.insCfd, y los registros de stubs/Services (carpeta SERVICES_RECORDS o la de start.sh,
-' con correo.log del receptor de correo a su lado).
+' guarda DataAccess.insCfd, y los registros de stubs/Services.
 Public Class Sitio
-    Public Shared ReadOnly Registros As String = If(Environment.GetEnvironmentVariable("SERVICES_RECORDS"), "/tmp/cfdi-servicios/records")
-    Public Shared ReadOnly CorreoLog As String = Path.Combine(Path.GetDirectoryName(Registros), "correo.log")
-    Const Cadena As String = "Data Source=127.0.0.1,14330;Initial Catalog=CfdRecepcionDoc;User ID=sa;Password=sa;"
+    Inherits SesionHttp
+    Public Const Base As String = "http://127.0.0.1:8087/src/"
 
-    Private ReadOnly cliente As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer}) With {.BaseAddress = New Uri("http://127.0.0.1:8087/src/")}
-
-    ' Texto unico de cada prueba, para nombres y RFC que no choquen entre corridas
-    Public Shared Function Unico() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper()
-    End Function
-
-    Public Function Remote(ByVal opcion As String, ByVal ParamArray pares() As String) As String
-        Dim datos As New List(Of KeyValuePair(Of String, String))
-        For i = 0 To pares.Length - 1 Step 2
-            datos.Add(New KeyValuePair(Of String, String)(pares(i), pares(i + 1)))
-        Next
-        Return Texto(cliente.PostAsync("remote.aspx?opcion=" & opcion, New FormUrlEncodedContent(datos)).Result)
-    End Function
+    Public Sub New()
+        MyBase.New(Base)
+    End Sub
 
     Public Function Enviar(ByVal opcion As String, ByVal contenido As HttpContent) As String
         Return Texto(cliente.PostAsync("remote.aspx?opcion=" & opcion, contenido).Result)
-    End Function
-
-    Public Function Pagina(ByVal url As String) As HttpResponseMessage
-        Return cliente.GetAsync(url).Result
-    End Function
-
-    Public Shared Function Texto(ByVal r As HttpResponseMessage) As String
-        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
-        Return r.Content.ReadAsStringAsync().Result
     End Function
 
     ' Alta por insUsuario (contraseña "clave", correo <usuario>@localhost) y entrada con ese usuario
@@ -66,12 +41,6 @@ Public Class Sitio
                       "mail", "recepcion@localhost", "mailP", "clave-correo", "mailA", "false", "mailUser", "", "mailPass", "", "mailDominio", "")
     End Function
 
-    ' La liga de Viewer.aspx que da encriptarParams
-    Public Function Viewer(ByVal tipo As String, ByVal valor As String) As HttpResponseMessage
-        Dim r = Remote("encriptarParams", "param1", tipo, "param2", valor)
-        Return Pagina("Viewer.aspx?params=" & Uri.EscapeDataString(r.Split("'"c)(1)))
-    End Function
-
     Public Shared Function Cfdi(ByVal serie As String, ByVal folio As String, ByVal fecha As String, ByVal rfcE As String, ByVal rfcR As String, ByVal uuid As String) As String
         Return $"<?xml version=""1.0"" encoding=""UTF-8""?><cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/3"" Version=""3.3"" Serie=""{serie}"" Folio=""{folio}"" " &
             $"Fecha=""{fecha}"" Sello=""c2VsbG8="" NoCertificado=""30001000000400000001"" SubTotal=""100.00"" Moneda=""MXN"" Total=""116.00"" TipoDeComprobante=""I"" " &
@@ -85,22 +54,11 @@ Public Class Sitio
     ' Guarda una factura CFDI 3.3 por sp_othCfd 'insCfd' con los datos de su XML y da su id
     Public Shared Function Factura(ByVal serie As String, ByVal folio As String, ByVal fecha As String, ByVal rfcE As String, ByVal rfcR As String, Optional ByVal estatusLN As String = "1") As String
         Dim uuid = Guid.NewGuid().ToString().ToUpper()
-        Return Consulta("sp_othCfd", "@opcion", "insCfd", "@cfdSerie", serie, "@cfdFolio", folio, "@cfdFecha", fecha, "@cfdTotal", "116.00", "@cfdMetodoPago", "PUE",
-                        "@cfdEmisorRfc", rfcE, "@cfdEmisorNombre", "EMISOR " & rfcE, "@cfdReceptorRfc", rfcR, "@cfdReceptorNombre", "RECEPTOR " & rfcR, "@cfdUUID", uuid,
-                        "@cfdFechaTimbrado", fecha, "@cfdNoCertificado", "30001000000400000001", "@cfdSello", "c2VsbG8=", "@cfdNoCertificadoSat", "30001000000400000002",
-                        "@sesatDetalle", "c2Vsbw==", "@coDetalle", "||1.1|" & uuid & "||", "@xmlDoc", Cfdi(serie, folio, fecha, rfcE, rfcR, uuid), "@cfdVersion", "3.3",
-                        "@cfdEstatusId", "1", "@cfdEstatusLN", estatusLN, "@usrUsuario", "pruebas").Rows(0)(0).ToString()
-    End Function
-
-    Public Shared Function Consulta(ByVal procedimiento As String, ByVal ParamArray pares() As String) As DataTable
-        Dim dt As New DataTable
-        Using con As New SqlConnection(Cadena), cmd As New SqlCommand(procedimiento, con) With {.CommandType = CommandType.StoredProcedure}
-            For i = 0 To pares.Length - 1 Step 2
-                cmd.Parameters.AddWithValue(pares(i), pares(i + 1))
-            Next
-            Call New SqlDataAdapter(cmd).Fill(dt)
-        End Using
-        Return dt
+        Return Sql("CfdRecepcionDoc", "EXEC sp_othCfd @opcion = 'insCfd', @cfdSerie = @p0, @cfdFolio = @p1, @cfdFecha = @p2, @cfdTotal = '116.00', @cfdMetodoPago = 'PUE', " &
+                   "@cfdEmisorRfc = @p3, @cfdEmisorNombre = @p4, @cfdReceptorRfc = @p5, @cfdReceptorNombre = @p6, @cfdUUID = @p7, @cfdFechaTimbrado = @p2, " &
+                   "@cfdNoCertificado = '30001000000400000001', @cfdSello = 'c2VsbG8=', @cfdNoCertificadoSat = '30001000000400000002', @sesatDetalle = 'c2Vsbw==', " &
+                   "@coDetalle = @p8, @xmlDoc = @p9, @cfdVersion = '3.3', @cfdEstatusId = '1', @cfdEstatusLN = @p10, @usrUsuario = 'pruebas'",
+                   serie, folio, fecha, rfcE, "EMISOR " & rfcE, rfcR, "RECEPTOR " & rfcR, uuid, "||1.1|" & uuid & "||", Cfdi(serie, folio, fecha, rfcE, rfcR, uuid), estatusLN).Rows(0)(0).ToString()
     End Function
 
     ' Deja la linea en el registro de stubs/Services si no esta (otras pruebas escriben los mismos archivos)
@@ -114,18 +72,6 @@ Public Class Sitio
         Registro("listanegra-usuarios.txt", "recepcion|recepcion")
         Registro("listanegra-rfcs.txt", rfc & "|" & estatus & "|CONTRIBUYENTE " & rfc & "|2019-01-10|2019-01-15")
     End Sub
-
-    ' El correo recibido para la direccion dada (correo.log del receptor de correo)
-    Public Shared Function Correo(ByVal para As String) As String
-        For intento = 1 To 50
-            Dim log = File.ReadAllText(CorreoLog)
-            Dim i = log.IndexOf("To: " & para)
-            Dim fin = If(i < 0, -1, log.IndexOf("END MESSAGE", i))
-            If fin > 0 Then Return log.Substring(i, fin - i)
-            Threading.Thread.Sleep(100)
-        Next
-        Throw New Xunit.Sdk.XunitException("No llego correo para " & para)
-    End Function
 
     Public Shared Function Bytes(ByVal r As HttpResponseMessage) As String
         Assert.Equal(HttpStatusCode.OK, r.StatusCode)

@@ -106,15 +106,15 @@ Public Class UsuariosTests
         Dim s As New Sitio, n = Sitio.Unico(), rfc = "CSD" & n & "A1"
         Dim csd = Path.GetTempFileName(), folios = Path.GetTempFileName()
         File.WriteAllText(csd, $"no_serie|fec_inicial_cert|fec_final_cert|RFC|edo_certificado{vbCrLf}30001{n}01|2017-01-01 00:00:00|2027-01-01 00:00:00|{rfc}|A{vbCrLf}30001{n}02|2017-01-01 00:00:00|2027-01-01 00:00:00|{rfc}|R{vbCrLf}")
-        File.WriteAllText(folios, $"RFC|NoAprobacion|AnoAprobacion|Serie|FolioInicial|FolioFinal{vbLf}{rfc}|12345|2010|A|1|500{vbLf}{rfc}|12346|2011||1|50{vbLf}")
+        File.WriteAllText(folios, $"RFC|NoAprobacion|AnoAprobacion|Serie|FolioInicial|FolioFinal{vbCrLf}{rfc}|12345|2010|A|1|500{vbCrLf}{rfc}|12346|2011||1|50{vbCrLf}")
 
         Assert.Equal("{ success:true, msg:'Registro guardado correctamente'}", s.Remote("uploadFtpC", "file", csd))
-        Dim cer = Sitio.Consulta("sp_dllValidacion", "@opcion", "getCertificados", "@rfc", rfc, "@noSerie", $"30001{n}01")
+        Dim cer = Sitio.Sql("CfdRecepcionDoc", "EXEC sp_dllValidacion @opcion = 'getCertificados', @rfc = @p0, @noSerie = @p1", rfc, $"30001{n}01")
         Assert.Equal(New DateTime(2027, 1, 1), cer.Rows(0)("fec_final_cert"))
-        Assert.Equal(0, Sitio.Consulta("sp_dllValidacion", "@opcion", "getCertificados", "@rfc", rfc, "@noSerie", $"30001{n}02").Rows.Count)
+        Assert.Equal(0, Sitio.Sql("CfdRecepcionDoc", "EXEC sp_dllValidacion @opcion = 'getCertificados', @rfc = @p0, @noSerie = @p1", rfc, $"30001{n}02").Rows.Count)
 
         Assert.Equal("{ success:true, msg:'Registro guardado correctamente'}", s.Remote("uploadFtpF", "file", folios))
-        Dim fol = Sitio.Consulta("sp_dllValidacion", "@opcion", "getFolios", "@rfc", rfc).Select("", "[103noAprobacion]")
+        Dim fol = Sitio.Sql("CfdRecepcionDoc", "EXEC sp_dllValidacion @opcion = 'getFolios', @rfc = @p0", rfc).Select("", "[103noAprobacion]")
         Assert.Equal(2, fol.Length)
         Assert.Equal({"A", "2010", "1", "500"}, {fol(0)("103serie").ToString, fol(0)("103anoAprobacion").ToString, fol(0)("103folioInicial").ToString, fol(0)("103folioFinal").ToString})
         Assert.Equal(DBNull.Value, fol(1)("103serie"))

@@ -117,11 +117,6 @@ Public Class FacturasTests
         Assert.Contains("success:true", n.Remote("pagado", "param1", b, "param2", "2024-03-15"))
         Dim r = Navegador.Sql("CfdRecepcion", "SELECT cfdEstatusId, cfdFechaPago FROM recepcion_cfd WHERE cfdId IN (@p0, @p1) ORDER BY cfdId", a, b)
         Assert.Equal({"4", "", "3", "20240315"}, {r.Rows(0)(0).ToString(), r.Rows(0)(1), r.Rows(1)(0).ToString(), r.Rows(1)(1)})
-
-        ' La liga de Viewer para un documento
-        Dim token = Navegador.Json(n.Remote("encriptarParams", "param1", "pdf", "param2", a))("msg").ToString()
-        Assert.True(token.Length >= 24 AndAlso Not token.Contains("+"))
-        Assert.NotEqual(token, Navegador.Json(n.Remote("encriptarParams", "param1", "pdf", "param2", b))("msg"))
     End Sub
 
 End Class

@@ -1,5 +1,3 @@
-Imports System.Data
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net.Http
 Imports System.Net.Http.Headers
@@ -7,21 +5,22 @@ Imports System.Web.Script.Serialization
 Imports OfficeOpenXml
 
 ''' <summary>
-''' Un navegador del sitio 002 con su propia sesion, y lo que las pruebas preparan fuera del sitio:
-''' usuarios y facturas en el sustituto de SQL Server (SQLSERVER), los registros de stubs/Services
-''' (SERVICES_URL, SERVICES_RECORDS) y el correo recibido (correo.log junto a los registros). Sin esas
-''' variables, las direcciones de start.sh y run-tests.sh.
+''' Un navegador del sitio 002 (SITE002_URL, o la direccion de start.sh) con su propia sesion, y lo que
+''' las pruebas preparan fuera del sitio: usuarios y facturas en el sustituto de SQL Server y los
+''' servicios de stubs/Services (SERVICES_URL).
 ''' </summary>
 Public Class Navegador
+    Inherits SesionHttp
     Public Shared ReadOnly Base As String = If(Environment.GetEnvironmentVariable("SITE002_URL"), "http://127.0.0.1:8082/src/")
     Public Shared ReadOnly Servicios As String = If(Environment.GetEnvironmentVariable("SERVICES_URL"), "http://127.0.0.1:18080/")
-    Public Shared ReadOnly Registros As String = If(Environment.GetEnvironmentVariable("SERVICES_RECORDS"), "/tmp/cfdi-servicios/records")
-    Shared ReadOnly Servidor As String = If(Environment.GetEnvironmentVariable("SQLSERVER"), "127.0.0.1,14330")
     Public Const Clave As String = "Clave123@"
     Public Const Rfc2 As String = "JAL010101AB1"
 
-    Private ReadOnly cliente As New HttpClient(New HttpClientHandler With {.UseCookies = True}) With {.BaseAddress = New Uri(Base)}
     Public Usuario As String
+
+    Public Sub New()
+        MyBase.New(Base)
+    End Sub
 
     ''' <summary>
     ''' Un usuario administrador nuevo, dado de alta como en el README, con su sesion iniciada.
@@ -45,18 +44,6 @@ Public Class Navegador
     ' El RFC de la licencia del grupo (usrRfc2 de la sesion)
     Public Shared Function RfcLicencia() As String
         Return Sql("CfdLicencias", "SELECT [001rfcEmisor] FROM T001_Licencia WHERE [001grupo] = 'JALROVAN'").Rows(0)(0).ToString()
-    End Function
-
-    Public Shared Function Unico() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
-    End Function
-
-    Public Function Remote(ByVal opcion As String, ByVal ParamArray pares() As String) As String
-        Dim datos As New List(Of KeyValuePair(Of String, String))
-        For i = 0 To pares.Length - 1 Step 2
-            datos.Add(New KeyValuePair(Of String, String)(pares(i), pares(i + 1)))
-        Next
-        Return Texto(cliente.PostAsync("remote.aspx?opcion=" & opcion, New FormUrlEncodedContent(datos)).Result)
     End Function
 
     ''' <summary>
@@ -88,19 +75,6 @@ Public Class Navegador
         Return Subir(opcion, {Tuple.Create(nombre, contenido, tipo)}, pares)
     End Function
 
-    Private Shared Function Texto(ByVal r As HttpResponseMessage) As String
-        Dim t = r.Content.ReadAsStringAsync().Result
-        Assert.True(r.IsSuccessStatusCode, t)
-        Return t
-    End Function
-
-    ''' <summary>
-    ''' Las respuestas del sitio (JSON o literales de JavaScript) como diccionario.
-    ''' </summary>
-    Public Shared Function Json(ByVal texto As String) As Dictionary(Of String, Object)
-        Return New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Object))(texto)
-    End Function
-
     ' Los renglones de una respuesta de rejilla ("data"), o de un arreglo JSON
     Public Shared Function Datos(ByVal texto As String) As List(Of Dictionary(Of String, Object))
         Return CType(Json(texto)("data"), ArrayList).Cast(Of Dictionary(Of String, Object)).ToList()
@@ -123,17 +97,6 @@ Public Class Navegador
         End Using
     End Function
 
-    Public Shared Function Sql(ByVal base As String, ByVal texto As String, ByVal ParamArray valores() As Object) As DataTable
-        Dim dt As New DataTable
-        Using con As New SqlConnection("Data Source=" & Servidor & ";Initial Catalog=" & base & ";User ID=sa;Password=sa;"), cmd As New SqlCommand(texto, con)
-            For i = 0 To valores.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, valores(i))
-            Next
-            Call New SqlDataAdapter(cmd).Fill(dt)
-        End Using
-        Return dt
-    End Function
-
     ''' <summary>
     ''' Guarda una factura como DataAccess.insCfd (sp_othCfd insCfd) y da su id y su UUID.
     ''' </summary>
@@ -144,42 +107,6 @@ Public Class Navegador
                      "@rfcEmisor = @p6, @estatusId = @p7, @version = @p9, @nombreEmisor = 'EMISOR', @rfcReceptor = 'JAL010101AB1', @nombreReceptor = 'RECEPTOR', " &
                      "@moneda = 'MXN', @usuario = 'pruebas', @archivo = 'f.xml', @xmlDoc = @p8", uuid, serie, folio, fecha, total, tipo, rfcE, estatus, xml, version)
         Return {dt.Rows(0)("cfdId").ToString(), uuid}
-    End Function
-
-    ''' <summary>
-    ''' El ultimo correo recibido para la direccion dada (correo.log del receptor de correo): sus
-    ''' encabezados y su cuerpo, decodificado si viene en base64.
-    ''' </summary>
-    Public Shared Function Correo(ByVal para As String) As String
-        Dim log = Path.Combine(Path.GetDirectoryName(Registros), "correo.log")
-        For intento = 1 To 50
-            Dim texto = File.ReadAllText(log)
-            Dim i = texto.LastIndexOf("To: " & para)
-            Dim fin = If(i < 0, -1, texto.IndexOf("END MESSAGE", i))
-            If fin > 0 Then
-                Dim lineas = texto.Substring(i, fin - i).Split(CChar(vbLf)).Select(Function(l) l.Trim().TrimStart("b"c).Trim("'"c, """"c)).ToList()
-                Dim cuerpo = lineas.IndexOf("")
-                If lineas.Take(cuerpo).Any(Function(l) l.Contains("base64")) Then
-                    Return String.Join(vbLf, lineas.Take(cuerpo)) & vbLf & Text.Encoding.UTF8.GetString(Convert.FromBase64String(String.Concat(lineas.Skip(cuerpo).Where(Function(l) Not l.StartsWith("-")))))
-                End If
-                Return String.Join(vbLf, lineas)
-            End If
-            Threading.Thread.Sleep(100)
-        Next
-        Throw New Xunit.Sdk.XunitException("No llego correo para " & para)
-    End Function
-
-    Public Function Pagina(ByVal url As String) As String
-        Return Texto(cliente.GetAsync(url).Result)
-    End Function
-
-    ' Un documento de Viewer.aspx por la liga que da encriptarParams
-    Public Function Viewer(ByVal tipo As String, ByVal item As String) As HttpResponseMessage
-        Return Viewer(Json(Remote("encriptarParams", "param1", tipo, "param2", item))("msg").ToString())
-    End Function
-
-    Public Function Viewer(ByVal liga As String) As HttpResponseMessage
-        Return cliente.GetAsync("Viewer.aspx?params=" & Uri.EscapeDataString(liga)).Result
     End Function
 
     ''' <summary>

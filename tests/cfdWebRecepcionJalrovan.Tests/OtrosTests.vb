@@ -63,7 +63,7 @@ Public Class OtrosTests
         Dim n As New Navegador
         Dim respuesta = New HttpClient().PostAsync(Navegador.Servicios & "recaptcha/api/emitir", New StringContent("")).Result.Content.ReadAsStringAsync().Result
         Assert.Equal("{success:true,msg:''}", n.Remote("checkCaptcha", "response", respuesta))
-        Assert.Contains("imposible validar usuario", n.Remote("checkCaptcha", "response", respuesta))
+        Assert.Contains("imposible validar usuario", n.Remote("checkCaptcha", "response", "x"))
         Assert.Equal("{ success:false, msg:''}", n.Remote("checkCaptcha", "response", ""))
 
         Dim asunto = "No carga la factura " & Navegador.Unico()

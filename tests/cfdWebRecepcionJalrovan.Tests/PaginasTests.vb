@@ -4,14 +4,13 @@
 ''' </summary>
 Public Class PaginasTests
 
-    Private Shared ReadOnly Base As String = If(Environment.GetEnvironmentVariable("SITE002_URL"), "http://127.0.0.1:8082/src/")
     Private ReadOnly cookies As New CookieContainer()
 
     ''' <summary>
     ''' Pide la pagina sin seguir redirecciones; devuelve el codigo, la direccion destino y el cuerpo.
     ''' </summary>
     Private Function Pedir(ByVal pagina As String) As Tuple(Of Integer, String, String)
-        Dim req = CType(WebRequest.Create(Base & pagina), HttpWebRequest)
+        Dim req = CType(WebRequest.Create(Navegador.Base & pagina), HttpWebRequest)
         req.AllowAutoRedirect = False
         req.CookieContainer = cookies
         Dim resp As HttpWebResponse

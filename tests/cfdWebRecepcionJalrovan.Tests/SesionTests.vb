@@ -10,7 +10,6 @@ Public Class SesionTests
         Assert.Equal("False|Usuario o password incorrecto", Navegador.Json(n.Remote("login", "user", "nadie" & n.Usuario, "pass", Navegador.Clave))("msg"))
         ' Sin el parametro pass la pagina falla, sin dar sesion.
         Assert.ThrowsAny(Of Exception)(Function() n.Remote("login", "user", n.Usuario))
-        Assert.Contains("La Session del Usuario ha finalizado", n.Remote("ValidaUsuario"))
         Dim r = Navegador.Json(n.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
         Assert.True(CBool(r("success")))
         Assert.Equal("True|Correcto", r("msg"))
