@@ -14,7 +14,7 @@ sealed class Res
 }
 
 /// A result column. T: i integer (Tam bytes), b bit, f float, d decimal (Prec, Esc), t datetime,
-/// g uniqueidentifier, s text, y binary.
+/// s text, y binary.
 sealed class Col
 {
     public string Nombre;
@@ -38,21 +38,17 @@ sealed class Ejecucion
     readonly Dictionary<string, Var> vars = new(StringComparer.OrdinalIgnoreCase);
     long filas;   // @@ROWCOUNT
     bool fin;     // RETURN was run
-    int estado;   // RETURN's value
 
     public Ejecucion(Base b, List<Res> salida) { this.b = b; this.salida = salida; }
 
     public void Lote(string sql) => Correr(Analizador.Lote(sql));
 
-    /// Runs a procedure, or sp_executesql, with the arguments (name or null, value) of an RPC or
-    /// EXEC, and gives back its return status.
-    public int Llamar(string nombre, List<(string Nombre, object Valor)> args)
+    /// Runs a procedure, or sp_executesql, with the arguments (name or null, value) of an RPC or EXEC.
+    public void Llamar(string nombre, List<(string Nombre, object Valor)> args)
     {
         Procedimiento pr;
         if (nombre.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
         {
-            if (args.Count == 0)
-                throw new ErrorSql(201, "Procedure or function 'sp_executesql' expects parameter '@statement', which was not supplied.");
             pr = new Procedimiento
             {
                 Nombre = nombre,
@@ -77,7 +73,6 @@ sealed class Ejecucion
         }
         e.Correr(pr.Cuerpo);
         filas = e.filas;
-        return e.estado;
     }
 
     void Correr(List<Sent> ss)
@@ -107,14 +102,10 @@ sealed class Ejecucion
             case "set":
                 Asignar(s.Texto, Escalar(s.T));
                 break;
-            case "selvar":
-                SelVar(s.T);
-                break;
             case "sql":
                 Sql(s.T);
                 break;
             case "return":
-                if (s.T.Count > 0) estado = Convert.ToInt32(Valores.Convertir(Escalar(s.T), "int") ?? 0L);
                 fin = true;
                 break;
             case "raiserror":
@@ -122,9 +113,6 @@ sealed class Ejecucion
                 break;
             case "exec":
                 Exec(s.T);
-                break;
-            case "tran":
-                b.Tran(s.T[0].S.ToUpperInvariant());
                 break;
             case "proc":
                 b.GuardarProc(s.T[0].V, s.Texto);
@@ -147,30 +135,9 @@ sealed class Ejecucion
     static int Seleccion(List<Tok> t)
     {
         int i = 1;
-        if (i < t.Count && (t[i].Es("DISTINCT") || t[i].Es("ALL"))) i++;
-        if (i < t.Count && t[i].Es("TOP")) i = t[i + 1].S == "(" ? Analizador.Cierre(t, i + 1) + 1 : i + 2;
+        if (i < t.Count && t[i].Es("DISTINCT")) i++;
+        if (i < t.Count && t[i].Es("TOP")) i += 2;
         return i;
-    }
-
-    // SELECT @a = expr, @b = expr FROM ...: the last row's values go into the variables.
-    void SelVar(List<Tok> t)
-    {
-        int i = Seleccion(t), desde = Buscar(t, i, t.Count, "FROM");
-        if (desde < 0) desde = t.Count;
-        var nuevas = t.Take(i).ToList();
-        var destino = new List<string>();
-        foreach (var (x, y) in Partes(t, i, desde))
-        {
-            if (t[x].K != 'v' || y - x < 3 || t[x + 1].S != "=") throw ErrorSql.Sintaxis(t[x].S);
-            if (destino.Count > 0) nuevas.Add(new Tok { K = 'o', S = "," });
-            destino.Add(t[x].S);
-            nuevas.AddRange(t.GetRange(x + 2, y - x - 2));
-        }
-        nuevas.AddRange(t.Skip(desde));
-        var r = Consulta(Trad(nuevas, 0, nuevas.Count));
-        if (r.Filas.Count > 0)
-            for (int k = 0; k < destino.Count; k++) Asignar(destino[k], r.Filas[^1][k]);
-        filas = r.Filas.Count;
     }
 
     void Sql(List<Tok> t)
@@ -179,12 +146,6 @@ sealed class Ejecucion
         if (u == "BULK")
         {
             Bulk(t);
-            return;
-        }
-        if (u == "DROP" && (t[1].Es("PROC") || t[1].Es("PROCEDURE")))
-        {
-            Analizador.Nombre(t, t[2].Es("IF") ? 4 : 2, out var proc);
-            b.BorrarProc(proc);
             return;
         }
         string tabla = null;
@@ -203,17 +164,10 @@ sealed class Ejecucion
                 sql = Update(t);
                 break;
             case "DELETE":
-                sql = t[1].Es("FROM") ? Trad(t, 0, t.Count) : "DELETE FROM " + Trad(t, 1, t.Count);
+                sql = Trad(t, 0, t.Count);
                 break;
-            case "TRUNCATE":
-                sql = "DELETE FROM " + Trad(t, 2, t.Count);
-                break;
-            case "CREATE" when t[1].Es("TABLE"):
+            default: // CREATE TABLE
                 sql = CreateTable(t, out tabla);
-                break;
-            default:
-                if (u == "ALTER" && t[1].Es("TABLE")) Analizador.Nombre(t, 2, out tabla);
-                sql = Trad(t, 0, t.Count, u is "CREATE" or "ALTER" or "DROP");
                 break;
         }
         var r = Consulta(sql, pistas);
@@ -224,24 +178,23 @@ sealed class Ejecucion
             filas = r.Cuenta = r.Filas.Count;
             salida.Add(r);
         }
-        else if (u is "INSERT" or "UPDATE" or "DELETE" or "TRUNCATE")
+        else if (u is "INSERT" or "UPDATE" or "DELETE")
         {
             filas = raw.sqlite3_changes(b.Db);
             salida.Add(new Res { Cuenta = filas });
         }
         else filas = 0;
-        if (u is "CREATE" or "ALTER" or "DROP") b.CambioEsquema(tabla);
+        if (u == "CREATE") b.CambioEsquema(tabla);
     }
 
-    // RAISERROR(message, severity, state [, arguments for %s and %d]): an error (severity 11 and up)
-    // or a message; the statements after it still run.
+    // RAISERROR(message, severity, state [, arguments for %s]): an error (severity 11 and up) or a
+    // message; the statements after it still run.
     void RaisError(List<Tok> t)
     {
         int c = Analizador.Cierre(t, 1);
         var a = Partes(t, 2, c).Select(x => Escalar(t.GetRange(x.Item1, x.Item2 - x.Item1))).ToList();
         int k = 3;
-        string msg = Regex.Replace(Valores.Texto(a[0]) ?? "", @"%%|%[-+ 0#]*\d*(\.\d+)?(I64|h|l)?[sdiuxXo]",
-            m => m.Value == "%%" ? "%" : Valores.Texto(a.ElementAtOrDefault(k++)) ?? "(null)");
+        string msg = Regex.Replace(Valores.Texto(a[0]) ?? "", "%s", m => Valores.Texto(a.ElementAtOrDefault(k++)) ?? "(null)");
         int clase = a.Count > 1 ? Convert.ToInt32(Valores.Convertir(a[1], "int") ?? 16L) : 16;
         salida.Add(new Res { Error = new ErrorSql(50000, msg, (byte)Math.Clamp(clase, 0, 18)) });
     }
@@ -285,11 +238,10 @@ sealed class Ejecucion
         var args = new List<(string, object)>();
         foreach (var (x, y) in Partes(t, i, t.Count))
         {
-            int z = x, w = y;
+            int z = x;
             string n = null;
             if (t[x].K == 'v' && x + 1 < y && t[x + 1].S == "=") { n = t[x].S; z = x + 2; }
-            if (t[w - 1].Es("OUTPUT") || t[w - 1].Es("OUT")) w--;
-            args.Add((n, w == z + 1 && t[z].Es("DEFAULT") ? Defecto : Escalar(t.GetRange(z, w - z))));
+            args.Add((n, Escalar(t.GetRange(z, y - z))));
         }
         Llamar(nombre, args);
     }
@@ -355,18 +307,12 @@ sealed class Ejecucion
             var (t, p, e) = Valores.Partir(tipo);
             switch (t)
             {
-                case "tinyint": c.T = 'i'; c.Tam = 1; break;
-                case "smallint": c.T = 'i'; c.Tam = 2; break;
                 case "int": case "integer": c.T = 'i'; c.Tam = 4; break;
                 case "bigint": c.T = 'i'; c.Tam = 8; break;
                 case "bit": c.T = 'b'; break;
-                case "decimal": case "numeric": c.T = 'd'; c.Prec = (byte)(p ?? 18); c.Esc = (byte)(e ?? 0); break;
-                case "money": c.T = 'd'; c.Prec = 19; c.Esc = 4; break;
-                case "smallmoney": c.T = 'd'; c.Prec = 10; c.Esc = 4; break;
-                case "float": case "real": case "double": c.T = 'f'; break;
-                case "datetime": case "smalldatetime": case "datetime2": case "date": c.T = 't'; break;
-                case "uniqueidentifier": c.T = 'g'; break;
-                case "varbinary": case "binary": case "image": case "blob": c.T = 'y'; break;
+                case "decimal": c.T = 'd'; c.Prec = (byte)(p ?? 18); c.Esc = (byte)(e ?? 0); break;
+                case "datetime": c.T = 't'; break;
+                case "varbinary": c.T = 'y'; break;
             }
         }
         else if (vals.Count > 0)
@@ -376,8 +322,7 @@ sealed class Ejecucion
             else if (vals.All(v => v is string s && estampa.IsMatch(s))) c.T = 't';
             else if (vals.All(v => v is byte[])) c.T = 'y';
         }
-        long max = c.Tam switch { 1 => byte.MaxValue, 2 => short.MaxValue, 4 => int.MaxValue, _ => long.MaxValue };
-        if (c.T == 'i' && vals.Any(v => v is long l && (l > max || l < (c.Tam == 1 ? 0 : -max - 1)))) c.Tam = 8;
+        if (c.T == 'i' && c.Tam == 4 && vals.Any(v => v is long l && (l > int.MaxValue || l < int.MinValue))) c.Tam = 8;
         return c;
     }
 
@@ -446,7 +391,7 @@ sealed class Ejecucion
         foreach (var (x, y) in Partes(t, i, desde < 0 ? t.Count : desde))
         {
             if (t[y - 1].S == "*") return null;
-            bool alias = y - x > 1 && (t[y - 1].EsNombre || t[y - 1].K == 's') && !t[y - 1].Es("END")
+            bool alias = y - x > 1 && t[y - 1].EsNombre && !t[y - 1].Es("END")
                 && (t[y - 2].S == ")" || (t[y - 2].K != 'o' && t[y - 2].K != 'x'));
             bool columna = t[y - 1].EsNombre && (y - x == 1 || (y - x == 3 && t[x + 1].S == "."));
             int fin = alias ? (t[y - 2].Es("AS") ? y - 2 : y - 1) : y;
@@ -480,19 +425,13 @@ sealed class Ejecucion
             {
                 // SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n at the end of its level.
                 sb.Append("SELECT ");
-                if (i + 1 < b && (t[i + 1].Es("DISTINCT") || t[i + 1].Es("ALL"))) sb.Append(t[++i].S);
+                if (i + 1 < b && t[i + 1].Es("DISTINCT")) sb.Append(t[++i].S);
                 if (i + 1 < b && t[i + 1].Es("TOP"))
                 {
                     i += 2;
-                    int c = t[i].S == "(" ? Analizador.Cierre(t, i) : i;
-                    limite = Trad(t, i, c + 1);
-                    i = c;
+                    limite = t[i].S;
                 }
             }
-            else if (u == "WITH" && i + 1 < b && t[i + 1].S == "(") { i = Analizador.Cierre(t, i + 1); continue; } // table hints, index options
-            else if (u is "CLUSTERED" or "NONCLUSTERED") continue;
-            else if (u is "ON" or "TEXTIMAGE_ON" && i + 1 < b && t[i + 1].EsNombre && t[i + 1].V.Equals("PRIMARY", StringComparison.OrdinalIgnoreCase)) { i++; continue; }
-            else if (u == "COLLATE" && i + 1 < b) { sb.Append("COLLATE NOCASE"); i++; }
             else if (llamada && u is "CAST" or "CONVERT")
             {
                 int c = Analizador.Cierre(t, i + 1);
@@ -503,24 +442,17 @@ sealed class Ejecucion
                 sb.Append(')');
                 i = c;
             }
-            else if (llamada && u is "DATEADD" or "DATEDIFF")
-            {
-                int c = Analizador.Cierre(t, i + 1);
-                sb.Append(u.ToLowerInvariant()).Append("('").Append(t[i + 2].S.ToLowerInvariant()).Append('\'').Append(Trad(t, i + 3, c)).Append(')');
-                i = c;
-            }
             else if (llamada && u == "ISNULL") sb.Append("ifnull");
             else if (llamada && u == "SCOPE_IDENTITY") sb.Append("last_insert_rowid");
-            else if (u == "CURRENT_TIMESTAMP") sb.Append("getdate()");
             else if (k.K == 'v') sb.Append(Variable(k.S));
             else if (k.K == 's')
             {
                 sb.Append('\'').Append(k.V.Replace("'", "''")).Append('\'');
-                if (!ddl && !(i > a && t[i - 1].Es("AS"))) sb.Append(" COLLATE NOCASE"); // compares as SQL Server's _CI_ collations
+                if (!ddl) sb.Append(" COLLATE NOCASE"); // compares as SQL Server's _CI_ collations
             }
             else if (k.K == 'q') sb.Append(Q(k.V));
             else if (k.K == 'x') sb.Append("X'").Append(k.S.Length % 2 == 1 ? "0" : "").Append(k.S[2..]).Append('\'');
-            else if (k.S == "+" && i > a && i + 1 < b && (TextoAntes(t, i - 1, a) || TextoDespues(t, i + 1, b))) sb.Append("||");
+            else if (k.S == "+" && i > a && i + 1 < b && (t[i - 1].K == 's' || t[i + 1].K == 's')) sb.Append("||"); // joins strings
             else sb.Append(k.S);
             sb.Append(' ');
         }
@@ -531,51 +463,7 @@ sealed class Ejecucion
     string Variable(string n) => n.ToUpperInvariant() switch
     {
         "@@ROWCOUNT" => filas.ToString(),
-        "@@IDENTITY" => "last_insert_rowid()",
-        "@@ERROR" => "0",
-        "@@TRANCOUNT" => b.Transacciones.ToString(),
         _ => n,
-    };
-
-    // Whether the operand that ends at j (or begins at j) is a string: a literal, a string variable
-    // or column, or a function that gives a string. Then '+' joins strings.
-    bool TextoAntes(List<Tok> t, int j, int a)
-    {
-        if (t[j].S != ")") return Operando(t[j]);
-        int p = j;
-        for (int n = 0; p >= a; p--)
-        {
-            if (t[p].S == ")") n++;
-            else if (t[p].S == "(" && --n == 0) break;
-        }
-        if (p > a && t[p - 1].K == 'w') return FuncionTexto(t, p - 1, j);
-        return p >= a && TextoDespues(t, p + 1, j);
-    }
-
-    bool TextoDespues(List<Tok> t, int j, int b)
-    {
-        var k = t[j];
-        if (k.S == "(") return j + 1 < b && TextoDespues(t, j + 1, b);
-        if (k.K == 'w' && j + 1 < b && t[j + 1].S == "(") return FuncionTexto(t, j, Analizador.Cierre(t, j + 1));
-        if (k.EsNombre && j + 2 < b && t[j + 1].S == ".") return TextoDespues(t, j + 2, b);
-        return Operando(k);
-    }
-
-    bool Operando(Tok k) => k.K switch
-    {
-        's' => true,
-        'v' => vars.TryGetValue(k.S, out var v) && Valores.EsTexto(v.Tipo),
-        'w' or 'q' => b.EsColumnaTexto(k.V),
-        _ => false,
-    };
-
-    bool FuncionTexto(List<Tok> t, int f, int c) => t[f].S.ToUpperInvariant() switch
-    {
-        "CAST" or "CONVERT" => Valores.EsTexto(TipoConversion(t, f, c, out _, out _)),
-        "ISNULL" or "COALESCE" => f + 2 < c && TextoDespues(t, f + 2, c),
-        "CONCAT" or "SUBSTRING" or "LEFT" or "RIGHT" or "UPPER" or "LOWER" or "LTRIM" or "RTRIM" or "TRIM" or "REPLACE"
-            or "CHAR" or "NCHAR" or "SPACE" or "REPLICATE" or "NEWID" or "REVERSE" => true,
-        _ => false,
     };
 
     // INSERT [INTO] t [(columns)] VALUES/SELECT ...; without columns, every column but the identity.
@@ -589,49 +477,24 @@ sealed class Ejecucion
             cols = "(" + Trad(t, i + 1, c, true) + ")";
             i = c + 1;
         }
-        else if (i < t.Count && !t[i].Es("DEFAULT"))
+        else if (i < t.Count)
             cols = "(" + string.Join(", ", (b.Tabla(tabla) ?? throw new ErrorSql(208, $"Invalid object name '{tabla}'."))
                 .Where(c => !c.Identidad).Select(c => Q(c.Nombre))) + ")";
         return $"INSERT INTO {Q(tabla)} {cols} {Trad(t, i, t.Count)}";
     }
 
-    // UPDATE t SET [t.]c = ... [FROM t [alias] [[INNER] JOIN u ON cond ...]] [WHERE ...]: the target
-    // leaves the FROM list and a join's condition goes into the WHERE, as SQLite wants it.
+    // UPDATE t SET [t.]c = ... [FROM t] [WHERE ...]: SQLite takes no FROM that names the target.
     string Update(List<Tok> t)
     {
         int n = t.Count;
-        int i = Analizador.Nombre(t, 1, out var destino);
-        if (t[i].Es("WITH") && t[i + 1].S == "(") i = Analizador.Cierre(t, i + 1) + 1;
+        int i = Analizador.Nombre(t, 1, out var tabla);
         if (!t[i].Es("SET")) throw ErrorSql.Sintaxis(t[i].S);
         int desde = Buscar(t, i + 1, n, "FROM"), donde = Buscar(t, i + 1, n, "WHERE");
         int finSet = desde >= 0 ? desde : donde >= 0 ? donde : n, finFrom = donde >= 0 ? donde : n;
+        if (desde >= 0 && (Analizador.Nombre(t, desde + 1, out var de) != finFrom || !de.Equals(tabla, StringComparison.OrdinalIgnoreCase)))
+            throw ErrorSql.Sintaxis(t[desde].S);
         var sets = Partes(t, i + 1, finSet).Select(x => Trad(t, x.Item2 - x.Item1 > 3 && t[x.Item1 + 1].S == "." ? x.Item1 + 2 : x.Item1, x.Item2));
-        string tabla = destino, alias = null, from = null, cond = donde >= 0 ? Trad(t, donde + 1, n) : null;
-        if (desde >= 0)
-        {
-            int j = Analizador.Nombre(t, desde + 1, out var primera);
-            if (j < finFrom && t[j].Es("AS")) j++;
-            string al = j < finFrom && t[j].EsNombre && !(t[j].Es("INNER") || t[j].Es("JOIN") || t[j].Es("LEFT")) ? t[j++].V : null;
-            if (destino.Equals(primera, StringComparison.OrdinalIgnoreCase) || destino.Equals(al, StringComparison.OrdinalIgnoreCase))
-            {
-                tabla = primera;
-                alias = al;
-                if (j < finFrom && t[j].S == ",") from = Trad(t, j + 1, finFrom);
-                else if (j < finFrom)
-                {
-                    if (t[j].Es("INNER")) j++;
-                    int on = Buscar(t, j, finFrom, "ON");
-                    if (!t[j].Es("JOIN") || on < 0) throw ErrorSql.Sintaxis(t[j].S);
-                    int sig = Buscar(t, on + 1, finFrom, "JOIN", "INNER", "LEFT");
-                    if (sig < 0) sig = finFrom;
-                    from = Trad(t, j + 1, on) + Trad(t, sig, finFrom);
-                    cond = "(" + Trad(t, on + 1, sig) + ")" + (cond != null ? " AND (" + cond + ")" : "");
-                }
-            }
-            else from = Trad(t, desde + 1, finFrom);
-        }
-        return $"UPDATE {Q(tabla)}{(alias != null ? " AS " + Q(alias) : "")} SET {string.Join(", ", sets)}"
-            + (from != null ? " FROM " + from : "") + (cond != null ? " WHERE " + cond : "");
+        return $"UPDATE {Q(tabla)} SET {string.Join(", ", sets)}" + (donde >= 0 ? " WHERE " + Trad(t, donde + 1, n) : "");
     }
 
     // CREATE TABLE with T-SQL types kept as the declared types. An IDENTITY column becomes SQLite's
@@ -654,7 +517,7 @@ sealed class Ejecucion
                 defs.Add((identidad != null ? "UNIQUE " : "PRIMARY KEY ") + Trad(t, o, c + 1, true));
                 continue;
             }
-            if (t[z].Es("UNIQUE") || t[z].Es("FOREIGN") || t[z].Es("CHECK")) { defs.Add(Trad(t, x, y, true)); continue; }
+            if (t[z].Es("UNIQUE")) { defs.Add(Trad(t, x, y, true)); continue; }
             var col = t.GetRange(x, y - x);
             string nombre = col[0].V, tipo = col[1].V.ToLowerInvariant();
             int k = 2;
@@ -675,7 +538,6 @@ sealed class Ejecucion
                     k++;
                     if (!esIdentidad) resto.Add(new Tok { K = 'w', S = identidad == null ? "PRIMARY KEY" : "UNIQUE", V = "" });
                 }
-                else if (col[k].Es("COLLATE")) k++;
                 else if (col[k].Es("DEFAULT") && k + 2 < col.Count && col[k + 1].K == 'w' && col[k + 2].S == "(")
                 {
                     // DEFAULT getdate() needs parentheses in SQLite.

@@ -6,37 +6,28 @@
 // (the SQLCMD include) stands for the text of that file, from the script's folder.
 // Usage: dotnet SqlServer.dll <port> <script folder>... <data folder>
 //
-// The T-SQL it understands (database scripts, procedures and the project's SQL):
-// - CREATE TABLE with the types int, bigint, smallint, tinyint, bit, decimal(p,s), numeric, money,
-//   float, char/varchar/nchar/nvarchar(n|max), text, ntext, datetime, smalldatetime, datetime2, date,
-//   uniqueidentifier, varbinary(n|max), image; IDENTITY(1,1) (SQLite's rowid, read back as int), PRIMARY KEY
-//   (on the column or as [CONSTRAINT x] PRIMARY KEY [CLUSTERED] (cols)), UNIQUE, NOT NULL,
-//   DEFAULT value or (expression). Strings compare without case; bit and date columns take
-//   strings ('true', '1', '20200131', '2020-01-31 10:00'). CREATE INDEX, DROP TABLE, ALTER TABLE ADD.
-// - CREATE [OR ALTER] PROCEDURE name @p type [= default] [OUTPUT], ... AS [BEGIN] ... [END], the rest
-//   of its batch. A parameter that is not sent holds its default, or NULL. OUTPUT values are not
-//   sent back. EXEC name [@p =] value, ... and a batch that is only a procedure's name run one.
-//   DROP PROCEDURE name.
-// - SELECT (JOIN, WHERE, GROUP BY, HAVING, ORDER BY, TOP n, DISTINCT, UNION, subqueries,
-//   ROW_NUMBER() OVER (...)), SELECT @v = expr ... (the last row), INSERT [INTO] t [(cols)]
-//   VALUES/SELECT (no column list: every column but the identity), UPDATE t SET [t.]c = ...
-//   [FROM t [alias] [INNER JOIN u ON ...]] [WHERE ...], DELETE [FROM] t, TRUNCATE TABLE, BULK INSERT t
-//   FROM 'file' [WITH (FIELDTERMINATOR = 'x', FIRSTROW = n)] (a text file's lines into the columns in order).
-// - DECLARE @v type [= expr], SET @v = expr, IF cond stmt [ELSE stmt] (cond as SQL: @opcion = 'x',
-//   EXISTS(...), (SELECT ...) > 0), BEGIN ... END, RETURN [n], RAISERROR('msg %s', 16, 1, @v)
-//   (an error numbered 50000, and the statements after it still run), BEGIN TRAN/COMMIT/ROLLBACK,
-//   SET NOCOUNT ON and other SET options, PRINT (ignored). Other errors end the request. No WHILE,
-//   TRY/CATCH, cursors, temporary tables, table variables, CTEs, SELECT INTO or OUTPUT clauses.
-// - Expressions: [names] (also starting with a digit), dbo. and [dbo]. prefixes, N'..', 'x'where,
-//   table hints WITH (NOLOCK), GETDATE(), ISNULL, COALESCE, NULLIF, IIF, CASE, CAST/CONVERT(type, x
-//   [, style 101/103/112/120/23]), LEN, SUBSTRING, LEFT, RIGHT, CHARINDEX, UPPER/LOWER, LTRIM/RTRIM,
-//   REPLACE, CONCAT, DATALENGTH, YEAR/MONTH/DAY, DATEADD/DATEDIFF(day|month|year|hour|minute|second, ...),
-//   NEWID(), SCOPE_IDENTITY(), @@IDENTITY, @@ROWCOUNT, LIKE, IN, BETWEEN, and + joining strings when
-//   one side is a string literal, string column, string variable or string function.
+// The T-SQL it understands (what the database scripts, their procedures and the project's code use):
+// - CREATE TABLE with the types int, bigint, bit, decimal(p,s), char/varchar/nvarchar(n|max), datetime,
+//   varbinary(n|max); IDENTITY(1,1) (SQLite's rowid, read back as int), PRIMARY KEY (on the column or
+//   as [CONSTRAINT x] PRIMARY KEY [CLUSTERED] (cols)), UNIQUE, NOT NULL, DEFAULT value or (expression).
+//   Strings compare without case; bit and datetime columns take strings ('true', '1', '20200131').
+// - CREATE PROCEDURE name @p type [= default], ... AS [BEGIN] ... [END], the rest of its batch. A
+//   parameter that is not sent holds its default, or NULL. EXEC name [@p =] value, ... runs one.
+// - SELECT (JOIN, WHERE, GROUP BY, ORDER BY, TOP n, DISTINCT, subqueries), INSERT INTO t [(cols)]
+//   VALUES/SELECT (no column list: every column but the identity), UPDATE t SET [t.]c = ... [FROM t]
+//   [WHERE ...], DELETE FROM t, BULK INSERT t FROM 'file' [WITH (FIELDTERMINATOR = 'x', FIRSTROW = n)]
+//   (a text file's lines into the columns in order).
+// - DECLARE @v type, SET @v = expr, IF cond stmt [ELSE stmt] (cond as SQL: @opcion = 'x', EXISTS(...)),
+//   BEGIN ... END, RETURN, RAISERROR('msg %s', 16, 1, @v) (an error numbered 50000, and the statements
+//   after it still run), SET NOCOUNT ON and other SET options (ignored). Other errors end the request.
+// - Expressions: [names], dbo. and [dbo]. prefixes, N'..', 0x.., GETDATE(), ISNULL, NULLIF, CASE,
+//   CAST/CONVERT(type, x [, style 112/120]), SUBSTRING, LEFT, RIGHT, UPPER, LTRIM/RTRIM, REPLACE,
+//   DATALENGTH, SCOPE_IDENTITY(), @@ROWCOUNT, LIKE, IN, BETWEEN, and + joining strings when one side is
+//   a string literal.
 // - Results: columns typed from the declared column types, a column that is a variable from its
 //   declared type, any other expression from its values (integer as int, real as float, text as
 //   nvarchar, or datetime when it holds a stored date). Write CAST(expr AS type) as the whole column
-//   to give it a type, e.g. CAST(SUM(monto) AS decimal(18,2)), CAST(1 AS bit).
+//   to give it a type, e.g. CAST(SCOPE_IDENTITY() AS int), CAST(1 AS bit).
 // A request's errors go to stderr too, with the SQLite text when SQLite refused it.
 using System.Net;
 using System.Net.Sockets;
@@ -79,9 +70,7 @@ sealed class Base
 
     public readonly string Nombre;
     readonly SqliteConnection con;
-    public int Transacciones;
     Dictionary<string, List<Columna>> tablas;
-    HashSet<string> texto;
     readonly Dictionary<string, Procedimiento> procs = new(StringComparer.OrdinalIgnoreCase);
 
     Base(string nombre, string archivo)
@@ -123,7 +112,7 @@ sealed class Base
     void Crear(string script, string texto, string huella)
     {
         var lotes = Regex.Split(texto, @"^[ \t]*GO[ \t]*;?[ \t]*\r?$", RegexOptions.Multiline | RegexOptions.IgnoreCase);
-        Tran("BEGIN");
+        Ejecutar("BEGIN");
         for (int i = 0; i < lotes.Length; i++)
         {
             var salida = new List<Res>();
@@ -131,54 +120,28 @@ sealed class Base
             catch (ErrorSql e) { salida.Add(new Res { Error = e }); }
             var error = salida.Find(r => r.Error?.Clase > 10)?.Error;
             if (error == null) continue;
-            if (Transacciones > 0) Tran("ROLLBACK");
             con.Close();
             string msg = $"{Path.GetFileName(script)}, batch {i + 1}: {error.Message}";
             Console.Error.WriteLine($"[{Nombre}] {msg}");
             throw new ErrorSql(4060, $"Cannot open database \"{Nombre}\": {msg}", 11);
         }
         Ejecutar($"INSERT INTO _script VALUES ('{huella}')");
-        if (Transacciones > 0) Tran("COMMIT");
+        Ejecutar("COMMIT");
     }
 
-    /// Runs one request (a batch or an RPC) under this database's lock. An error ends it, and rolls
-    /// back a transaction that it left open; one that ends well commits it.
+    /// Runs one request (a batch or an RPC) under this database's lock. An error ends it.
     public List<Res> Peticion(Action<Ejecucion> trabajo)
     {
         var salida = new List<Res>();
         lock (this)
         {
-            bool bien = false;
-            try
-            {
-                trabajo(new Ejecucion(this, salida));
-                bien = true;
-            }
+            try { trabajo(new Ejecucion(this, salida)); }
             catch (ErrorSql e) { salida.Add(new Res { Error = e }); }
             catch (Exception e) { salida.Add(new Res { Error = new ErrorSql(0, e.Message) }); }
-            finally
-            {
-                if (Transacciones > 0) Tran(bien ? "COMMIT" : "ROLLBACK");
-            }
         }
         foreach (var r in salida)
             if (r.Error?.Clase > 10) Console.Error.WriteLine($"[{Nombre}] {r.Error.Numero}: {r.Error.Message}");
         return salida;
-    }
-
-    public void Tran(string orden)
-    {
-        if (orden == "BEGIN")
-        {
-            if (Transacciones++ == 0) Ejecutar("BEGIN");
-        }
-        else if (Transacciones == 0)
-            throw new ErrorSql(orden == "COMMIT" ? 3902 : 3903, $"The {orden} TRANSACTION request has no corresponding BEGIN TRANSACTION.");
-        else if (orden == "ROLLBACK" || --Transacciones == 0)
-        {
-            Transacciones = 0;
-            Ejecutar(orden);
-        }
     }
 
     void Ejecutar(string sql)
@@ -205,40 +168,27 @@ sealed class Base
             return new ErrorSql(2627, ext == 1555 // SQLITE_CONSTRAINT_PRIMARYKEY
                 ? $"Violation of PRIMARY KEY constraint 'PK_{x.Groups[1]}'. Cannot insert duplicate key in object 'dbo.{x.Groups[1]}'."
                 : $"Violation of UNIQUE KEY constraint 'UQ_{x.Groups[1]}'. Cannot insert duplicate key in object 'dbo.{x.Groups[1]}'.");
-        if ((x = Regex.Match(m, @"^NOT NULL constraint failed: ([^.]+)\.(.+)$")).Success)
-            return new ErrorSql(515, $"Cannot insert the value NULL into column '{x.Groups[2]}', table '{Nombre}.dbo.{x.Groups[1]}'; "
-                + $"column does not allow nulls. {(sql.StartsWith("UPDATE") ? "UPDATE" : "INSERT")} fails.");
         if ((x = Regex.Match(m, @"^no such table: (?:main\.)?(.+)$")).Success) return new ErrorSql(208, $"Invalid object name '{x.Groups[1]}'.");
-        if ((x = Regex.Match(m, @"^no such column: (.+)$")).Success) return new ErrorSql(207, $"Invalid column name '{x.Groups[1]}'.");
-        if ((x = Regex.Match(m, "^near \"(.*)\": syntax error$")).Success) return ErrorSql.Sintaxis(x.Groups[1].Value);
-        if ((x = Regex.Match(m, @"^no such function: (.+)$")).Success) return new ErrorSql(195, $"'{x.Groups[1]}' is not a recognized built-in function name.");
-        if (m.StartsWith("Conversion failed")) return new ErrorSql(245, m);
-        return new ErrorSql(m.StartsWith("Error converting") ? 8114 : 0, m);
+        return new ErrorSql(0, m);
     }
 
-    // --- Schema, for INSERT without columns and for '+' between strings ---
+    // --- Schema, for INSERT without columns and BULK INSERT ---
 
     public void CambioEsquema(string tabla)
     {
         tablas = null;
-        if (tabla == null || Tabla(tabla) == null) return;
-        // bit and date columns hold what SQL Server would have converted: 1/0 and the stored date form.
-        var norm = Tabla(tabla).Where(c => Valores.Partir(c.Tipo).Base is "bit" or "datetime" or "smalldatetime" or "datetime2" or "date")
+        // bit and datetime columns hold what SQL Server would have converted: 1/0 and the stored date form.
+        var norm = Tabla(tabla).Where(c => Valores.Partir(c.Tipo).Base is "bit" or "datetime")
             .Select(c => $"\"{c.Nombre}\" = tsql_cast(\"{c.Nombre}\", '{c.Tipo}')").ToList();
-        foreach (var ev in new[] { "INSERT", "UPDATE" })
-        {
-            string nombre = $"\"{tabla}_tsql_{ev}\"";
-            Ejecutar($"DROP TRIGGER IF EXISTS {nombre}");
-            if (norm.Count > 0)
-                Ejecutar($"CREATE TRIGGER {nombre} AFTER {ev} ON \"{tabla}\" BEGIN UPDATE \"{tabla}\" SET {string.Join(", ", norm)} WHERE rowid = NEW.rowid; END");
-        }
+        if (norm.Count > 0)
+            foreach (var ev in new[] { "INSERT", "UPDATE" })
+                Ejecutar($"CREATE TRIGGER \"{tabla}_tsql_{ev}\" AFTER {ev} ON \"{tabla}\" BEGIN UPDATE \"{tabla}\" SET {string.Join(", ", norm)} WHERE rowid = NEW.rowid; END");
     }
 
     void Cargar()
     {
         if (tablas != null) return;
         tablas = new(StringComparer.OrdinalIgnoreCase);
-        texto = new(StringComparer.OrdinalIgnoreCase);
         using var cmd = con.CreateCommand();
         cmd.CommandText = "SELECT m.name, p.name, p.type, p.pk FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type = 'table'";
         using var r = cmd.ExecuteReader();
@@ -246,7 +196,6 @@ sealed class Base
         {
             if (!tablas.TryGetValue(r.GetString(0), out var cols)) tablas[r.GetString(0)] = cols = new List<Columna>();
             cols.Add(new Columna { Nombre = r.GetString(1), Tipo = r.GetString(2), Identidad = r.GetString(2) == "INTEGER" && r.GetInt64(3) == 1 });
-            if (Valores.EsTexto(r.GetString(2))) texto.Add(r.GetString(1));
         }
     }
 
@@ -254,12 +203,6 @@ sealed class Base
     {
         Cargar();
         return tablas.GetValueOrDefault(nombre);
-    }
-
-    public bool EsColumnaTexto(string nombre)
-    {
-        Cargar();
-        return texto.Contains(nombre);
     }
 
     // --- Procedures, kept as their CREATE PROCEDURE text ---
@@ -275,16 +218,9 @@ sealed class Base
     {
         Analizador.Proc(texto);
         using var cmd = con.CreateCommand();
-        cmd.CommandText = "INSERT OR REPLACE INTO _procedimientos VALUES ($n, $t)";
+        cmd.CommandText = "INSERT INTO _procedimientos VALUES ($n, $t)";
         cmd.Parameters.AddWithValue("$n", nombre);
         cmd.Parameters.AddWithValue("$t", texto);
         cmd.ExecuteNonQuery();
-        procs.Remove(nombre);
-    }
-
-    public void BorrarProc(string nombre)
-    {
-        Cadena("DELETE FROM _procedimientos WHERE nombre = $v", nombre);
-        procs.Remove(nombre);
     }
 }

@@ -20,7 +20,7 @@ sealed class Tok
     public bool EsNombre => K == 'w' || K == 'q';
 }
 
-/// One statement. Tipo: bloque, if, declare, set, selvar, sql, return, raiserror, exec, tran, proc, nada.
+/// One statement. Tipo: bloque, if, declare, set, sql, return, raiserror, exec, proc, nada.
 sealed class Sent
 {
     public string Tipo;
@@ -49,8 +49,7 @@ sealed class Analizador
 {
     // Words that begin a statement; a statement without ';' ends where the next one begins.
     static readonly HashSet<string> inicio = new(StringComparer.OrdinalIgnoreCase) { "SELECT", "INSERT", "UPDATE", "DELETE",
-        "DECLARE", "SET", "IF", "ELSE", "BEGIN", "END", "RETURN", "RAISERROR", "EXEC", "EXECUTE", "PRINT", "CREATE", "DROP",
-        "ALTER", "TRUNCATE", "COMMIT", "ROLLBACK", "USE", "BULK" };
+        "DECLARE", "SET", "IF", "ELSE", "BEGIN", "END", "RETURN", "RAISERROR", "EXEC", "CREATE", "BULK" };
 
     readonly List<Tok> t;
     readonly string fuente;
@@ -64,17 +63,17 @@ sealed class Analizador
         var r = new List<Sent>();
         while (a.p < a.t.Count)
         {
-            var s = a.Sentencia(r.Count == 0);
+            var s = a.Sentencia();
             if (s != null) r.Add(s);
         }
         return r;
     }
 
-    // CREATE [OR ALTER] PROC[EDURE] name [(] @p type [= default] [OUTPUT], ... [)] [WITH ...] AS body
+    // CREATE PROCEDURE name @p type [= default], ... AS body
     public static Procedimiento Proc(string texto)
     {
         var a = new Analizador(texto);
-        while (!a.t[a.p].Es("PROC") && !a.t[a.p].Es("PROCEDURE")) a.p++;
+        while (!a.t[a.p].Es("PROCEDURE")) a.p++;
         a.p = Nombre(a.t, a.p + 1, out var nombre);
         var pr = new Procedimiento { Nombre = nombre, Params = a.Declaraciones(true) };
         while (a.p < a.t.Count && !a.t[a.p].Es("AS")) a.p++;
@@ -82,7 +81,7 @@ sealed class Analizador
         pr.Cuerpo = new List<Sent>();
         while (a.p < a.t.Count)
         {
-            var s = a.Sentencia(false);
+            var s = a.Sentencia();
             if (s != null) pr.Cuerpo.Add(s);
         }
         return pr;
@@ -120,7 +119,7 @@ sealed class Analizador
 
     Sent Nueva(string tipo, List<Tok> toks = null) => new() { Tipo = tipo, T = toks };
 
-    Sent Sentencia(bool primera)
+    Sent Sentencia()
     {
         var k = t[p];
         if (k.S == ";") { p++; return null; }
@@ -128,14 +127,13 @@ sealed class Analizador
         switch (u)
         {
             case "BEGIN":
-                if (Sig(1).Es("TRAN") || Sig(1).Es("TRANSACTION")) { Hasta(); return Nueva("tran", new List<Tok> { k }); }
                 p++;
                 var b = Nueva("bloque");
                 b.Hijos = new List<Sent>();
                 while (!Sig(0).Es("END"))
                 {
                     if (p >= t.Count) throw new ErrorSql(102, "Incorrect syntax near 'BEGIN'.");
-                    var s = Sentencia(false);
+                    var s = Sentencia();
                     if (s != null) b.Hijos.Add(s);
                 }
                 p++;
@@ -165,60 +163,40 @@ sealed class Analizador
                 return Nueva("nada");
             case "RETURN":
                 p++;
-                return Nueva("return", Expresion());
+                return Nueva("return");
             case "RAISERROR":
                 return Nueva("raiserror", Hasta());
-            case "PRINT":
-            case "USE":
-                Hasta();
-                return Nueva("nada");
             case "EXEC":
-            case "EXECUTE":
                 p++;
                 return Nueva("exec", Expresion());
-            case "COMMIT":
-            case "ROLLBACK":
-                return Nueva("tran", Hasta());
             case "CREATE":
-            case "ALTER":
-                int j = p + 1;
-                if (t[j].Es("OR")) j += 2;
-                if (t[j].Es("PROC") || t[j].Es("PROCEDURE"))
+                if (Sig(1).Es("PROCEDURE"))
                 {
                     var pr = Nueva("proc");
                     pr.Texto = fuente[k.P..];
-                    Nombre(t, j + 1, out var nombre);
+                    Nombre(t, p + 2, out var nombre);
                     pr.T = new List<Tok> { new() { K = 'q', S = nombre, V = nombre } };
                     p = t.Count; // a procedure takes the rest of its batch
                     return pr;
                 }
                 return Nueva("sql", Hasta());
             case "SELECT":
-                var sel = Hasta();
-                int i = 1;
-                if (sel.Count > i && (sel[i].Es("DISTINCT") || sel[i].Es("ALL"))) i++;
-                if (sel.Count > i && sel[i].Es("TOP")) i += sel[i + 1].S == "(" ? Cierre(sel, i + 1) - i + 1 : 2;
-                return Nueva(sel.Count > i + 1 && sel[i].K == 'v' && sel[i + 1].S == "=" ? "selvar" : "sql", sel);
             case "INSERT":
             case "UPDATE":
             case "DELETE":
-            case "DROP":
-            case "TRUNCATE":
                 return Nueva("sql", Hasta());
             case "BULK": // BULK INSERT t FROM 'file' [WITH (...)]
                 var bulk = new List<Tok> { t[p++], t[p++] };
                 bulk.AddRange(Expresion());
                 return Nueva("sql", bulk);
         }
-        // A batch may begin with a procedure's name alone: it runs that procedure.
-        if (primera && k.EsNombre) return Nueva("exec", Expresion());
         throw ErrorSql.Sintaxis(k.S);
     }
 
     Sent Otra()
     {
         Sent s = null;
-        while (s == null && p < t.Count) s = Sentencia(false);
+        while (s == null && p < t.Count) s = Sentencia();
         return s ?? throw new ErrorSql(102, "Incorrect syntax near the end of the batch.");
     }
 
@@ -243,12 +221,11 @@ sealed class Analizador
         return t.GetRange(ini, p - ini);
     }
 
-    // The statement that begins here, up to the next one. INSERT ... SELECT, UPDATE ... SET and
-    // SELECT ... UNION SELECT stay one statement.
+    // The statement that begins here, up to the next one. INSERT ... SELECT and UPDATE ... SET stay
+    // one statement.
     List<Tok> Hasta()
     {
-        var primera = t[p];
-        int ini = p++;
+        var primera = t[p++];
         bool absorbe = primera.Es("INSERT") || primera.Es("UPDATE");
         var r = new List<Tok> { primera };
         while (true)
@@ -256,9 +233,7 @@ sealed class Analizador
             r.AddRange(Expresion());
             if (p >= t.Count || t[p].S == ";") { if (p < t.Count) p++; return r; }
             var k = t[p];
-            var antes = t[p - 1];
-            bool union = antes.Es("UNION") || antes.Es("ALL") || antes.Es("EXCEPT") || antes.Es("INTERSECT");
-            if (union || (absorbe && (primera.Es("INSERT") ? k.Es("SELECT") && !r.Exists(x => x.Es("VALUES")) : k.Es("SET"))))
+            if (absorbe && (primera.Es("INSERT") ? k.Es("SELECT") && !r.Exists(x => x.Es("VALUES")) : k.Es("SET")))
             {
                 absorbe = false;
                 r.Add(k);
@@ -269,15 +244,13 @@ sealed class Analizador
         }
     }
 
-    // @a type [= value] [OUTPUT], ... (DECLARE, procedure parameters and sp_executesql's list).
+    // @a type [= value], ... (DECLARE, procedure parameters and sp_executesql's list).
     List<Decl> Declaraciones(bool parametros)
     {
         var r = new List<Decl>();
-        if (parametros && Sig(0).S == "(" && Sig(1).K == 'v') p++;
         while (Sig(0).K == 'v')
         {
             var d = new Decl { Nombre = t[p++].S };
-            if (Sig(0).Es("AS")) p++;
             var tipo = new StringBuilder(t[p++].V ?? t[p - 1].S);
             if (Sig(0).S == "(")
             {
@@ -285,7 +258,6 @@ sealed class Analizador
                 for (; p <= c; p++) tipo.Append(t[p].S);
             }
             d.Tipo = tipo.ToString().ToLowerInvariant();
-            if (Sig(0).Es("VARYING")) p++;
             if (Sig(0).S == "=")
             {
                 int ini = ++p, prof = 0;
@@ -293,18 +265,15 @@ sealed class Analizador
                 {
                     if (t[p].S == "(") prof++;
                     else if (t[p].S == ")" && --prof < 0) break;
-                    else if (prof == 0 && (t[p].S == "," || t[p].S == ";" || t[p].Es("OUTPUT") || t[p].Es("OUT")
-                        || (t[p].K == 'w' && inicio.Contains(t[p].S)) || (parametros && (t[p].Es("AS") || t[p].Es("WITH"))))) break;
+                    else if (prof == 0 && (t[p].S == "," || t[p].S == ";" || (t[p].K == 'w' && inicio.Contains(t[p].S))
+                        || (parametros && t[p].Es("AS")))) break;
                 }
                 d.Valor = t.GetRange(ini, p - ini);
             }
-            while (Sig(0).Es("OUTPUT") || Sig(0).Es("OUT") || Sig(0).Es("READONLY")) p++;
             r.Add(d);
             if (Sig(0).S != ",") break;
             p++;
         }
-        if (parametros && Sig(0).S == ")") p++;
-        if (!parametros && Sig(0).S == ";") p++;
         return r;
     }
 
@@ -321,7 +290,6 @@ sealed class Analizador
             string v = null;
             if (char.IsWhiteSpace(c)) { i++; continue; }
             if (c == '-' && At(i + 1) == '-') { while (i < s.Length && s[i] != '\n') i++; continue; }
-            if (c == '/' && At(i + 1) == '*') { int e = s.IndexOf("*/", i + 2, StringComparison.Ordinal); i = e < 0 ? s.Length : e + 2; continue; }
             if (c == '\'' || ((c == 'N' || c == 'n') && At(i + 1) == '\''))
             {
                 if (c != '\'') i++;
@@ -336,15 +304,10 @@ sealed class Analizador
                 k = 's';
                 v = sb.ToString();
             }
-            else if (c == '[' || c == '"')
+            else if (c == '[')
             {
-                char f = c == '[' ? ']' : '"';
                 var sb = new StringBuilder();
-                for (i++; i < s.Length; i++)
-                {
-                    if (s[i] == f) { if (At(i + 1) != f) break; i++; }
-                    sb.Append(s[i]);
-                }
+                for (i++; i < s.Length && s[i] != ']'; i++) sb.Append(s[i]);
                 i++;
                 k = 'q';
                 v = sb.ToString();
@@ -354,23 +317,21 @@ sealed class Analizador
                 for (i += 2; Uri.IsHexDigit(At(i)); i++) { }
                 k = 'x';
             }
-            else if (char.IsDigit(c) || (c == '.' && char.IsDigit(At(i + 1))))
+            else if (char.IsDigit(c))
             {
                 while (char.IsDigit(At(i)) || At(i) == '.') i++;
-                if ((At(i) == 'e' || At(i) == 'E') && (char.IsDigit(At(i + 1)) || At(i + 1) == '-' || At(i + 1) == '+'))
-                    for (i += 2; char.IsDigit(At(i)); i++) { }
                 k = 'n';
             }
-            else if (char.IsLetter(c) || c == '_' || c == '#' || c == '@')
+            else if (char.IsLetter(c) || c == '_' || c == '@')
             {
-                for (i++; char.IsLetterOrDigit(At(i)) || At(i) == '_' || At(i) == '#' || At(i) == '@' || At(i) == '$'; i++) { }
+                for (i++; char.IsLetterOrDigit(At(i)) || At(i) == '_' || At(i) == '@'; i++) { }
                 k = c == '@' ? 'v' : 'w';
                 v = k == 'w' ? s[ini..i] : null;
             }
             else
             {
                 string dos = s.Substring(i, Math.Min(2, s.Length - i));
-                i += dos is "<>" or "!=" or ">=" or "<=" or "!<" or "!>" or "||" ? 2 : 1;
+                i += dos is "<>" or ">=" or "<=" ? 2 : 1;
                 k = 'o';
             }
             r.Add(new Tok { K = k, S = s[ini..i], V = v, P = ini });

@@ -1,5 +1,5 @@
-// TDS 7.4, the server side of what System.Data.SqlClient sends: PRELOGIN, LOGIN7, SQL batches, RPC
-// calls (procedures by name and sp_executesql) and ATTENTION. Answers are token streams.
+// TDS 7.4, the server side of what System.Data.SqlClient sends: PRELOGIN, LOGIN7, SQL batches and RPC
+// calls (procedures by name and sp_executesql). Answers are token streams.
 using System.Buffers.Binary;
 using System.Net.Sockets;
 using System.Numerics;
@@ -40,9 +40,6 @@ sealed class Sesion
                         if (b == null) throw new IOException("request before login");
                         if (tipo == 0x01) Lote(d, s);
                         else Rpc(d, s);
-                        break;
-                    case 0x06: // ATTENTION: SqlClient sends it only after the answer has come, so acknowledge it
-                        s.Done(0xFD, 0x20, -1);
                         break;
                     default:
                         s.Error(new ErrorSql(0, $"TDS message type {tipo} is not supported."));
@@ -154,9 +151,8 @@ sealed class Sesion
             object v = Valor(d, ref p);
             args.Add((n, defecto ? Ejecucion.Defecto : v));
         }
-        int estado = 0;
         bool proc = !nombre.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase);
-        Escribir(s, b.Peticion(e => estado = e.Llamar(nombre, args)), true, proc ? estado : null);
+        Escribir(s, b.Peticion(e => e.Llamar(nombre, args)), true, proc ? 0 : null);
     }
 
     static void Escribir(Salida s, List<Res> res, bool rpc, int? estado)
@@ -177,25 +173,22 @@ sealed class Sesion
         s.Done(rpc ? (byte)0xFE : (byte)0xFD, (ushort)(error ? 0x02 : 0), -1);
     }
 
-    // One RPC parameter value: TYPE_INFO, then the value, as SQLite values (see Valores).
+    // One RPC parameter value: TYPE_INFO, then the value, as SQLite values (see Valores). These are the
+    // types that SqlClient sends for the project's parameters (String, Int32, Int64, Decimal, Boolean, Byte[]).
     static object Valor(byte[] d, ref int p)
     {
         byte t = d[p++];
         int n;
         switch (t)
         {
-            case 0x1F: return null;                                       // NULL
-            case 0x30: case 0x32: case 0x34: case 0x38: case 0x7F:        // tinyint, bit, smallint, int, bigint
-            case 0x3B: case 0x3E: case 0x3C: case 0x7A: case 0x3A: case 0x3D:
-                n = t switch { 0x30 or 0x32 => 1, 0x34 => 2, 0x38 or 0x3B or 0x7A or 0x3A => 4, _ => 8 };
-                p += n;
-                return Fijo(t, d.AsSpan(p - n, n));
-            case 0x26: case 0x68: case 0x6D: case 0x6E: case 0x6F: case 0x24: // INTN, BITN, FLTN, MONEYN, DATETIMN, GUID
+            case 0x26: case 0x68:                                         // INTN, BITN
                 p++;
                 n = d[p++];
                 p += n;
-                return n == 0 ? null : Fijo(t, d.AsSpan(p - n, n));
-            case 0x6A: case 0x6C:                                         // decimal, numeric
+                if (n == 0) return null;
+                var x = d.AsSpan(p - n, n);
+                return t == 0x68 ? (x[0] != 0 ? 1L : 0L) : n == 4 ? BitConverter.ToInt32(x) : BitConverter.ToInt64(x);
+            case 0x6C:                                                    // numeric (SqlClient's decimal)
                 int esc = d[p + 2];
                 p += 3;
                 n = d[p++];
@@ -203,23 +196,9 @@ sealed class Sesion
                 if (n == 0) return null;
                 var m = new BigInteger(d.AsSpan(p - n + 1, n - 1), true);
                 return (d[p - n] == 1 ? 1 : -1) * (double)m / Math.Pow(10, esc);
-            case 0x28:                                                    // date
-                n = d[p++];
-                p += n;
-                return n == 0 ? null : Valores.Estampa(DateTime.MinValue.AddDays(Tres(d, p - 3)));
-            case 0x29: case 0x2A:                                         // time, datetime2
-                int escala = d[p++];
-                n = d[p++];
-                p += n;
-                if (n == 0) return null;
-                int lt = t == 0x29 ? n : n - 3;
-                ulong u = 0;
-                for (int i = lt - 1; i >= 0; i--) u = (u << 8) | d[p - n + i];
-                var hora = TimeSpan.FromTicks((long)u * (long)Math.Pow(10, 7 - escala));
-                return t == 0x29 ? hora.ToString(@"hh\:mm\:ss\.fffffff") : Valores.Estampa(DateTime.MinValue.AddDays(Tres(d, p - 3)) + hora);
-            case 0xA7: case 0xAF: case 0xE7: case 0xEF: case 0xA5: case 0xAD: // varchar, char, nvarchar, nchar, varbinary, binary
+            case 0xA7: case 0xE7: case 0xA5:                              // varchar, nvarchar, varbinary
                 int max = BitConverter.ToUInt16(d, p);
-                p += t is 0xA5 or 0xAD ? 2 : 7;
+                p += t == 0xA5 ? 2 : 7;
                 byte[] v;
                 if (max == 0xFFFF) v = Plp(d, ref p);
                 else
@@ -229,41 +208,15 @@ sealed class Sesion
                     v = n == 0xFFFF ? null : d[p..(p += n)];
                 }
                 return Bytes(t, v);
-            case 0x23: case 0x63: case 0x22:                              // text, ntext, image
-                p += t == 0x22 ? 4 : 9;
-                n = BitConverter.ToInt32(d, p);
-                p += 4;
-                return n == -1 ? null : Bytes(t, d[p..(p += n)]);
             default:
                 throw new NotSupportedException($"TDS type 0x{t:X2} is not supported.");
         }
     }
 
-    static int Tres(byte[] d, int p) => d[p] | d[p + 1] << 8 | d[p + 2] << 16;
-
-    static object Fijo(byte t, ReadOnlySpan<byte> v)
-    {
-        switch (t)
-        {
-            case 0x32: case 0x68: return v[0] != 0 ? 1L : 0L;
-            case 0x3B: case 0x3E: case 0x6D: return v.Length == 4 ? BitConverter.ToSingle(v) : BitConverter.ToDouble(v);
-            case 0x3C: case 0x7A: case 0x6E:
-                return (v.Length == 4 ? BitConverter.ToInt32(v) : (long)BitConverter.ToInt32(v) << 32 | BitConverter.ToUInt32(v[4..])) / 10000.0;
-            case 0x3A: case 0x3D: case 0x6F:
-                var f = v.Length == 4
-                    ? new DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(v)).AddMinutes(BitConverter.ToUInt16(v[2..]))
-                    : new DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(v)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(v[4..]) / 0.3));
-                return Valores.Estampa(f);
-            case 0x24: return new Guid(v).ToString().ToUpperInvariant();
-            default:
-                return v.Length switch { 1 => v[0], 2 => BitConverter.ToInt16(v), 4 => BitConverter.ToInt32(v), _ => BitConverter.ToInt64(v) };
-        }
-    }
-
     static object Bytes(byte t, byte[] v) => v == null ? null : t switch
     {
-        0xE7 or 0xEF or 0x63 => Encoding.Unicode.GetString(v),
-        0xA7 or 0xAF or 0x23 => Encoding.GetEncoding(1252).GetString(v),
+        0xE7 => Encoding.Unicode.GetString(v),
+        0xA7 => Encoding.GetEncoding(1252).GetString(v),
         _ => v,
     };
 
@@ -391,7 +344,6 @@ sealed class Salida
                 case 'f': w.Write((byte)0x6D); w.Write((byte)8); break;
                 case 'd': w.Write((byte)0x6A); w.Write((byte)17); w.Write(c.Prec); w.Write(c.Esc); break;
                 case 't': w.Write((byte)0x6F); w.Write((byte)8); break;
-                case 'g': w.Write((byte)0x24); w.Write((byte)16); break;
                 case 'y': w.Write((byte)0xA5); w.Write((ushort)0xFFFF); break;
                 default: w.Write((byte)0xE7); w.Write((ushort)0xFFFF); w.Write(new byte[] { 0x09, 0x04, 0xD0, 0x00, 0x34 }); break;
             }
@@ -422,9 +374,7 @@ sealed class Salida
             case 'i':
                 long l = (long)v;
                 w.Write(c.Tam);
-                if (c.Tam == 1) w.Write((byte)l);
-                else if (c.Tam == 2) w.Write((short)l);
-                else if (c.Tam == 4) w.Write((int)l);
+                if (c.Tam == 4) w.Write((int)l);
                 else w.Write(l);
                 break;
             case 'b':
@@ -447,10 +397,6 @@ sealed class Salida
                 w.Write((byte)8);
                 w.Write(dias);
                 w.Write((uint)Math.Min(25919999, Math.Round(f.TimeOfDay.TotalMilliseconds * 0.3)));
-                break;
-            case 'g':
-                w.Write((byte)16);
-                w.Write(((Guid)v).ToByteArray());
                 break;
         }
     }

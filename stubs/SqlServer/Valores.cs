@@ -13,17 +13,15 @@ static class Valores
     // Dates and times are stored as text in this one form, so that they sort and compare.
     public static string Estampa(DateTime d) => d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv);
 
-    static readonly string[] formatos = { "yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd", "yyyy-MM-ddTHH:mm:ss.FFFFFFF", "yyyyMMdd",
-        "yyyyMMdd HH:mm:ss.FFFFFFF", "yyyyMMdd HH:mm", "yyyy-MM-dd HH:mm", "yyyy/MM/dd", "yyyy/MM/dd HH:mm:ss.FFFFFFF",
-        "dd/MM/yyyy", "dd/MM/yyyy HH:mm:ss.FFFFFFF", "dd/MM/yyyy HH:mm", "d/M/yyyy", "d/M/yyyy H:mm:ss" };
+    // The stored form (also the SAT files'), the XML's and yyyyMMdd.
+    static readonly string[] formatos = { "yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm:ss.FFFFFFF", "yyyyMMdd" };
 
-    public static DateTime? Fecha(object v, long estilo = 0)
+    public static DateTime? Fecha(object v)
     {
         if (v == null) return null;
         if (v is long l) v = l.ToString(Inv);
         string s = Texto(v).Trim();
-        var f = estilo == 101 ? new[] { "MM/dd/yyyy", "M/d/yyyy" } : formatos;
-        if (DateTime.TryParseExact(s, f, Inv, DateTimeStyles.AllowWhiteSpaces, out var d)) return d;
+        if (DateTime.TryParseExact(s, formatos, Inv, DateTimeStyles.AllowWhiteSpaces, out var d)) return d;
         throw new ErrorSql(241, "Conversion failed when converting date and/or time from character string.");
     }
 
@@ -47,8 +45,7 @@ static class Valores
         return (tipo[..p].Trim(), N(0), N(1));
     }
 
-    public static bool EsTexto(string tipo) => Partir(tipo).Base is "char" or "varchar" or "nchar" or "nvarchar" or "text"
-        or "ntext" or "xml" or "sysname" or "uniqueidentifier";
+    public static bool EsTexto(string tipo) => Partir(tipo).Base is "char" or "varchar" or "nvarchar";
 
     static ErrorSql NoConvierte(object v, string tipo) => new(245,
         $"Conversion failed when converting the {(v is string ? "varchar" : "numeric")} value '{Texto(v)}' to data type {tipo}.");
@@ -68,7 +65,7 @@ static class Valores
         var (b, a, esc) = Partir(tipo);
         switch (b)
         {
-            case "bigint": case "int": case "integer": case "smallint": case "tinyint":
+            case "bigint": case "int":
                 if (v is long) return v;
                 if (v is double d) return (long)Math.Truncate(d);
                 if (v is string s && long.TryParse(s.Trim(), NumberStyles.AllowLeadingSign, Inv, out var l)) return l;
@@ -82,29 +79,17 @@ static class Valores
                     if (!double.TryParse(t, NumberStyles.Float, Inv, out _)) throw NoConvierte(v, b);
                 }
                 return Numero(v) != 0 ? 1L : 0L;
-            case "decimal": case "numeric":
+            case "decimal":
                 return Math.Round(Numero(v), esc ?? 0, MidpointRounding.AwayFromZero);
-            case "money": case "smallmoney":
-                return Math.Round(Numero(v), 4, MidpointRounding.AwayFromZero);
-            case "float": case "real":
-                return Numero(v);
-            case "datetime": case "smalldatetime": case "datetime2": case "date":
-                var f = Fecha(v, estilo).Value;
-                return Estampa(b == "date" ? f.Date : f);
-            case "uniqueidentifier":
-                if (!Guid.TryParse(Texto(v), out var g))
-                    throw new ErrorSql(8169, "Conversion failed when converting from a character string to uniqueidentifier.");
-                return g.ToString().ToUpperInvariant();
-            case "varbinary": case "binary": case "image":
+            case "datetime":
+                return Estampa(Fecha(v).Value);
+            case "varbinary":
                 return v as byte[] ?? Encoding.UTF8.GetBytes(Texto(v));
-            case "char": case "varchar": case "nchar": case "nvarchar": case "text": case "ntext": case "sysname": case "xml":
+            case "char": case "varchar": case "nvarchar":
+                // A stored date in style 112 (yyyyMMdd) or 120 (yyyy-MM-dd HH:mm:ss).
                 string x = Texto(v);
                 if (estilo != 0 && v is string && x.Length >= 10 && DateTime.TryParseExact(x, formatos[0], Inv, 0, out var fe))
-                    x = fe.ToString(estilo switch
-                    {
-                        101 => "MM/dd/yyyy", 103 => "dd/MM/yyyy", 104 => "dd.MM.yyyy", 105 => "dd-MM-yyyy", 108 => "HH:mm:ss",
-                        112 => "yyyyMMdd", 120 => "yyyy-MM-dd HH:mm:ss", 23 => "yyyy-MM-dd", _ => "yyyy-MM-dd HH:mm:ss.fff",
-                    }, Inv);
+                    x = fe.ToString(estilo == 112 ? "yyyyMMdd" : "yyyy-MM-dd HH:mm:ss", Inv);
                 return a != null && x.Length > a ? x[..a.Value] : x;
             default:
                 return v;
@@ -122,7 +107,6 @@ static class Valores
             case 'f': return Numero(v);
             case 'd': return v is long l ? (decimal)l : Math.Round((decimal)Numero(v), c.Esc, MidpointRounding.AwayFromZero);
             case 't': return Fecha(v).Value;
-            case 'g': return v is byte[] g && g.Length == 16 ? new Guid(g) : Guid.Parse(Texto(v));
             case 'y': return v as byte[] ?? Encoding.UTF8.GetBytes(Texto(v));
             default: return Texto(v);
         }
@@ -139,50 +123,14 @@ static class Valores
 
     static object N(object v) => v is DBNull ? null : v;
 
-    static DateTime Sumar(string parte, long n, DateTime d) => parte switch
-    {
-        "year" or "yy" or "yyyy" => d.AddYears((int)n),
-        "month" or "mm" or "m" => d.AddMonths((int)n),
-        "day" or "dd" or "d" or "dayofyear" or "dy" => d.AddDays(n),
-        "week" or "wk" or "ww" => d.AddDays(7 * n),
-        "hour" or "hh" => d.AddHours(n),
-        "minute" or "mi" or "n" => d.AddMinutes(n),
-        "second" or "ss" or "s" => d.AddSeconds(n),
-        _ => throw new ErrorSql(155, $"'{parte}' is not a recognized dateadd option."),
-    };
-
-    static long Diferencia(string parte, DateTime a, DateTime b) => parte switch
-    {
-        "year" or "yy" or "yyyy" => b.Year - a.Year,
-        "month" or "mm" or "m" => (b.Year - a.Year) * 12 + b.Month - a.Month,
-        "day" or "dd" or "d" => (long)(b.Date - a.Date).TotalDays,
-        "hour" or "hh" => (long)(b - a).TotalHours,
-        "minute" or "mi" or "n" => (long)(b - a).TotalMinutes,
-        "second" or "ss" or "s" => (long)(b - a).TotalSeconds,
-        _ => throw new ErrorSql(155, $"'{parte}' is not a recognized datediff option."),
-    };
-
     // The T-SQL functions that SQLite lacks, under their T-SQL names (see the translator for the rest).
     public static void Registrar(SqliteConnection c)
     {
         c.CreateFunction("tsql_cast", (object v, string t) => Convertir(N(v), t));
         c.CreateFunction("tsql_cast", (object v, string t, object e) => Convertir(N(v), t, N(e) is long l ? l : 0));
         c.CreateFunction("getdate", () => Estampa(DateTime.Now));
-        c.CreateFunction("getutcdate", () => Estampa(DateTime.UtcNow));
-        c.CreateFunction("sysdatetime", () => Estampa(DateTime.Now));
-        c.CreateFunction("newid", () => Guid.NewGuid().ToString().ToUpperInvariant());
         c.CreateFunction("datalength", (object v) => N(v) switch { null => null, byte[] y => (object)(long)y.Length, _ => (long)Encoding.Unicode.GetByteCount(Texto(v)) });
-        c.CreateFunction("len", (object v) => N(v) == null ? null : (object)(long)Texto(v).TrimEnd(' ').Length);
         c.CreateFunction("left", (object v, object n) => N(v) == null ? null : Texto(v)[..(int)Math.Min(Texto(v).Length, Math.Max(0, Numero(n)))]);
         c.CreateFunction("right", (object v, object n) => N(v) == null ? null : Texto(v)[(int)Math.Max(0, Texto(v).Length - Math.Max(0, Numero(n)))..]);
-        c.CreateFunction("charindex", (object a, object s) => N(a) == null || N(s) == null ? null
-            : (object)(long)(Texto(s).IndexOf(Texto(a), StringComparison.OrdinalIgnoreCase) + 1));
-        c.CreateFunction("year", (object v) => (long?)Fecha(N(v))?.Year);
-        c.CreateFunction("month", (object v) => (long?)Fecha(N(v))?.Month);
-        c.CreateFunction("day", (object v) => (long?)Fecha(N(v))?.Day);
-        c.CreateFunction("dateadd", (string p, object n, object d) => N(n) == null || N(d) == null ? null
-            : Estampa(Sumar(p.ToLowerInvariant(), (long)Numero(n), Fecha(d).Value)));
-        c.CreateFunction("datediff", (string p, object a, object b) => N(a) == null || N(b) == null ? null
-            : (object)Diferencia(p.ToLowerInvariant(), Fecha(a).Value, Fecha(b).Value));
     }
 }
