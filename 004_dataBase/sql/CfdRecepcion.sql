@@ -480,8 +480,10 @@ BEGIN
 
     IF @opcion = 'RollBackCrp'
     BEGIN
+        DECLARE @pagado decimal(18,2)
+        SET @pagado = (SELECT pdImpPagado FROM recepcion_pagoParcialidad WHERE pdCfdId = @cfdId AND pdParcialidad = @parcialidadPago)
         DELETE FROM recepcion_pagoParcialidad WHERE pdCfdId = @cfdId AND pdParcialidad = @parcialidadPago
-        UPDATE recepcion_cfd SET peTotalAcumulado = peTotalAcumulado - @montoPago, peTotalInsoluto = peTotalInsoluto + @montoPago WHERE cfdId = @cfdId
+        UPDATE recepcion_cfd SET peTotalAcumulado = peTotalAcumulado - @pagado, peTotalInsoluto = peTotalInsoluto + @pagado WHERE cfdId = @cfdId AND @pagado IS NOT NULL
     END
 
     IF @opcion = 'ValidarEgreso'

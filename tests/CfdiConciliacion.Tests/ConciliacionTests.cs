@@ -147,6 +147,15 @@ namespace CfdiConciliacion.Tests
             Assert.True(c.RollBackCrp(), c.Resultado);
             Assert.Equal("0.00/0.00/100.00/1", Saldo(a));
             Assert.Equal("0.00/0.00/100.00/1", Saldo(b));
+
+            // The second payment of instalment 1 fails; only the stored one is reverted.
+            c = new Conciliacion { Conexion = Cfd, DoctosRelacionados = new[] {
+                new ClassDoctoRelacionado { IdDocumento = a, NumParcialidad = 1, ImpPagado = 40 },
+                new ClassDoctoRelacionado { IdDocumento = a, NumParcialidad = 1, ImpPagado = 50 } } };
+            Assert.False(c.CargarArrCrp());
+            Assert.Equal("CRP111-4", c.ErrorCodigo);
+            Assert.True(c.RollBackCrp(), c.Resultado);
+            Assert.Equal("0.00/0.00/100.00/1", Saldo(a));
         }
 
         [Fact]
