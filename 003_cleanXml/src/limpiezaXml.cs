@@ -42,9 +42,9 @@ namespace cleanXml
                 xml = xml.Replace("\u009D", "&#157;");
                 xml = xml.Replace("\u00A0", "&#160;");
                 xml = xml.Replace("¡", "&#161;");
-                xml = xml.Replace("’", "&#146;");
-                xml = xml.Replace("“", "&#147;");
-                xml = xml.Replace("”", "&#148;");
+                xml = xml.Replace("’", "&#8217;");
+                xml = xml.Replace("“", "&#8220;");
+                xml = xml.Replace("”", "&#8221;");
                 xml = xml.Replace("¢", "&#162;");
                 xml = xml.Replace("£", "&#163;");
                 xml = xml.Replace("¤", "&#164;");

@@ -11,6 +11,7 @@ namespace cleanXml.Tests
             var limpieza = new limpiezaXml();
             Assert.Equal("A&#241;o &amp; &quot;x&quot; &apos;y&apos; &lt;a&gt;",
                 limpieza.limpiarAtributo("Año & \"x\" 'y' <a>"));
+            Assert.Equal("&#8220;z&#8221; &#8217;", limpieza.limpiarAtributo("“z” ’"));
             Assert.Equal("", limpieza.limpiarAtributo(null));
         }
 
