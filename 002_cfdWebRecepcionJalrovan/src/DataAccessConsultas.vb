@@ -21,7 +21,7 @@ Partial Public Class DataAccess
             Next
 
             If Not db.SqlExecuteSp(conexion, "[dbo].[sp_othCfd]", objParameter, dt, 30) Then
-                _daError = db._dbError
+                _daError = db._dbError.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(vbCrLf, " ")
                 Return False
             End If
 

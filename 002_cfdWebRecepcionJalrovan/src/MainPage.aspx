@@ -69,11 +69,21 @@
         Voucher <input type="text" name="voucherCFD" /> XML <input type="file" name="archivo" accept=".xml" />
         <input type="submit" value="Validar" />
     </form>
-    <form method="post" action="remote.aspx?opcion=uploadFiles" enctype="multipart/form-data">
+    <form method="post" action="remote.aspx?opcion=uploadFiles" enctype="multipart/form-data" onsubmit="return enviarOctetos(this)">
         Tipo <select name="cmp"><option value="I">Ingreso, traslado y nomina</option><option value="E">Nota de credito</option><option value="P">Pago</option></select>
         XML <input type="file" name="archivo" accept=".xml" />
         <input type="submit" value="Validar (carga multiple)" />
     </form>
+    <script>
+        // uploadFiles lee el xml de la parte application/octet-stream, como la envia un cargador multiple.
+        function enviarOctetos(f) {
+            var datos = new FormData(), a = f.archivo.files[0];
+            datos.append('cmp', f.cmp.value);
+            datos.append('archivo', new Blob([a], { type: 'application/octet-stream' }), a.name);
+            fetch(f.action, { method: 'POST', body: datos }).then(function (r) { return r.text(); }).then(function (t) { document.body.textContent = t; });
+            return false;
+        }
+    </script>
     <form method="post" action="remote.aspx?opcion=LoadValidacion"><input type="submit" value="Resultado de la ultima validacion" /></form>
     <form method="post" action="remote.aspx?opcion=insMontosE">
         Id de la nota de credito <input type="text" name="cfdIdE" /> Total <input type="text" name="totalE" />

@@ -13,6 +13,8 @@ Public Class ValidarCFD
     ' El Eltavo de este sitio (eltavo.vb) solo guarda la version; el validador es el de CfdiEltavo.
     Private _dllValidacion As New Global.CfdiEltavo.Clases.Eltavo()
     Private limpieza As New cleanXml.limpiezaXml
+    'El xml cargado; el componente libera el suyo al terminar de validar
+    Private xmlDoc As System.Xml.XmlDocument
 
     'Datos de la sesion que remote asigna antes de validar
     Public Property Rfc2 As String = String.Empty
@@ -100,7 +102,7 @@ Public Class ValidarCFD
     ''' Carga en el componente el xml, los filtros de RFC, la licencia y las banderas de validacion.
     ''' </summary>
     Public Function CargaVariables() As Boolean
-        Dim xmlDoc As New System.Xml.XmlDocument
+        xmlDoc = New System.Xml.XmlDocument
 
         Try
             _strEstatus = "1"
@@ -150,7 +152,7 @@ Public Class ValidarCFD
     Private Sub CargaEgresos()
         Dim rel As CfdiConciliacion.Clases.ClassCfdiRelacionados
 
-        For Each nodo As System.Xml.XmlNode In _dllValidacion.Xml.SelectNodes("//*[local-name()='CfdiRelacionado']/@UUID")
+        For Each nodo As System.Xml.XmlNode In xmlDoc.SelectNodes("//*[local-name()='CfdiRelacionado']/@UUID")
             rel = New CfdiConciliacion.Clases.ClassCfdiRelacionados
             rel.CfdiRelacionado = nodo.Value
             listEgresos.Add(rel)

@@ -81,7 +81,7 @@ Partial Public Class remote
                             If Contenido.IndexOf("FECHA DE PAGO") > 0 Then
                                 Contenido = Contenido.Substring(Contenido.IndexOf("FECHA DE PAGO"))
                                 Contenido = Contenido.Substring(0, Contenido.LastIndexOf("|") + 1).TrimEnd()
-                                txtLines.AddRange(Contenido.Split(New String() {Environment.NewLine}, StringSplitOptions.None))
+                                txtLines.AddRange(Contenido.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None))
 
                                 If txtLines.Count > 0 Then
                                     If Not objFunc.LeerTxt(txtLines, outPut, arrPagos) Then

@@ -167,8 +167,9 @@ BEGIN
     -- opens his session. A user who left a session open ends it with logoutUser.
     IF @opcion = 'loginLic'
     BEGIN
-        SELECT CASE WHEN CAST(u.[201PASSWORD] AS varbinary(200)) <> CAST(@password AS varbinary(200)) THEN 'Password incorrecto'
-                WHEN u.[201ESTATUSSESION] = 1 THEN 'El usuario ya tiene una sesion activa' ELSE '' END AS Descripcion,
+        SELECT CASE WHEN CAST(u.[201PASSWORD] AS varbinary(200)) = CAST(@password AS varbinary(200))
+                THEN CASE WHEN u.[201ESTATUSSESION] = 1 THEN 'El usuario ya tiene una sesion activa' ELSE '' END
+                ELSE 'Password incorrecto' END AS Descripcion,
             l.[001rfcEmisor] AS RfcEmisor, u.[201USUARIO], u.[201ID]
         FROM T201_Usuario u INNER JOIN T001_Licencia l ON l.[001idLic] = u.[201idLic]
         WHERE l.[001grupo] = @grupo AND u.[201USUARIO] = @usuario

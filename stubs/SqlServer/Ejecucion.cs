@@ -437,9 +437,14 @@ sealed class Ejecucion
                 int c = Analizador.Cierre(t, i + 1);
                 string tipo = TipoConversion(t, i, c, out int x, out int y);
                 var estilo = u == "CONVERT" ? Partes(t, i + 2, c).Skip(2).FirstOrDefault() : default;
-                sb.Append("tsql_cast(").Append(Trad(t, x, y)).Append(", '").Append(tipo).Append('\'');
-                if (estilo != default) sb.Append(", ").Append(Trad(t, estilo.Item1, estilo.Item2));
-                sb.Append(')');
+                // varbinary is SQLite's own CAST AS BLOB: a function's empty blob would come back NULL.
+                if (Valores.Partir(tipo).Base == "varbinary") sb.Append("CAST(").Append(Trad(t, x, y)).Append(" AS BLOB)");
+                else
+                {
+                    sb.Append("tsql_cast(").Append(Trad(t, x, y)).Append(", '").Append(tipo).Append('\'');
+                    if (estilo != default) sb.Append(", ").Append(Trad(t, estilo.Item1, estilo.Item2));
+                    sb.Append(')');
+                }
                 i = c;
             }
             else if (llamada && u == "ISNULL") sb.Append("ifnull");

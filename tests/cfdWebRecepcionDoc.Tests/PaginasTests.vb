@@ -60,6 +60,13 @@ Public Class PaginasTests
     End Sub
 
     <Fact>
+    Public Sub Una_pagina_que_falla_lleva_a_Error()
+        Dim destino = Pedir("remote.aspx").Headers.Location.OriginalString
+        Assert.StartsWith("/src/Error.aspx", destino)
+        Assert.Contains("<h1>Error</h1>", Texto(destino))
+    End Sub
+
+    <Fact>
     Public Sub BtnSoporte_responde_que_el_soporte_esta_activo()
         Assert.Equal("{ success:true, msg:'1'}", Texto("remote.aspx?opcion=btnSoporte"))
     End Sub

@@ -11,7 +11,7 @@ Public Class PagosTests
         Dim f = Navegador.Factura("PG", "1", "20240105", 116D)
         Dim xml = "<?xml version=""1.0"" encoding=""UTF-8""?><Pagos><Pago FechaPago=""15/03/2024"" MontoPagado=""40.00"" Parcialidad=""1"" UUIDPrincipal=""" & f(1) & """ Mensaje="""" Factoraje=""""/></Pagos>"
         Assert.Contains("Pagos cargados correctamente", n.Subir("cargarPago", "pagos.xml", Encoding.UTF8.GetBytes(xml), "text/xml"))
-        Dim txt = "FECHA DE PAGO|MONTO PAGADO|PARCIALIDAD|UUID PRINCIPAL|MENSAJE|FACTORAJE|" & vbLf & "16/03/2024|30.50|2|" & f(1) & "|||" & vbLf
+        Dim txt = "FECHA DE PAGO|MONTO PAGADO|PARCIALIDAD|UUID PRINCIPAL|MENSAJE|FACTORAJE|" & vbCrLf & "16/03/2024|30.50|2|" & f(1) & "|||" & vbLf
         Assert.Contains("Pagos cargados correctamente", n.Subir("cargarPago", "pagos.txt", Encoding.UTF8.GetBytes(txt), "text/plain"))
         Dim libro = Navegador.Libro({"FECHA DE PAGO", "MONTO PAGADO", "PARCIALIDAD", "UUID PRINCIPAL", "MENSAJE", "FACTORAJE"}, {"17/03/2024", "20", "3", f(1), "", ""})
         Assert.Contains("Pagos cargados correctamente", n.Subir("cargarPago", "pagos.xlsx", libro, "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"))

@@ -7,9 +7,10 @@ Public Class SesionTests
     Public Sub Login_ConPasswordCorrecto_Entra_ConOtroONinguno_No()
         Dim n As New Navegador With {.Usuario = Navegador.Alta()}
         Assert.Equal("True|Password incorrecto", Navegador.Json(n.Remote("login", "user", n.Usuario, "pass", "clave123@"))("msg"))
+        Assert.Equal("True|Password incorrecto", Navegador.Json(n.Remote("login", "user", n.Usuario, "pass", " "))("msg"))
         Assert.Equal("False|Usuario o password incorrecto", Navegador.Json(n.Remote("login", "user", "nadie" & n.Usuario, "pass", Navegador.Clave))("msg"))
-        ' Sin el parametro pass la pagina falla, sin dar sesion.
-        Assert.ThrowsAny(Of Exception)(Function() n.Remote("login", "user", n.Usuario))
+        ' Sin el parametro pass la pagina falla y lleva a la de error (customErrors), sin dar sesion.
+        Assert.Contains("Ocurrio un error en la aplicacion", n.Remote("login", "user", n.Usuario))
         Dim r = Navegador.Json(n.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
         Assert.True(CBool(r("success")))
         Assert.Equal("True|Correcto", r("msg"))
@@ -22,7 +23,7 @@ Public Class SesionTests
         Dim otro As New Navegador With {.Usuario = n.Usuario}
         ' Con la sesion abierta no se entra de nuevo hasta que logoutUser la termina con las credenciales.
         Assert.Contains("ya tiene una sesion activa", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
-        Assert.Contains("credenciales proporcionadas", otro.Remote("logoutUser", "user", n.Usuario, "pass", "otra", "pass2", "", "captcha", ""))
+        Assert.Contains("credenciales proporcionadas", otro.Remote("logoutUser", "user", n.Usuario, "pass", "", "pass2", "", "captcha", ""))
         Assert.Contains("ha sido finalizada correctamente", otro.Remote("logoutUser", "user", n.Usuario, "pass", Navegador.Clave, "pass2", "", "captcha", ""))
         Assert.Contains("success:true", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
 

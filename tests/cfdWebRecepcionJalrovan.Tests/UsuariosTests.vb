@@ -21,7 +21,9 @@ Public Class UsuariosTests
         Assert.Contains("Usuario Almacenado Correctamente", n.Remote("insUsuario", "usrName", nuevo, "usrNombre", "Ana", "usrApP", "Lopez", "usrApM", "Diaz",
             "usrCorreo", nuevo & "@localhost", "usrCC", "", "usrCCO", "", "usrFRFC", "aaa010101aaa", "usrFRFCR", "", "usrPCarga", "true", "usrPDescarga", "false",
             "usrPVer", "true", "usrPAceptar", "false", "usrCargaPago", "true", "usrBloqueado", "false", "usrAplicarReglaC", "false"))
-        Assert.Contains("UNIQUE KEY", n.Remote("insUsuario", "usrName", nuevo, "usrNombre", "Otra", "usrCorreo", "x@localhost"))
+        Dim repetido = n.Remote("insUsuario", "usrName", nuevo, "usrNombre", "Otra", "usrCorreo", "x@localhost")
+        Assert.Contains("UNIQUE KEY", repetido)
+        Assert.DoesNotContain(vbLf, repetido)
 
         ' El correo de alta trae el password con el que el usuario entra, con sus permisos.
         Dim ana As New Navegador

@@ -109,7 +109,7 @@ Public Class ViewerTests
         Dim n = Navegador.Entrar()
         Dim liga = Navegador.Json(n.Remote("encriptarParams", "param1", "xml", "param2", "1"))("msg").ToString()
         Assert.Equal("Sesion expirada", New Navegador().Viewer(liga).Content.ReadAsStringAsync().Result)
-        Assert.False(n.Viewer(liga.Substring(1)).IsSuccessStatusCode)
+        Assert.Contains("Ocurrio un error en la aplicacion", Navegador.Texto(n.Viewer(liga.Substring(1))))
     End Sub
 
 End Class
