@@ -512,9 +512,10 @@ Public Class ValidarCFD
             'determinar si el comprobante es CFDI o no
             estNames = New XmlNamespaceManager(xmlDoc.NameTable)
             estNames.AddNamespace("cfdi", "http://www.sat.gob.mx/cfd/3")
+            estNames.AddNamespace("ns", "http://www.sat.gob.mx/cfd/2")
 
             ' version="3.2" splits to "3" and reads the cfd/3 namespace with "rfc"; "2.2" reads
-            ' unqualified nodes; a root without lowercase "version" is read in cfd/3 with "Rfc".
+            ' the cfd/2 namespace with "rfc"; a root without lowercase "version" is read in cfd/3 with "Rfc".
             If Me.xmlDoc.DocumentElement.Attributes.GetNamedItem("version") IsNot Nothing Then
                 Dim versioncfd As String = Me.xmlDoc.DocumentElement.Attributes.GetNamedItem("version").Value
                 Dim versionSplit() As String = versioncfd.Split(New [Char]() {"."c})
@@ -523,7 +524,7 @@ Public Class ValidarCFD
                     Me._boolCfdi = True
                     Me._strRfcReceptor = Me.xmlDoc.DocumentElement.SelectSingleNode("/cfdi:Comprobante/cfdi:Receptor", estNames).Attributes.GetNamedItem("rfc").Value
                 Else
-                    Me._strRfcReceptor = Me.xmlDoc.DocumentElement.SelectSingleNode("/Comprobante/Receptor").Attributes.GetNamedItem("rfc").Value
+                    Me._strRfcReceptor = Me.xmlDoc.DocumentElement.SelectSingleNode("/ns:Comprobante/ns:Receptor", estNames).Attributes.GetNamedItem("rfc").Value
                 End If
             Else
                 Me._boolCfdi = True

@@ -777,11 +777,12 @@ Public Class remote
                 nmFile = xmlData.Substring(xmlData.IndexOf("filename") + 10, xmlData.IndexOf("Content-Type") - 3 - (xmlData.IndexOf("filename") + 10))
                 nmFile = nmFile.Substring(nmFile.LastIndexOf("\") + 1, nmFile.Length - (nmFile.LastIndexOf("\") + 1))
 
-                xmlData = xmlData.Substring(xmlData.IndexOf("Content-Type: text/xml") + 22, (xmlData.LastIndexOf(">") + 1) - (xmlData.IndexOf("Content-Type: text/xml") + 22)).Trim
-                xmlData = xmlData.Substring(xmlData.IndexOf("<"), (xmlData.LastIndexOf(">") + 1) - xmlData.IndexOf("<")).Trim
-                xmlData = xmlData.Substring(0, xmlData.LastIndexOf("Comprobante>") + 12)
+                xmlData = xmlData.Substring(xmlData.IndexOf("Content-Type: text/xml") + 22)
+                xmlData = xmlData.Substring(0, xmlData.LastIndexOf(">") + 1).Trim
 
                 If xmlData.Trim.Length > 0 Then
+                    xmlData = xmlData.Substring(xmlData.IndexOf("<"), (xmlData.LastIndexOf(">") + 1) - xmlData.IndexOf("<")).Trim
+                    xmlData = xmlData.Substring(0, xmlData.LastIndexOf("Comprobante>") + 12)
                     valida = validar.validarXML(xmlData, nmFile)
                     If valida Then
                         Resultado = "{ success:true, msg:'" + validar._resultado + "' , id:'" + LcSession.Session("cfdid") + "'}"
@@ -1571,6 +1572,9 @@ Public Class remote
                     Dim fechaSAT As String = String.Empty
 
                     For i As Integer = 0 To _dllValidacion.RegistroListasNegras.listRecords.Count - 1
+                        fechaDOF = String.Empty
+                        fechaSAT = String.Empty
+                        respuesta = String.Empty
 
                         If _dllValidacion.RegistroListasNegras.listRecords(i).dofPubDate <> Nothing Then
                             fechaDOF = _dllValidacion.RegistroListasNegras.listRecords(i).dofPubDate.ToString().Substring(0, 10).ToString().Replace("-", "")
@@ -1665,6 +1669,9 @@ Public Class remote
                     For e = 0 To rfcEmisor.Split(",").Count - 1
                         If newDatos.ContainsKey(rfcEmisor.Split(",")(e)) Then
                             For i As Integer = 0 To newDatos(rfcEmisor.Split(",")(e).ToString).listRecords.Count - 1
+                                fechaDOF = String.Empty
+                                fechaSAT = String.Empty
+                                respuesta = String.Empty
 
                                 If newDatos(rfcEmisor.Split(",")(e).ToString).listRecords(i).dofPubDate <> Nothing Then
                                     fechaDOF = newDatos(rfcEmisor.Split(",")(e).ToString).listRecords(i).dofPubDate.ToString().Substring(0, 10).ToString().Replace("-", "")

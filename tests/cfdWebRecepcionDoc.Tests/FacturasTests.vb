@@ -20,12 +20,14 @@ Public Class FacturasTests
         Dim n = Sitio.Unico(), rfcR = "CPR" & n & "A1", uuid = Guid.NewGuid().ToString().ToUpper()
         Dim s = Sesion("u" & n, rfcR)
         s.Receptor(rfcR)
-        Dim cuerpo = "--b" & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""cfdi.xml""" & vbCrLf & "Content-Type: text/xml" & vbCrLf & vbCrLf &
-                     Sitio.Cfdi("A", "1", "2019-05-10T10:00:00", "EPR010203AB4", rfcR, uuid) & vbCrLf & "--b--" & vbCrLf
-        Dim contenido As New StringContent(cuerpo)
-        contenido.Headers.ContentType = MediaTypeHeaderValue.Parse("multipart/form-data; boundary=b")
+        Dim Carga = Function(xml As String)
+                        Dim contenido As New StringContent("--b" & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""cfdi.xml""" & vbCrLf &
+                                                           "Content-Type: text/xml" & vbCrLf & vbCrLf & xml & vbCrLf & "--b--" & vbCrLf)
+                        contenido.Headers.ContentType = MediaTypeHeaderValue.Parse("multipart/form-data; boundary=b")
+                        Return s.Enviar("uploadFile", contenido)
+                    End Function
 
-        Dim r = s.Enviar("uploadFile", contenido)
+        Dim r = Carga(Sitio.Cfdi("A", "1", "2019-05-10T10:00:00", "EPR010203AB4", rfcR, uuid))
         Assert.StartsWith($"{{ success:false, msg:'Comprobante Invalido <br><br>Sin licencia valida para el RFC {rfcR} en la aplicacion 1<br><br>", r)
         Assert.EndsWith("<br>401<br>validaLicencia<br>401-2'}", r)
         Assert.StartsWith("{""totalCount"":""14"",""data"":[{""id"":1,""validacion"":""Valida Licencia"",""resultado"":""0""},{""id"":2,""validacion"":""XML Valido"",""resultado"":""-1""},",
@@ -33,6 +35,13 @@ Public Class FacturasTests
         Dim correo = Sitio.Correo($"u{n}@localhost")
         Assert.Contains($"Subject: CFD Manager Recepcion EPR010203AB4 {uuid}", correo)
         Assert.Contains($"filename=EPR010203AB4_{uuid}_correo.pdf", correo)
+
+        ' Un CFD 2.2 (espacio cfd/2) llega tambien a la licencia; un archivo vacio no se valida
+        Assert.StartsWith($"{{ success:false, msg:'Comprobante Invalido <br><br>Sin licencia valida para el RFC {rfcR} en la aplicacion 1<br><br>",
+                          Carga($"<?xml version=""1.0"" encoding=""UTF-8""?><Comprobante xmlns=""http://www.sat.gob.mx/cfd/2"" version=""2.2"" serie=""A"" folio=""2"" " &
+                                $"fecha=""2011-05-10T10:00:00"" subTotal=""100.00"" total=""116.00""><Emisor rfc=""EPR010203AB4""/><Receptor rfc=""{rfcR}""/>" &
+                                "<Conceptos><Concepto cantidad=""1"" descripcion=""Servicio"" valorUnitario=""100.00"" importe=""100.00""/></Conceptos><Impuestos/></Comprobante>"))
+        Assert.Equal("{ success:false, msg:'Documento vacio'}", Carga(""))
     End Sub
 
     <Fact>
@@ -73,14 +82,16 @@ Public Class FacturasTests
 
     <Fact>
     Public Sub Bitacora_de_listas_negras_del_emisor_y_del_usuario()
-        Dim s As New Sitio, n = Sitio.Unico(), rfc = "PRE" & n & "A1"
+        Dim s As New Sitio, n = Sitio.Unico(), rfc = "PRE" & n & "A1", rfcN = "NLO" & n & "A1"
         Sitio.ListaNegra(rfc, "Presunto")
+        Sitio.ListaNegra(rfcN, "no localizado")
         Dim registro = $"{{""bitRfc"":""{rfc}"",""bitFechaPublicacionDOF"":""2019/01/15"",""bitFechaPublicacionSAT"":""2019/01/10"",""bitEstatusListasNegras"":"
         Assert.Equal($"{{""totalCount"":""1"",""data"":[{registro}""3""}}]}}", s.Remote("loadBitacoraLN", "rfcEmisor", rfc))
         Assert.Equal("{""totalCount"":""0"",""data"":[]}", s.Remote("loadBitacoraLN", "rfcEmisor", "NUE" & n & "A1"))
 
-        s.Alta("u" & n, rfc, "")
-        Assert.Equal($"{{""totalCount"":""1"",""data"":[{registro}""Presunto""}}]}}", s.Remote("loadBitacoraLNUsuarios", "IdUsuario", s.IdUsuario("u" & n)))
+        s.Alta("u" & n, rfc & "," & rfcN, "")
+        Assert.Equal($"{{""totalCount"":""2"",""data"":[{registro}""Presunto""}},{{""bitRfc"":""{rfcN}"",""bitFechaPublicacionDOF"":"""",""bitFechaPublicacionSAT"":""2019/01/10"",""bitEstatusListasNegras"":""""}}]}}",
+                     s.Remote("loadBitacoraLNUsuarios", "IdUsuario", s.IdUsuario("u" & n)))
     End Sub
 
     ' uploadPdfExtra guarda el PDF y el PDF extra de una factura
