@@ -22,4 +22,10 @@ if libre 14330; then dotnet build stubs/SqlServer/SqlServer.csproj --nologo -v q
 iniciar sqlserver 14330 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll 14330 004_dataBase/sql tests/dataBase.Tests/sql "$run/sql"
 if libre 18080; then dotnet build stubs/Services/Services.csproj --nologo -v q -clp:ErrorsOnly; fi
 iniciar services 18080 dotnet stubs/Services/bin/Debug/net10.0/Services.dll 18080 "$run/records"
+# The sites' blacklist API login (Web.config UsuarioApi|ContrasenaApi), once, in the blacklist's users.
+api() { sed -n "s/.*key=\"$2\" value=\"\([^\"]*\)\".*/\1/p" "$1/Web.config"; }
+for sitio in 002_cfdWebRecepcionJalrovan 007_cfdWebRecepcionDoc; do
+  par="$(api $sitio UsuarioApi)|$(api $sitio ContrasenaApi)"
+  grep -qxF "$par" "$run/records/listanegra-usuarios.txt" 2>/dev/null || echo "$par" >> "$run/records/listanegra-usuarios.txt"
+done
 iniciar correo 2525 python3 -m smtpd -n -c DebuggingServer 127.0.0.1:2525

@@ -42,7 +42,7 @@ namespace CfdiEltavo.Tests
         }
 
         static void Registro(string archivo, string texto) =>
-            File.WriteAllText(Path.Combine(Environment.GetEnvironmentVariable("SERVICES_RECORDS"), archivo), texto);
+            File.AppendAllText(Path.Combine(Environment.GetEnvironmentVariable("SERVICES_RECORDS"), archivo), texto);
 
         [Fact]
         public void ComprobanteValidarTerminaEnLaLicencia()

@@ -67,9 +67,8 @@ Public Class Sitio
         If Not File.Exists(ruta) OrElse Not File.ReadAllLines(ruta).Contains(linea) Then File.AppendAllText(ruta, linea & vbLf)
     End Sub
 
-    ' Credenciales del sitio (Web.config UsuarioApi/ContrasenaApi) y un RFC con su estatus en la lista negra
+    ' Un RFC con su estatus en la lista negra (host/start-deps.sh deja las credenciales del sitio)
     Public Shared Sub ListaNegra(ByVal rfc As String, ByVal estatus As String)
-        Registro("listanegra-usuarios.txt", "recepcion|recepcion")
         Registro("listanegra-rfcs.txt", rfc & "|" & estatus & "|CONTRIBUYENTE " & rfc & "|2019-01-10|2019-01-15")
     End Sub
 
