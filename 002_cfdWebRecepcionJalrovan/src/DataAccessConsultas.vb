@@ -184,16 +184,16 @@ Partial Public Class DataAccess
         Return ejecutarOpcion(_sqlConexion, "getFacturas", dt, "@serie", serie, "@folio", folio, "@rfcE", rfcE, "@rfcR", rfcR, "@fecha1", fecha1, "@fecha2", fecha2, "@sort", sort, "@dir", dir, "@oc", oc, "@estatus", estatus, "@usrRfc", usrRfc, "@usrRfc2", usrRfc2, "@usrAdmin", usrAdmin, "@usuario", usuario, "@usrAceptar", usrAceptar, "@estatusPago", estatusPago)
     End Function
 
-    Public Function getFacturasImpuestos(ByVal fecInicial As String, ByVal fecFinal As String, ByVal estatus As String, ByVal filtro As String, ByVal dia As String, ByVal mes As String, ByVal columnas As String, ByVal orden As String, ByVal buscar As String, ByVal tipoBuscar As String, ByVal usrRfc As String, ByVal usrRfc2 As String, ByVal usrAdmin As String, ByVal usuario As String, ByVal usrAceptar As String, ByVal row As String, ByRef dt As DataTable) As Boolean
-        Return ejecutarOpcion(_sqlConexion, "getFacturasImpuestos", dt, "@fecha1", fecInicial, "@fecha2", fecFinal, "@estatus", estatus, "@sort", columnas, "@dir", orden, "@usrRfc", usrRfc, "@usrRfc2", usrRfc2, "@usrAdmin", usrAdmin, "@usuario", usuario, "@usrAceptar", usrAceptar)
+    Public Function getFacturasImpuestos(ByVal serie As String, ByVal folio As String, ByVal rfcE As String, ByVal rfcR As String, ByVal fecha1 As String, ByVal fecha2 As String, ByVal sort As String, ByVal dir As String, ByVal oc As String, ByVal estatus As String, ByVal usrRfc As String, ByVal usrRfc2 As String, ByVal usrAdmin As String, ByVal usuario As String, ByVal usrAceptar As String, ByVal estatusPago As String, ByRef dt As DataTable) As Boolean
+        Return ejecutarOpcion(_sqlConexion, "getFacturasImpuestos", dt, "@serie", serie, "@folio", folio, "@rfcE", rfcE, "@rfcR", rfcR, "@fecha1", fecha1, "@fecha2", fecha2, "@sort", sort, "@dir", dir, "@oc", oc, "@estatus", estatus, "@usrRfc", usrRfc, "@usrRfc2", usrRfc2, "@usrAdmin", usrAdmin, "@usuario", usuario, "@usrAceptar", usrAceptar, "@estatusPago", estatusPago)
     End Function
 
     Public Function getNCPagos(ByVal serie As String, ByVal folio As String, ByVal rfcE As String, ByVal rfcR As String, ByVal fecha1 As String, ByVal fecha2 As String, ByVal sort As String, ByVal dir As String, ByVal tipoComprobante As String, ByVal estatus As String, ByVal voucher As String, ByRef dt As DataTable) As Boolean
         Return ejecutarOpcion(_sqlConexion, "getNCPagos", dt, "@serie", serie, "@folio", folio, "@rfcE", rfcE, "@rfcR", rfcR, "@fecha1", fecha1, "@fecha2", fecha2, "@sort", sort, "@dir", dir, "@tipoComprobante", tipoComprobante, "@estatus", estatus, "@voucher", voucher)
     End Function
 
-    Public Function getNCPagosImpuestos(ByVal serie As String, ByVal folio As String, ByVal estatus As String, ByVal filtro As String, ByVal fecha As String, ByVal fechaPago As String, ByVal columnas As String, ByVal orden As String, ByVal dia As String, ByVal mes As String, ByVal numFactura As String, ByRef dt As DataTable) As Boolean
-        Return ejecutarOpcion(_sqlConexion, "getNCPagosImpuestos", dt, "@serie", serie, "@folio", folio, "@estatus", estatus, "@fecha1", fecha, "@sort", columnas, "@dir", orden)
+    Public Function getNCPagosImpuestos(ByVal serie As String, ByVal folio As String, ByVal rfcE As String, ByVal rfcR As String, ByVal fecha1 As String, ByVal fecha2 As String, ByVal sort As String, ByVal dir As String, ByVal tipoComprobante As String, ByVal estatus As String, ByVal voucher As String, ByRef dt As DataTable) As Boolean
+        Return ejecutarOpcion(_sqlConexion, "getNCPagosImpuestos", dt, "@serie", serie, "@folio", folio, "@rfcE", rfcE, "@rfcR", rfcR, "@fecha1", fecha1, "@fecha2", fecha2, "@sort", sort, "@dir", dir, "@tipoComprobante", tipoComprobante, "@estatus", estatus, "@voucher", voucher)
     End Function
 
     Public Function loadRelacionados(ByVal cfdId As String, ByRef dt As DataTable) As Boolean

@@ -58,6 +58,8 @@
             <option>generarXLS</option><option>generarXlsEP</option><option>generarXLSImpuestos</option><option>generarXLSImpuestosCRP</option><option>downloadDocs</option></select>
         Id(s) o parametros <input type="text" name="param2" />
         <input type="submit" value="Liga del documento" />
+        <br />Reportes de Excel: fecha1,fecha2,serie,folio,rfcE,rfcR,oc,estatus,tipo,estatusPago (generarXlsEP: fecha1,fecha2,serie,folio,rfcE,rfcR,tipoComprobante,estatus,voucher;
+        generarXLSImpuestosCRP: fecha,fechaPago,serie,folio,rfcE,rfcR,tipoComprobante,estatus,voucher), fechas yyyy/MM/dd
     </form>
     <form method="get" action="Viewer.aspx">
         Liga <input type="text" name="params" /> <input type="submit" value="Ver" />

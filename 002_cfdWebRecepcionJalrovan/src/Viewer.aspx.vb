@@ -724,7 +724,7 @@ Public Class Viewer
             Dim orden As String = "ASC"
             Dim tipo As String = items.Split(",")(8)
             Dim row As String = items.Split(",")(9)
-            If DataAccess.getFacturas("", "", "", "", fecInicial, fecFinal, columnas, orden, "", estatusReport, Session("usrRfc"), Session("usrRfc2"), Session("usrAdmin"), Session("usuario"), Session("usrAceptar"), "", dt) Then
+            If DataAccess.getFacturas(fecInicial, fecFinal, estatusReport, filtroReport, diaInicial, mesInicial, columnas, orden, buscar, tipoBuscar, Session("usrRfc"), Session("usrRfc2"), Session("usrAdmin"), Session("usuario"), Session("usrAceptar"), row, dt) Then
 
 
                 If dt.Rows.Count > 0 Then
@@ -952,7 +952,7 @@ Public Class Viewer
             Dim perf As String = items.Split(",")(8)
             Dim paginacion As Integer = 0
 
-            If DataAccess.getNCPagos("", "", "", "", fecInicial, fecFinal, columnas, orden, "", estatusReport, "", dt) Then
+            If DataAccess.getNCPagos(fecInicial, fecFinal, estatusReport, filtroReport, diaInicial, mesInicial, columnas, orden, buscar, tipoBuscar, perf, dt) Then
 
                 Dim workbook As New MemoryStream()
                 Using package As New ExcelPackage(workbook)

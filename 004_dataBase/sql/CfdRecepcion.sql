@@ -247,7 +247,9 @@ BEGIN
             INNER JOIN recepcion_estatusPagoEnc p ON p.estatusPagoEncId = c.estatusPagoEncId
         WHERE (ISNULL(@serie, '') = '' OR c.cfdSerie = @serie) AND (ISNULL(@folio, '') = '' OR c.cfdFolio = @folio)
             AND (ISNULL(@rfcE, '') = '' OR c.cfdEmisorRfc = @rfcE) AND (ISNULL(@rfcR, '') = '' OR c.cfdReceptorRfc = @rfcR)
-            AND (ISNULL(@fecha1, '') = '' OR c.cfdFecha >= @fecha1) AND (ISNULL(@fecha2, '') = '' OR c.cfdFecha <= @fecha2)
+            -- The CRP report's second date is the payment date (pagado).
+            AND (ISNULL(@fecha1, '') = '' OR c.cfdFecha >= @fecha1) AND (ISNULL(@fecha2, '') = ''
+                OR (@opcion = 'getNCPagosImpuestos' AND c.cfdFechaPago = @fecha2) OR (@opcion <> 'getNCPagosImpuestos' AND c.cfdFecha <= @fecha2))
             AND (ISNULL(@oc, '') = '' OR c.cfdOc = @oc) AND (ISNULL(@estatus, '') = '' OR c.cfdEstatusId = @estatus)
             AND (ISNULL(@estatusPago, '') = '' OR c.estatusPagoEncId = @estatusPago) AND (ISNULL(@voucher, '') = '' OR c.cfdVoucher = @voucher)
             -- getNCPagos lists credit notes and payment receipts; a user who is not an administrator sees

@@ -71,20 +71,25 @@ Public Class ViewerTests
         Dim fecha = Dia(), serie = Navegador.Unico()
         Dim i = Navegador.Factura(serie, "1", fecha.ToString("yyyyMMdd"), 116D)
         Dim e = Navegador.Factura(serie, "2", fecha.ToString("yyyyMMdd"), 16D, "E", estatus:="2")
-        Dim periodo = fecha.ToString("yyyyMMdd") & "," & fecha.ToString("yyyyMMdd")
+        Dim e2 = Navegador.Factura(serie, "3", fecha.ToString("yyyyMMdd"), 10D, "E")
 
-        ' SpreadsheetGear: la hoja "Format Sheet" de la plantilla, con el nombre del dia y mes
-        Dim xls = New HSSFWorkbook(New MemoryStream(Bytes(n.Viewer("generarXLS", "05,01," & periodo & ",,,,,,"), "application/vnd.ms-excel")))
-        Dim hoja = xls.GetSheet("05_01")
+        ' SpreadsheetGear: la hoja "Format Sheet" de la plantilla, con el nombre de las fechas; la lista es
+        ' fecha1,fecha2,serie,folio,rfcE,rfcR,oc,estatus,tipo,estatusPago
+        Dim xls = New HSSFWorkbook(New MemoryStream(Bytes(n.Viewer("generarXLS", fecha.ToString("yyyyMMdd,yyyyMMdd,") & serie & ",2,,,,,,"), "application/vnd.ms-excel")))
+        Dim hoja = xls.GetSheet(fecha.ToString("yyyyMMdd_yyyyMMdd"))
         Assert.Equal(1, xls.NumberOfSheets)
-        Assert.Equal({"SERIE", serie, serie}, {hoja.GetRow(0).GetCell(1).StringCellValue, hoja.GetRow(1).GetCell(1).StringCellValue, hoja.GetRow(2).GetCell(1).StringCellValue})
-        Assert.Equal("Comprobante no valido fiscalmente", hoja.GetRow(2).GetCell(17).StringCellValue)
+        Assert.Equal({"SERIE", serie, "Comprobante no valido fiscalmente"}, {hoja.GetRow(0).GetCell(1).StringCellValue, hoja.GetRow(1).GetCell(1).StringCellValue, hoja.GetRow(1).GetCell(17).StringCellValue})
+        Assert.Equal(1, hoja.LastRowNum)
 
-        ' EPPlus: las notas de credito y pagos del periodo en una hoja nueva; los dos reportes de la plantilla EPO VF
-        For Each reporte In {"generarXlsEP|" & periodo & ",|" & e(0), "generarXLSImpuestos|" & periodo & ",|" & i(0) & e(0),
-                             "generarXLSImpuestosCRP|" & serie & ",,|" & e(0)}
+        ' EPPlus: las notas de credito y pagos en una hoja nueva; los dos reportes de la plantilla EPO VF. El de
+        ' CRP toma como segunda fecha la de pago.
+        Dim pago = fecha.AddDays(3)
+        Navegador.Sql("CfdRecepcion", "EXEC sp_othCfd @opcion = 'pagoVoucherCfd', @cfdId = @p0, @fecha = @p1", e(0), pago.ToString("yyyyMMdd"))
+        Navegador.Sql("CfdRecepcion", "EXEC sp_othCfd @opcion = 'pagoVoucherCfd', @cfdId = @p0, @fecha = @p1", e2(0), pago.AddDays(1).ToString("yyyyMMdd"))
+        Dim periodo = fecha.ToString("yyyy/MM/dd,") & pago.ToString("yyyy/MM/dd,") & serie
+        For Each reporte In {"generarXlsEP|,2,,,,,|" & e(0), "generarXLSImpuestos|,1,,,,,,|" & i(0), "generarXLSImpuestosCRP|,,,,,,|" & e(0)}
             Dim p = reporte.Split("|"c)
-            Using libro As New ExcelPackage(New MemoryStream(Bytes(n.Viewer(p(0), fecha.ToString("yyyy/MM/dd,yyyy/MM,") & p(1) & ",,,,,"), "application/vnd.ms-excel")))
+            Using libro As New ExcelPackage(New MemoryStream(Bytes(n.Viewer(p(0), periodo & p(1)), "application/vnd.ms-excel")))
                 Dim ws = libro.Workbook.Worksheets(1)
                 Assert.Equal(If(p(0) = "generarXlsEP", "Facturas Seleccionadas", "EPO VF"), ws.Name)
                 Assert.Equal({"ID", "SERIE"}, {ws.Cells(1, 1).Text, ws.Cells(1, 2).Text})
