@@ -284,8 +284,10 @@ BEGIN
         SELECT RIGHT(cfdUUID, 7) AS cfdUUID, cfdTotal FROM recepcion_cfd WHERE cfdId = @cfdId
     END
 
+    -- A file field left empty is none: the file stored before stays.
     IF @opcion = 'insPdfOc'
-        UPDATE recepcion_cfd SET cfdPdf = @pdf, cfdPdfExtra = @pdfOc WHERE cfdId = @cfdId
+        UPDATE recepcion_cfd SET cfdPdf = CASE WHEN DATALENGTH(@pdf) > 0 THEN @pdf ELSE cfdPdf END,
+            cfdPdfExtra = CASE WHEN DATALENGTH(@pdfOc) > 0 THEN @pdfOc ELSE cfdPdfExtra END WHERE cfdId = @cfdId
 
     IF @opcion = 'insComment'
     BEGIN
@@ -352,7 +354,7 @@ BEGIN
 
     -- Documents of an invoice (Viewer); a PDF of one byte is none.
     IF @opcion = 'getPdfFile'
-        SELECT ISNULL(cfdPdf, 0x00) AS cfdPdf, cfdPdfExtra, cfdEmisorRfc, cfdSerie, cfdFolio, cfdVersion, cfdUUID FROM recepcion_cfd WHERE cfdId = @cfdId
+        SELECT CASE WHEN DATALENGTH(cfdPdf) > 0 THEN cfdPdf ELSE 0x00 END AS cfdPdf, cfdPdfExtra, cfdEmisorRfc, cfdSerie, cfdFolio, cfdVersion, cfdUUID FROM recepcion_cfd WHERE cfdId = @cfdId
 
     IF @opcion = 'getPdf'
         SELECT x.xmlDoc, x.coDetalle, c.cfdVersion, l.fileLogotipo, x.sesatDetalle, c.cfdEmisorRfc, c.cfdSerie, c.cfdFolio, c.cfdUUID
@@ -360,7 +362,7 @@ BEGIN
         WHERE c.cfdId = @cfdId
 
     IF @opcion = 'getOcFile'
-        SELECT ISNULL(cfdPdfExtra, 0x00) AS cfdPdfExtra FROM recepcion_cfd WHERE cfdId = @cfdId
+        SELECT CASE WHEN DATALENGTH(cfdPdfExtra) > 0 THEN cfdPdfExtra ELSE 0x00 END AS cfdPdfExtra FROM recepcion_cfd WHERE cfdId = @cfdId
 
     IF @opcion = 'getXml'
         SELECT x.xmlDoc, c.cfdEmisorRfc, c.cfdSerie, c.cfdFolio FROM recepcion_cfd c INNER JOIN recepcion_xml x ON x.xmlCfdId = c.cfdId WHERE c.cfdId = @cfdId
@@ -370,8 +372,23 @@ BEGIN
             LEFT JOIN recepcion_Logotipos l ON l.fileRfcReceptor = c.cfdReceptorRfc
         WHERE c.cfdId = @cfdId AND x.xmlValidacion <> ''
 
+    -- The validation XML of a stored invoice, in the shape of an upload's (ValidarCFD.enviaCorreo, RptMail).
     IF @opcion = 'setXmlVal'
-        SELECT '0' AS resultado, xmlCfdId AS cfdid, xmlValidacion FROM recepcion_xml WHERE xmlCfdId = @cfdId
+    BEGIN
+        IF EXISTS (SELECT cfdId FROM recepcion_cfd WHERE cfdId = @cfdId)
+            SELECT '0' AS resultado, cfdId AS cfdid, '<?xml version="1.0" encoding="UTF-8"?><Correo><Archivo nombre="' + REPLACE(REPLACE(REPLACE(cfdArchivo, '&', '&amp;'), '<', '&lt;'), '"', '&quot;')
+                + '" fechaRecepcion="' + SUBSTRING(cfdFechaRecepcion, 1, 4) + '/' + SUBSTRING(cfdFechaRecepcion, 5, 2) + '/' + SUBSTRING(cfdFechaRecepcion, 7, 2)
+                + ' ' + SUBSTRING(cfdHoraRecepcion, 1, 2) + ':' + SUBSTRING(cfdHoraRecepcion, 3, 2) + ':' + SUBSTRING(cfdHoraRecepcion, 5, 2)
+                + '" resultado="' + CASE WHEN cfdEstatusId = 2 THEN 'Comprobante Invalido' ELSE 'Comprobante Valido' END
+                + '"/><Emisor rfc="' + REPLACE(REPLACE(REPLACE(cfdEmisorRfc, '&', '&amp;'), '<', '&lt;'), '"', '&quot;') + '" nombre="' + REPLACE(REPLACE(REPLACE(cfdEmisorNombre, '&', '&amp;'), '<', '&lt;'), '"', '&quot;')
+                + '"/><Receptor rfc="' + REPLACE(REPLACE(REPLACE(cfdReceptorRfc, '&', '&amp;'), '<', '&lt;'), '"', '&quot;') + '" nombre="' + REPLACE(REPLACE(REPLACE(cfdReceptorNombre, '&', '&amp;'), '<', '&lt;'), '"', '&quot;')
+                + '"/><Comprobante serie="' + REPLACE(REPLACE(REPLACE(cfdSerie, '&', '&amp;'), '<', '&lt;'), '"', '&quot;') + '" folio="' + REPLACE(REPLACE(REPLACE(cfdFolio, '&', '&amp;'), '<', '&lt;'), '"', '&quot;')
+                + '" fecha="' + SUBSTRING(cfdFecha, 1, 4) + '-' + SUBSTRING(cfdFecha, 5, 2) + '-' + SUBSTRING(cfdFecha, 7, 2)
+                + '" version="' + cfdVersion + '" uuid="' + cfdUUID + '" total="' + CAST(cfdTotal AS varchar(20)) + '"/></Correo>' AS xmlValidacion
+            FROM recepcion_cfd WHERE cfdId = @cfdId
+        ELSE
+            SELECT '1' AS resultado, @cfdId AS cfdid, '' AS xmlValidacion
+    END
 
     -- Vouchers: the ten columns of ExcelProcessor.headersInfoVouchers, in order.
     IF @opcion = 'getVouchersByStatusId'

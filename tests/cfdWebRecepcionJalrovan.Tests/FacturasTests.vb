@@ -80,7 +80,12 @@ Public Class FacturasTests
         Dim pdf = Encoding.ASCII.GetBytes("%PDF-1.4 factura")
         Dim oc = Encoding.ASCII.GetBytes("%PDF-1.4 orden de compra")
         Assert.Contains("no es un archivo PDF", n.Subir("uploadPDF_OC", {Tuple.Create("f.txt", pdf, "text/plain"), Tuple.Create("oc.txt", oc, "text/plain")}, "cfdId", id))
+        ' Un campo de archivo vacio no guarda nada: el anexo no esta, y luego queda el guardado antes.
+        Dim vacio = Tuple.Create("", New Byte() {}, "application/octet-stream")
+        n.Subir("uploadPDF_OC", {Tuple.Create("f.pdf", pdf, "application/pdf"), vacio}, "cfdId", id)
+        Assert.Contains("Anexo no ha sido Almacenado", Navegador.Texto(n.Viewer("oc", id)))
         Assert.Contains("Archivo Almacenado Correctamente", n.Subir("uploadPDF_OC", {Tuple.Create("f.pdf", pdf, "application/pdf"), Tuple.Create("oc.pdf", oc, "application/pdf")}, "cfdId", id))
+        n.Subir("uploadPDF_OC", {Tuple.Create("f.pdf", pdf, "application/pdf"), vacio}, "cfdId", id)
         Dim r = Navegador.Sql("CfdRecepcion", "SELECT cfdPdf, cfdPdfExtra FROM recepcion_cfd WHERE cfdId = @p0", id).Rows(0)
         Assert.Equal(pdf, CType(r(0), Byte()))
         Assert.Equal(oc, CType(r(1), Byte()))

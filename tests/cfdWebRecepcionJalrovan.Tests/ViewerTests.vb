@@ -38,6 +38,12 @@ Public Class ViewerTests
         Assert.Equal(pdf, Bytes(n.Viewer("pdf", f(0)), "application/pdf"))
         Assert.Equal(oc, Bytes(n.Viewer("oc", f(0)), "application/pdf"))
 
+        ' Sin xml de validacion guardado se arma del comprobante; un id que no existe no tiene.
+        texto = Navegador.TextoPdf(Bytes(n.Viewer("val", f(0)), "application/pdf"))
+        Assert.Contains("(resultado: Comprobante Valido) Tj", texto)
+        Assert.Contains("(nombre: EMISOR) Tj", texto)
+        Assert.Contains("no se Almaceno", Navegador.Texto(n.Viewer("val", "0")))
+
         Navegador.Sql("CfdRecepcion", "EXEC sp_othCfd @opcion = 'insXmlVal', @cfdId = @p0, @xmlVal = @p1", f(0),
                       "<Correo><Archivo nombre=""f.xml"" resultado=""Sin licencia valida""/><Comprobante uuid=""" & uuid & """/></Correo>")
         texto = Navegador.TextoPdf(Bytes(n.Viewer("val", f(0)), "application/pdf"))
