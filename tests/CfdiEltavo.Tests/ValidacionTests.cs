@@ -61,6 +61,30 @@ namespace CfdiEltavo.Tests
             Assert.Equal("-1", e.ArrValidacion[2, 1]);
             Assert.Equal("6F1A3C2E-8B4D-4E5F-9A01-23456789ABCD", e.Uuid);
             Assert.Equal("?re=EPR010203AB4&rr=CPR040506CD7&tt=0000000116.000000&id=6F1A3C2E-8B4D-4E5F-9A01-23456789ABCD", e.QR);
+
+            // A CFDI 3.0 reads its own stamp, and a CFD 2.2 without a Complemento adds no schema.
+            string cuerpo = " fecha=\"2011-05-10T10:00:00\" total=\"116.00\" tipoDeComprobante=\"ingreso\"><{0}:Emisor rfc=\"EPR010203AB4\"/>"
+                + "<{0}:Receptor rfc=\"CPR040506CD7\"/><{0}:Conceptos/><{0}:Impuestos/>{1}</{0}:Comprobante>";
+            e.Xml = Documento("<cfdi:Comprobante xmlns:cfdi=\"http://www.sat.gob.mx/cfd/3\" version=\"3.0\"" + string.Format(cuerpo, "cfdi",
+                "<cfdi:Complemento><tfd:TimbreFiscalDigital xmlns:tfd=\"http://www.sat.gob.mx/TimbreFiscalDigital\" UUID=\"0A1B2C3D-4E5F-6071-8293-A4B5C6D7E8F9\" FechaTimbrado=\"2011-05-10T10:05:00\"/></cfdi:Complemento>"));
+            Assert.False(e.Comprobante_Validar());
+            Assert.Equal("401-2", e.RechazoId);
+            Assert.Equal("0A1B2C3D-4E5F-6071-8293-A4B5C6D7E8F9", e.Uuid);
+            e.Xml = Documento("<ns:Comprobante xmlns:ns=\"http://www.sat.gob.mx/cfd/2\" version=\"2.2\"" + string.Format(cuerpo, "ns", ""));
+            Assert.False(e.Comprobante_Validar());
+            Assert.Equal("401-2", e.RechazoId);
+            Assert.True(e.AgregaEsquemaXSD(), e.Resultado);
+        }
+
+        [Fact]
+        public void Esquema33AceptaCfdiRelacionadosYConfirmacion()
+        {
+            var opciones = new XmlReaderSettings { ValidationType = ValidationType.Schema };
+            opciones.Schemas.Add(null, Path.Combine(Bin, "Esquemas", "2017", "cfdv33.xsd"));
+            string xml = Datos("cfdi33.xml").Replace(" LugarExpedicion=", " Confirmacion=\"ECVH1\" LugarExpedicion=").Replace("<cfdi:Emisor",
+                "<cfdi:CfdiRelacionados TipoRelacion=\"01\"><cfdi:CfdiRelacionado UUID=\"0A1B2C3D-4E5F-6071-8293-A4B5C6D7E8F9\"/></cfdi:CfdiRelacionados><cfdi:Emisor");
+            using (var lector = XmlReader.Create(new StringReader(xml), opciones))
+                while (lector.Read()) { }
         }
 
         // The validator passes the data file as it is ("" is returned for true) and gives rechazoId once
@@ -179,6 +203,11 @@ namespace CfdiEltavo.Tests
             Assert.Equal("LN100-1000", e.RechazoId);
             Assert.Equal("2019-01-10", e.RegistroListasNegras.listRecords[0].satPubDate);
 
+            Assert.True(e.validaListaNegra("EPR010203AB4"));
+            Assert.Equal("Confiable", e.EstatusListasNegras);
+
+            // Each login frees its connection: more logins than Mono's two per host leave one for the query.
+            for (int i = 0; i < 3; i++) Assert.True(new ListaNegraSAT().obtenerTokenApi());
             Assert.True(e.validaListaNegra("EPR010203AB4"));
             Assert.Equal("Confiable", e.EstatusListasNegras);
         }

@@ -3010,11 +3010,11 @@ namespace CfdiEltavo.Clases
 
                     case "2.2":
                         #region 2.2
-                        if (cfdi.comprobante20.Complemento.Any.Length > 0)
+                        if (cfdi.comprobante22.Complemento != null && cfdi.comprobante22.Complemento.Any.Length > 0)
                         {
-                            for (int i = 0; i < cfdi.comprobante20.Complemento.Any.Length; i++)
+                            for (int i = 0; i < cfdi.comprobante22.Complemento.Any.Length; i++)
                             {
-                                if (!AgregaNS(cfdi.comprobante20.Complemento.Any[i].LocalName.ToString().ToLower()))
+                                if (!AgregaNS(cfdi.comprobante22.Complemento.Any[i].LocalName.ToString().ToLower()))
                                 {
                                     return false;
                                 }

@@ -334,22 +334,20 @@ namespace CfdiEltavo.Clases
         public String getTFD(CFDI cfdi, String atributo)
         {   //se inicializa string vacio
             String sReturn = string.Empty;
-            //si CFDI objeto comprobante32.Complemento NO ES nulo
-            if (cfdi.comprobante32.Complemento != null)
-            {   // CFDI objeto comprobante32.Complemento.Any NO ES nulo
-                if (cfdi.comprobante32.Complemento.Any != null)
-                {   // para cada uno de las CFDI objeto comprobante32.Complemento.Any, recorremos correspondiente al tamaño de la lista
-                    for (int i = 0; i < cfdi.comprobante32.Complemento.Any.Length; i++)
-                    {   // si el nombre del nodo de CFDI objeto comprobante32.Complemento.Any(i),es igual a la cadena TimbreFiscalDigital
-                        // If there is more than one stamp, the last one that has the attribute
-                        // wins. An attribute that is not found leaves the empty string.
-                        if (cfdi.comprobante32.Complemento.Any[i].LocalName.Equals("TimbreFiscalDigital"))
-                        {   //si el atributo del nodo de CFDI objeto comprobante32.Complemento.Any(i)
-                            //no es nulo, se devuelve el valor
-                            if (cfdi.comprobante32.Complemento.Any[i].Attributes.GetNamedItem(atributo) != null)
-                            {
-                                sReturn = cfdi.comprobante32.Complemento.Any[i].Attributes.GetNamedItem(atributo).Value;
-                            }
+            XmlElement[] any = complemento3x(cfdi);
+            // si los nodos del Complemento NO SON nulos
+            if (any != null)
+            {   // para cada uno de los nodos del Complemento, recorremos correspondiente al tamaño de la lista
+                for (int i = 0; i < any.Length; i++)
+                {   // si el nombre del nodo any(i),es igual a la cadena TimbreFiscalDigital
+                    // If there is more than one stamp, the last one that has the attribute
+                    // wins. An attribute that is not found leaves the empty string.
+                    if (any[i].LocalName.Equals("TimbreFiscalDigital"))
+                    {   //si el atributo del nodo any(i)
+                        //no es nulo, se devuelve el valor
+                        if (any[i].Attributes.GetNamedItem(atributo) != null)
+                        {
+                            sReturn = any[i].Attributes.GetNamedItem(atributo).Value;
                         }
                     }
                 }
@@ -362,20 +360,24 @@ namespace CfdiEltavo.Clases
         {
             String sReturn = string.Empty;
             int iNum = 0;
-            if (cfdi.comprobante32.Complemento != null)
+            XmlElement[] any = complemento3x(cfdi);
+            if (any != null)
             {
-                if (cfdi.comprobante32.Complemento.Any != null)
+                for (int i = 0; i < any.Length; i++)
                 {
-                    for (int i = 0; i < cfdi.comprobante32.Complemento.Any.Length; i++)
+                    if (any[i].LocalName.Equals("TimbreFiscalDigital"))
                     {
-                        if (cfdi.comprobante32.Complemento.Any[i].LocalName.Equals("TimbreFiscalDigital"))
-                        {
-                            iNum++;
-                        }
+                        iNum++;
                     }
                 }
             }
             return iNum;
+        }
+
+        // The Complemento nodes of a 3.0 document (comprobante30) or a 3.2 one (comprobante32); null without them.
+        XmlElement[] complemento3x(CFDI cfdi)
+        {
+            return cfdi.comprobante30 != null ? cfdi.comprobante30.Complemento?.Any : cfdi.comprobante32.Complemento?.Any;
         }
 
         public int getComplemento32(CFDI cfdi, string nombreComplemento)

@@ -52,13 +52,15 @@ namespace CfdiEltavo.Clases
                 httpRequest.PreAuthenticate = true;
 
                 httpRequest.Headers.Add("authorization: Basic " + strAuthorization + " ");
-                var httpResponse = (HttpWebResponse)httpRequest.GetResponse();
-                for (int intIndice = 0; intIndice < httpResponse.Headers.Count; intIndice++)
+                using (var httpResponse = (HttpWebResponse)httpRequest.GetResponse())
                 {
-                    if (httpResponse.Headers[intIndice].ToString().ToLower() == "authorization")
+                    for (int intIndice = 0; intIndice < httpResponse.Headers.Count; intIndice++)
                     {
-                        this._strToken ="Authorization: "+ httpResponse.Headers[intIndice + 1].ToString();
-                        break;
+                        if (httpResponse.Headers[intIndice].ToString().ToLower() == "authorization")
+                        {
+                            this._strToken ="Authorization: "+ httpResponse.Headers[intIndice + 1].ToString();
+                            break;
+                        }
                     }
                 }
                 if (string.IsNullOrEmpty(_strToken)) {
