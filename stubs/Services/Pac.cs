@@ -3,7 +3,7 @@
 // of the request against the certificate inside it, and answers per UUID with SAT's codes from its records:
 //   pac-usuarios.txt    one "usuario|contraseña" a line
 //   pac-peticiones.txt  one "UUID|RFC receptor" a line for each pending cancellation request; the
-//                       answer given is appended to the line ("|Aceptacion" or "|Rechazo").
+//                       answer given is appended to the line ("|Aceptacion" or "|Rechazo"; any other is refused).
 using System.Security.Cryptography.X509Certificates;
 using System.Security.Cryptography.Xml;
 using System.Xml;
@@ -47,6 +47,8 @@ static class Pac
         string rfcReceptor = solicitud.DocumentElement.GetAttribute("RfcReceptor");
         string uuid = solicitud.SelectSingleNode("/s:SolicitudAceptacionRechazo/s:Folios/s:UUID", ns)?.InnerText;
         string respuesta = solicitud.SelectSingleNode("/s:SolicitudAceptacionRechazo/s:Folios/s:Respuesta", ns)?.InnerText;
+        if (respuesta != "Aceptacion" && respuesta != "Rechazo")
+            return Resultado(false, "La respuesta debe ser Aceptacion o Rechazo", null, null);
 
         // SAT's code from the pending request of the UUID
         var archivo = Path.Combine(records, "pac-peticiones.txt");

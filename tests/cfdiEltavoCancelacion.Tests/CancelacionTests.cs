@@ -144,6 +144,12 @@ namespace cfdiEltavoCancelacion.Tests
             Assert.Equal("{ success:true, msg:'Se recibió la respuesta de la petición de forma exitosa<br><br>Estatus: Cancelación aceptada'}", e.Respuesta);
             Assert.Equal("2", Estatus(uuid));
             Assert.Contains("<EstatusUUID>1000</EstatusUUID>", Sql("SELECT ACUSE FROM recepcion_PeticionCancelacion WHERE UUID = @p0", uuid).ToString());
+
+            // Any other answer is refused and the request stays pending.
+            uuid = Uuid(); id = Peticion(uuid, Rfc, DateTime.Now.ToString("yyyyMMdd"));
+            e = Ejecuta("aceptarRechazar", "{\"Id\":\"" + id + "\",\"RfcReceptor\":\"" + Rfc + "\",\"Uuid\":\"" + uuid + "\",\"Respuesta\":\"Acepta\"}");
+            Assert.StartsWith("{ success:false", e.Respuesta);
+            Assert.Equal("1", Estatus(uuid));
         }
 
         [Fact]
