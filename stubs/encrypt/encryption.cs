@@ -1,7 +1,7 @@
 // Stand-in for the in-house "encrypt" library (its encryption class), which is not in the
 // repository. Rijndael (AES) in CBC mode with a key derived from the pass phrase and salt
 // (PasswordDeriveBytes with the given hash name and iterations, keySize bits); the IV is the
-// ASCII text of initVector, cut or zero-padded to the 16-byte block. The cipher text is Base64.
+// ASCII text of initVector, 16 characters for the 16-byte block. The cipher text is Base64.
 using System;
 using System.Security.Cryptography;
 using System.Text;
@@ -35,12 +35,9 @@ namespace encrypt
         private static RijndaelManaged Cipher(string passPhrase, string saltValue, string hashAlgorithm,
                                               int passwordIterations, string initVector, int keySize)
         {
-            var iv = new byte[16];
-            byte[] ivText = Encoding.ASCII.GetBytes(initVector);
-            Array.Copy(ivText, iv, Math.Min(iv.Length, ivText.Length));
             using (var derive = new PasswordDeriveBytes(passPhrase, Encoding.ASCII.GetBytes(saltValue), hashAlgorithm, passwordIterations))
             {
-                return new RijndaelManaged { Mode = CipherMode.CBC, Key = derive.GetBytes(keySize / 8), IV = iv };
+                return new RijndaelManaged { Mode = CipherMode.CBC, Key = derive.GetBytes(keySize / 8), IV = Encoding.ASCII.GetBytes(initVector) };
             }
         }
     }

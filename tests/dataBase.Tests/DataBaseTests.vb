@@ -13,10 +13,10 @@ Public Class DataBaseTests
     <Fact>
     Public Sub TextoSinFilasYConFilas()
         Dim db As New dataBase.dataBase()
-        Dim clave = NuevaClave()
-        Assert.True(db.SqlExecuteQuery(Conexion, "INSERT INTO Prueba (clave, monto, activo) VALUES ('" & clave & "', '12.50', 'false')"))
+        Assert.True(db.SqlExecuteQuery(Conexion, "DELETE FROM Prueba WHERE clave = 'sin parametros'"))
+        Assert.True(db.SqlExecuteQuery(Conexion, "INSERT INTO Prueba (clave, monto, activo) VALUES ('sin parametros', '12.50', 'false')"))
         Dim datos As DataTable = Nothing
-        Assert.True(db.SqlExecuteQuery(Conexion, "SELECT clave, monto, activo FROM [dbo].[Prueba] WHERE clave = '" & clave & "'", datos))
+        Assert.True(db.SqlExecuteQuery(Conexion, "SELECT clave, monto, activo FROM [dbo].[Prueba] WHERE clave = 'sin parametros'", datos))
         Assert.Equal(1, datos.Rows.Count)
         Assert.Equal(12.5D, CDec(datos.Rows(0)("monto")))
         Assert.Equal(False, datos.Rows(0)("activo"))
