@@ -20,14 +20,14 @@ Public Class FacturasTests
         Dim n = Sitio.Unico(), rfcR = "CPR" & n & "A1", uuid = Guid.NewGuid().ToString().ToUpper()
         Dim s = Sesion("u" & n, rfcR)
         s.Receptor(rfcR)
-        Dim Carga = Function(xml As String)
+        Dim cargar = Function(xml As String)
                         Dim contenido As New StringContent("--b" & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""cfdi.xml""" & vbCrLf &
                                                            "Content-Type: text/xml" & vbCrLf & vbCrLf & xml & vbCrLf & "--b--" & vbCrLf)
                         contenido.Headers.ContentType = MediaTypeHeaderValue.Parse("multipart/form-data; boundary=b")
                         Return s.Enviar("uploadFile", contenido)
                     End Function
 
-        Dim r = Carga(Sitio.Cfdi("A", "1", "2019-05-10T10:00:00", "EPR010203AB4", rfcR, uuid))
+        Dim r = cargar(Sitio.Cfdi("A", "1", "2019-05-10T10:00:00", "EPR010203AB4", rfcR, uuid))
         Assert.StartsWith($"{{ success:false, msg:'Comprobante Invalido <br><br>Sin licencia valida para el RFC {rfcR} en la aplicacion 1<br><br>", r)
         Assert.EndsWith("<br>401<br>validaLicencia<br>401-2'}", r)
         Assert.StartsWith("{""totalCount"":""14"",""data"":[{""id"":1,""validacion"":""Valida Licencia"",""resultado"":""0""},{""id"":2,""validacion"":""XML Valido"",""resultado"":""-1""},",
@@ -38,10 +38,10 @@ Public Class FacturasTests
 
         ' Un CFD 2.2 (espacio cfd/2) llega tambien a la licencia; un archivo vacio no se valida
         Assert.StartsWith($"{{ success:false, msg:'Comprobante Invalido <br><br>Sin licencia valida para el RFC {rfcR} en la aplicacion 1<br><br>",
-                          Carga($"<?xml version=""1.0"" encoding=""UTF-8""?><Comprobante xmlns=""http://www.sat.gob.mx/cfd/2"" version=""2.2"" serie=""A"" folio=""2"" " &
+                          cargar($"<?xml version=""1.0"" encoding=""UTF-8""?><Comprobante xmlns=""http://www.sat.gob.mx/cfd/2"" version=""2.2"" serie=""A"" folio=""2"" " &
                                 $"fecha=""2011-05-10T10:00:00"" subTotal=""100.00"" total=""116.00""><Emisor rfc=""EPR010203AB4""/><Receptor rfc=""{rfcR}""/>" &
                                 "<Conceptos><Concepto cantidad=""1"" descripcion=""Servicio"" valorUnitario=""100.00"" importe=""100.00""/></Conceptos><Impuestos/></Comprobante>"))
-        Assert.Equal("{ success:false, msg:'Documento vacio'}", Carga(""))
+        Assert.Equal("{ success:false, msg:'Documento vacio'}", cargar(""))
     End Sub
 
     <Fact>
