@@ -329,6 +329,7 @@ namespace CfdiConciliacion.Clases
             DataAccess dataAccess = new DataAccess();
             dataAccess.Conexion = this.strConexion;
             int TotalPago;
+            strUuidsError = String.Empty;
             List<ClassDoctoRelacionado> listDoctoRel = new List<ClassDoctoRelacionado>();
             try
             {
@@ -451,6 +452,7 @@ namespace CfdiConciliacion.Clases
             dataAccess.Conexion = this.strConexion;
             try
             {
+                strUuidsError = String.Empty;
                 if (arrDoctoRel == null)
                 {
                     strErrorClase = "Conciliacion";
@@ -617,6 +619,7 @@ namespace CfdiConciliacion.Clases
             dataAccess.Conexion = this.strConexion;
             try
             {
+                strUuidsError = String.Empty;
                 if (arrCfdiRel == null)
                 {
                     strErrorClase = "Conciliacion";
