@@ -120,6 +120,10 @@ namespace CfdiEltavo.Tests
             cfdi.Emisor.DomicilioFiscal.municipio = "016";
             Assert.False(v.ValidarComExt(cfdi, cce));
             Assert.Equal("CCE160-3", v.RechazoId);
+
+            // Without CantidadAduana the concept's own quantity is checked, and a whole number is well formed.
+            cfdi = Lee<Clases.Comprobante32.Comprobante>(Datos("cce10.xml").Replace(" CantidadAduana=\"10\" UnidadAduana=\"06\" ValorUnitarioAduana=\"20.00\"", ""));
+            Assert.True(v.ValidarComExt(cfdi, cfdi.Complemento.Any[0].OuterXml), v.Resultado);
         }
 
         [Fact]

@@ -359,7 +359,7 @@ public class ValComercioExt10
                 return false;
               }
             }
-            return false;
+            return true;
           }
           catch (System.Exception err)
           {
@@ -944,8 +944,12 @@ public class ValComercioExt10
 
             for (var index = 0; index <= xml.Conceptos.Length - 1; index++)
             {
-              // The flag is reset for each concept, so the return value reflects only the last
-              // concept's checks. Resultado keeps the last failure message written.
+              // A concept that left the flag cleared stops the loop before the flag is reset for
+              // the next one. Resultado keeps the last failure message written.
+              if ((index > 0) && (blnSwitch == false))
+              {
+                return false;
+              }
               blnSwitch = false;
                 if (lista.ContainsKey(xml.Conceptos[index].noIdentificacion )){
                     this._strResultado = "Modulo:Valida ConceptosYComplemento<br><br>Descripcion:<br>El valor del Atributo NoIdentificacion, no se debe repetir";
@@ -967,12 +971,12 @@ public class ValComercioExt10
                     // ToString uses the current culture, so the decimal separator depends on
                     // machine settings.
                     string stCantidad = xml.Conceptos[index].cantidad.ToString();
-                    // These patterns are unanchored, so a match anywhere in the text is enough.
+                    // These patterns must match the whole text.
                     // The dot matches any character, not just a decimal point.
-                    string cantidad = @"[0-9](.[0-9]{1,3})";
+                    string cantidad = @"^[0-9]+(.[0-9]{1,3})?$";
 
                     string stValorUnitario = xml.Conceptos[index].valorUnitario.ToString();
-                    string valorunitario = @"[0-9](.[0-9]{1,4})";
+                    string valorunitario = @"^[0-9]+(.[0-9]{1,4})?$";
 
                     Match match;
                     match = Regex.Match(stCantidad, cantidad);
@@ -1005,8 +1009,12 @@ public class ValComercioExt10
                     }
                   }
                 }
-                // From here to the end of the inner loop, the checks run for every merchandise,
-                // not only the one matching this concept.
+                // From here to the end of the inner loop, the checks run only for the merchandise
+                // matching this concept.
+                if (xml.Conceptos[index].noIdentificacion != xmlcom.Mercancias[index1].NoIdentificacion)
+                {
+                  continue;
+                }
                 if (xml.Conceptos[index].unidad == "99")
                 {
                   if (xmlcom.Mercancias[index1].FraccionArancelaria != null)
@@ -1042,7 +1050,7 @@ public class ValComercioExt10
                   // rounding. Dividing by a TipoCambioUSD of 18.50 gives 50, which must match
                   // ValorDolares rounded to 2 decimals. decimal.Parse uses the current culture,
                   // and a TipoCambioUSD that rounds to 0 throws.
-                  if (!(Math.Round(xmlcom.Mercancias[index1].ValorDolares, 2) == Math.Round(xml.Conceptos[index].cantidad * xml.Conceptos[index].valorUnitario * decimal.Parse(xml.TipoCambio), 2) / Math.Round(xmlcom.TipoCambioUSD, 2)))
+                  if (!(Math.Round(xmlcom.Mercancias[index1].ValorDolares, 2) == Math.Round(Math.Round(xml.Conceptos[index].cantidad * xml.Conceptos[index].valorUnitario * decimal.Parse(xml.TipoCambio), 2) / Math.Round(xmlcom.TipoCambioUSD, 2), 2)))
                   {
                     this._strResultado = "Modulo:Validar ConceptosYComplemento<br><br>Descripcion:<br>El Atributo ValorDolares debe ser igual a Cantidad por el ValorUnitario por el tipo de cambio entre tipo de cambio usd";
                     this._strRechazoId  = "CCE280-8";
