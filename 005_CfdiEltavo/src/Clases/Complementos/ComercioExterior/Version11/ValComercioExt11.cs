@@ -411,7 +411,7 @@ namespace CfdiEltavo.Clases.Complementos.ComercioExterior.Version11
                 if (xml.TipoDeComprobante.ToString() == "T")
                     {
                     // Validar que 1:El complemento V1_1 tenga el atributo MotivoTraslado ó 
-                    if (CCE11.MotivoTrasladoSpecified | CCE11.MotivoTraslado.Equals(c_MotivoTraslado.Item05))
+                    if (CCE11.MotivoTrasladoSpecified && CCE11.MotivoTraslado.Equals(c_MotivoTraslado.Item05))
                         {
                         // 2) Validar que exista el elemento Propietario
                         if (CCE11.Propietario == null)
@@ -1242,8 +1242,8 @@ namespace CfdiEltavo.Clases.Complementos.ComercioExterior.Version11
                             _strRechazoId = "CCE280-2";
                             return false;
                             }
-                        // Validar que NoIdentificacion y FraccionArancelaria no sean iguales
-                        if (CCE11.Mercancias[i].NoIdentificacion == CCE11.Mercancias[i].FraccionArancelaria)
+                        // Validar que no se repitan Mercancia con el mismo NoIdentificacion y FraccionArancelaria
+                        if (CCE11.Mercancias.Take(i).Any(m => m.NoIdentificacion == CCE11.Mercancias[i].NoIdentificacion && m.FraccionArancelaria == CCE11.Mercancias[i].FraccionArancelaria))
                             {
                             _strResultado = "Modulo:Valida NoIdentificacionYFraccionArancelaria<br><br>Descripcion:<br>No se deben repetir elementos Mercancia donde el atributo NoIdentificacion y FranccionArancelaria sean iguales";
                             _strRechazoId = "CCE280-3";
@@ -2128,7 +2128,7 @@ namespace CfdiEltavo.Clases.Complementos.ComercioExterior.Version11
             DataAccess Dda = new DataAccess();
             try
                 {
-                for (int i = 0; i <= (CCE11.Destinatario.Length - 1); i++)
+                for (int i = 0; CCE11.Destinatario != null && i <= (CCE11.Destinatario.Length - 1); i++)
                     {
                     for (int x = 0; x <= (CCE11.Destinatario[i].Domicilio.Length - 1); x++)
                         {
