@@ -144,6 +144,15 @@ namespace CfdiEltavo.Tests
                 var v = new ValNomina12 { Cfd33 = c, Complemento = Complemento(c, "Nomina") };
                 return v.ValidarNom12_33() ? "" : v.RechazoId;
             });
+
+            // A final settlement holds ordinary salary beside a severance perception, each with its own total.
+            var cfdi = Lee<Comprobante>(Datos("nomina12.xml").Replace("SubTotal=\"1000.00\"", "SubTotal=\"1500.00\"").Replace("Total=\"900.00\"", "Total=\"1400.00\"")
+                .Replace("ValorUnitario=\"1000.00\" Importe=\"1000.00\"", "ValorUnitario=\"1500.00\" Importe=\"1500.00\"").Replace("TotalPercepciones=\"1000.00\"", "TotalPercepciones=\"1500.00\"")
+                .Replace("TotalGravado=\"1000.00\"", "TotalSeparacionIndemnizacion=\"500.00\" TotalGravado=\"1500.00\"")
+                .Replace("</nomina12:Percepciones>", "<nomina12:Percepcion TipoPercepcion=\"025\" Clave=\"025\" Concepto=\"Indemnizacion\" ImporteGravado=\"500.00\" ImporteExento=\"0.00\"/>"
+                    + "<nomina12:SeparacionIndemnizacion TotalPagado=\"500.00\" NumAñosServicio=\"4\" UltimoSueldoMensOrd=\"2000.00\" IngresoAcumulable=\"500.00\" IngresoNoAcumulable=\"0.00\"/></nomina12:Percepciones>"));
+            var nomina = new ValNomina12 { Cfd33 = cfdi, Complemento = Complemento(cfdi, "Nomina") };
+            Assert.True(nomina.ValidarNom12_33(), nomina.Resultado);
         }
 
         [Fact]

@@ -1643,9 +1643,9 @@ namespace CfdiEltavo.Clases.Complementos.Nomina.Version12
                         return false;
                     } /* end if */
 
-                    // Separation perceptions may not be mixed with retirement or ordinary salary
-                    // perceptions in the same receipt.
-                    if (percepJuPenRe || percepSueldos)
+                    // Separation perceptions may not be mixed with retirement perceptions in the
+                    // same receipt; ordinary salary perceptions may accompany them.
+                    if (percepJuPenRe)
                     {
                         _strResultado = "En caso que el TipoPercepcion sea diferente a 022, 023 ó 025 el atributo TotalSeparacionIndemnizacion y el elemento SeparacionIndemnizacion no deben existir."; _strRechazoId = _strErrorCode + "-2";
                         return false;
@@ -1660,8 +1660,7 @@ namespace CfdiEltavo.Clases.Complementos.Nomina.Version12
                         return false;
                     } /* end if */
 
-                    // Retirement perceptions may not be mixed with any other group; the mirror of
-                    // the separation rule above.
+                    // Retirement perceptions may not be mixed with any other group.
                     if (percepSepInd || percepSueldos)
                     {
                         _strResultado = "En caso que el TipoPercepcion sea diferente a 039 ó 044 el atributo TotalJubilacionPensionRetiro y el elemento JubilacionPensionRetiro no deben existir."; _strRechazoId = _strErrorCode + "-4";
@@ -1679,7 +1678,7 @@ namespace CfdiEltavo.Clases.Complementos.Nomina.Version12
                         return false;
                     } /* end if */
 
-                    if (percepSepInd || percepJuPenRe)
+                    if ((percepSepInd && !percepSueldos) || percepJuPenRe)
                     {
                         _strResultado = "En caso que el TipoPercepcion sea 022, 023, 025, 039 ó 044 el atributo TotalSueldos no deben existir."; _strRechazoId = _strErrorCode + "-6";
                         return false;
