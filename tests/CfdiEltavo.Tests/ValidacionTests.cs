@@ -163,6 +163,12 @@ namespace CfdiEltavo.Tests
                 var v = new ValPagos10 { Cfd33 = c, Complemento = Complemento(c, "Pagos") };
                 return v.ValidarPagos10() ? "" : v.RechazoId;
             });
+
+            // Taxes with transfers and no withholdings are well formed.
+            var cfdi = Lee<Comprobante>(Datos("pagos10.xml").Replace("</pago10:Pago>", "<pago10:Impuestos TotalImpuestosTrasladados=\"16.00\">"
+                + "<pago10:Traslados><pago10:Traslado Impuesto=\"002\" TipoFactor=\"Tasa\" TasaOCuota=\"0.160000\" Importe=\"16.00\"/></pago10:Traslados></pago10:Impuestos></pago10:Pago>"));
+            var pagos = new ValPagos10 { Cfd33 = cfdi, Complemento = Complemento(cfdi, "Pagos") };
+            Assert.True(pagos.ValidarPagos10(), pagos.Resultado);
         }
 
         [Fact]

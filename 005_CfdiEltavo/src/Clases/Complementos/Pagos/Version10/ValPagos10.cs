@@ -1166,10 +1166,10 @@ namespace CfdiEltavo.Clases.Complementos.Pagos.Version10
             _strErrorMetodo = "validarImpuestos";
             try
             {
-                // Both arrays are read without a null check. If either is null, the exception is
-                // caught and the result is the CRP300-9020 error.
-                if (impuestos.Retenciones.Length < 1 &&
-                   impuestos.Traslados.Length < 1)
+                // A missing array counts as empty, so the node fails only when neither array
+                // has an element.
+                if ((impuestos.Retenciones == null || impuestos.Retenciones.Length < 1) &&
+                   (impuestos.Traslados == null || impuestos.Traslados.Length < 1))
                 {
                     _strResultado = "En el nodo Impuestos debe existir al menos un elemento hijo con una retención o traslado";
                     _strRechazoId = "CRP300-1";
