@@ -107,6 +107,10 @@ namespace CfdiEltavo.Tests
             Regla("cfdi33.xml", "Total=\"116.00\"", "Total=\"117.00\"", "331500-3", Cfd33);
             Regla("cfdi33.xml", "Importe=\"16.00\"/>\n        </cfdi:Traslados>\n      </cfdi:Impuestos>",
                 "Importe=\"15.00\"/>\n        </cfdi:Traslados>\n      </cfdi:Impuestos>", "333000-2", Cfd33);
+            // NumRegIdTrib only goes with the foreign RFC, and a customs number's year is one of the last ten.
+            Regla("cfdi33.xml", " UsoCFDI=", " ResidenciaFiscal=\"USA\" NumRegIdTrib=\"123456789\" UsoCFDI=", "332000-1", Cfd33);
+            Regla("cfdi33.xml", "</cfdi:Impuestos>\n    </cfdi:Concepto>",
+                "</cfdi:Impuestos>\n      <cfdi:InformacionAduanera NumeroPedimento=\"99  47  3807  8003832\"/>\n    </cfdi:Concepto>", "333100-2", Cfd33);
         }
 
         [Fact]

@@ -666,12 +666,14 @@ namespace CfdiEltavo.Clases.Comprobante33
                 {
                     _strResultado = "error en el elemento receptor el atributo NumRegIdTrib no debe de existir ";
                     _strRechazoId = "332000-1";
+                    return false;
                 }
                 // si el elemento receptor tiene registrado  residencia fiscal pero no NumRegIdTrib o si el rfc es XEXX010101000 y exista el complemento de Comercio 
                 if ((cfdi.comprobante33.Receptor.ResidenciaFiscalSpecified && cfdi.comprobante33.Receptor.NumRegIdTrib == null) || (cfdi.comprobante33.Receptor.Rfc.ToUpper().Equals("XEXX010101000") && _boolComercio && cfdi.comprobante33.Receptor.NumRegIdTrib == null))
                 {
                     _strResultado = "error en el elemento receptor el atributo NumRegIdTrib debe de existir ";
                     _strRechazoId = "332000-2";
+                    return false;
                 }
                 return true;
             }
@@ -1872,19 +1874,22 @@ namespace CfdiEltavo.Clases.Comprobante33
                 {
                     _strResultado = "el comprobante no debe de registrar el elemento informacion aduanera en la seccion de conceptos  cuando el comprobante contenga el Complemento de Comercio exterior";
                     _strRechazoId = "333100-1";
+                    return false;
                 }
                 string[] strPedimento = cfdi.comprobante33.Conceptos[numConcepto].InformacionAduanera[numAduana].NumeroPedimento.Split(new string[] { "  " }, StringSplitOptions.RemoveEmptyEntries);
                 //validar que los 2 primeros digitos sean los ultimos dos digitos del ejercicio en curso y hasta 10 años atrasados
-                if (int.Parse(strPedimento[0]) > int.Parse(DateTime.Now.Year.ToString().Substring(2, 2)) && int.Parse(strPedimento[0]) < ((int.Parse(DateTime.Now.Year.ToString().Substring(2, 2)) - 10)))
+                if (int.Parse(strPedimento[0]) > int.Parse(DateTime.Now.Year.ToString().Substring(2, 2)) || int.Parse(strPedimento[0]) < ((int.Parse(DateTime.Now.Year.ToString().Substring(2, 2)) - 10)))
                 {
                     _strResultado = "El concepto " + numConceptoMasUno + " presenta en la informacion Aduanera numero " + numAduanaMasUno + " el valor del NumeroPedimento no es correcto en cuanto a estructura los 2 primeros digitos no deben de ser mayores al año en curso y/o no deben ser anteriores a 10 años.";
                     _strRechazoId = "333100-2";
+                    return false;
                 }
                 //validar posiciones 5 y 6 del numeroPedimento sean del catalogo c_Aduanas
                 if (!Enum.GetNames(typeof(c_Aduana)).Contains("Item" + strPedimento[1]))
                 {
                     _strResultado = "El concepto " + numConceptoMasUno + " presenta en la informacion Aduanera numero " + numAduanaMasUno + " el valor del NumeroPedimento no es correcto en cuanto a estructura la posicion 5 y 6 no corresponden a una clave del catalogo c_Aduanas.";
                     _strRechazoId = "333100-3";
+                    return false;
                 }
 
                 //validar posiciones 9 a la 12 del NumeroPedimento en el catalogo patenteAduanal;
@@ -1892,6 +1897,7 @@ namespace CfdiEltavo.Clases.Comprobante33
                 {
                     _strResultado = "El concepto " + numConceptoMasUno + " presenta en la informacion Aduanera numero " + numAduanaMasUno + " el valor del NumeroPedimento no es correcto en cuanto a estructura la posicion 9 ala 12 no corresponden a una clave del catalogo c_PatenteAduanal.";
                     _strRechazoId = "333100-4";
+                    return false;
                 }
 
 
@@ -1930,19 +1936,22 @@ namespace CfdiEltavo.Clases.Comprobante33
                 {
                     _strResultado = "el comprobante no debe de registrar el elemento  informacion aduanera en la seccion de conceptos parte cuando el comprobante contenga el Complemento de Comercio exterior";
                     _strRechazoId = "333200-1";
+                    return false;
                 }
                 string[] strPedimento = cfdi.comprobante33.Conceptos[numConcepto].Parte[numParte].InformacionAduanera[numAduana].NumeroPedimento.Split(new string[] { "  " }, StringSplitOptions.RemoveEmptyEntries);
                 //validar que los 2 primeros digitos sean los ultimos dos digitos del ejercicio en curso y hasta 10 años atrasados
-                if (int.Parse(strPedimento[0]) > int.Parse(DateTime.Now.Year.ToString().Substring(2, 2)) && int.Parse(strPedimento[0]) < ((int.Parse(DateTime.Now.Year.ToString().Substring(2, 2)) - 10)))
+                if (int.Parse(strPedimento[0]) > int.Parse(DateTime.Now.Year.ToString().Substring(2, 2)) || int.Parse(strPedimento[0]) < ((int.Parse(DateTime.Now.Year.ToString().Substring(2, 2)) - 10)))
                 {
                     _strResultado = "El concepto " + numConceptoMasUno + " presenta en la seccion de parte numero " + numParteMasUno + " la informacion aduanera numero " + numAduanaMasUno + " el valor del NumeroPedimento no es correcto en cuanto a estructura los 2 primeros digitos no deben de ser mayores al año en curso y/o no deben ser anteriores a 10 años.";
                     _strRechazoId = "333200-2";
+                    return false;
                 }
                 //validar posiciones 5 y 6 del numeroPedimento sean del catalogo c_Aduanas
                 if (!Enum.GetNames(typeof(c_Aduana)).Contains("Item" + strPedimento[1]))
                 {
                     _strResultado = "El concepto " + numConceptoMasUno + " presenta en la seccion de parte numero " + numParteMasUno + " la informacion aduanera numero " + numAduanaMasUno + " el valor del NumeroPedimento no es correcto en cuanto a estructura la posicion 5 y 6 no corresponden a una clave del catalogo c_Aduanas.";
                     _strRechazoId = "333200-3";
+                    return false;
                 }
 
                 //validar posiciones 9 a la 12 del NumeroPedimento en el catalogo patenteAduanal;
@@ -1950,6 +1959,7 @@ namespace CfdiEltavo.Clases.Comprobante33
                 {
                     _strResultado = "El concepto " + numConceptoMasUno + " presenta en la seccion de parte numero " + numParteMasUno + " la informacion aduanera numero " + numAduanaMasUno + " el valor del NumeroPedimento no es correcto en cuanto a estructura la posicion 9 ala 12 no corresponden a una clave del catalogo c_PatenteAduanal.";
                     _strRechazoId = "333100-4";
+                    return false;
                 }
                 return true;
             }
