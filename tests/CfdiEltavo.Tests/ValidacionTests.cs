@@ -2,6 +2,7 @@ using System;
 using System.Configuration;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using System.Xml;
 using System.Xml.Serialization;
 using CfdiEltavo.Clases;
@@ -74,6 +75,11 @@ namespace CfdiEltavo.Tests
             Assert.False(e.Comprobante_Validar());
             Assert.Equal("401-2", e.RechazoId);
             Assert.True(e.AgregaEsquemaXSD(), e.Resultado);
+
+            // A CFDI 3.3 not stamped yet (no Complemento) is read and reaches the licence check as well.
+            e.Xml = Documento(Regex.Replace(Datos("cfdi33.xml"), "<cfdi:Complemento>.*</cfdi:Complemento>", "", RegexOptions.Singleline));
+            Assert.False(e.Comprobante_Validar());
+            Assert.Contains("CPR040506CD7", e.Resultado);
         }
 
         [Fact]

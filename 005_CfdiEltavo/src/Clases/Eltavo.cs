@@ -1059,14 +1059,17 @@ namespace CfdiEltavo.Clases
                             _strXmlImpuestos = _xml.DocumentElement.SelectSingleNode("/cfdi:Comprobante/cfdi:Impuestos", namespaces).OuterXml;
                         }
 
-                        if (cfdi.comprobante33.Complemento.Length > 0)
+                        if (cfdi.comprobante33.Complemento != null && cfdi.comprobante33.Complemento.Length > 0)
                         {
                             _strComplemento = _xml.DocumentElement.SelectSingleNode("/cfdi:Comprobante/cfdi:Complemento", namespaces).OuterXml;
                         }
 
                         //TFD
                         _strUuid = f.getTFD33(cfdi, "UUID");
-                        _dtimeFechaTimbrado = DateTime.Parse(f.getTFD33(cfdi, "FechaTimbrado"));//FechaTimbrado
+                        if (!String.IsNullOrEmpty(f.getTFD33(cfdi, "FechaTimbrado")))
+                        {
+                            _dtimeFechaTimbrado = DateTime.Parse(f.getTFD33(cfdi, "FechaTimbrado"));//FechaTimbrado
+                        }
                         _strSelloCfd = f.getTFD33(cfdi, "SelloCFD");//SELLO del CFD
                         _strNoCerSat = f.getTFD33(cfdi, "NoCertificadoSAT");//CertificadoSAT
                         _strSelloSat = f.getTFD33(cfdi, "SelloSAT");//Sello TFD

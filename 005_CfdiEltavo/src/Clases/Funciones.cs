@@ -407,8 +407,8 @@ namespace CfdiEltavo.Clases
             String sReturn = string.Empty;
             int iNum = 0;
 
-            // Unlike the 3.2 variants, there are no null checks on Complemento or Any here.
-            for (int i = 0; i < cfdi.comprobante33.Complemento.Length; i++)
+            // Unlike the 3.2 variants, there is no null check on Any here.
+            for (int i = 0; cfdi.comprobante33.Complemento != null && i < cfdi.comprobante33.Complemento.Length; i++)
             {
                 for (int j = 0; j < cfdi.comprobante33.Complemento[i].Any.Length; j++)
                 {
@@ -425,7 +425,7 @@ namespace CfdiEltavo.Clases
         public String getTFD33(CFDI cfdi, String atributo)
         {   //se inicializa string vacio
             String sReturn = string.Empty;
-            for (int i = 0; i < cfdi.comprobante33.Complemento.Length; i++)
+            for (int i = 0; cfdi.comprobante33.Complemento != null && i < cfdi.comprobante33.Complemento.Length; i++)
             {
                 for (int j = 0; j < cfdi.comprobante33.Complemento[i].Any.Length; j++)
                 {
@@ -473,7 +473,7 @@ namespace CfdiEltavo.Clases
         {   //se inicializa string vacio
             String sReturn = string.Empty;
 
-            if (cfdi.comprobante33.Complemento.Length > 0)
+            if (cfdi.comprobante33.Complemento != null && cfdi.comprobante33.Complemento.Length > 0)
             {
                 for (int i = 0; i < cfdi.comprobante33.Complemento.Length; i++)
                 {
@@ -499,7 +499,7 @@ namespace CfdiEltavo.Clases
         public String getComplementoValorCFD33(CFDI cfdi, String complemento, String Elemento, String atributo)
         {   //se inicializa string vacio
             String sReturn = string.Empty;
-            for (int i = 0; i < cfdi.comprobante33.Complemento.Length; i++)
+            for (int i = 0; cfdi.comprobante33.Complemento != null && i < cfdi.comprobante33.Complemento.Length; i++)
             {
                 for (int j = 0; j < cfdi.comprobante33.Complemento[i].Any.Length; j++)
                 {
@@ -526,7 +526,7 @@ namespace CfdiEltavo.Clases
         public String[] getComplemento33(CFDI cfdi, String nombreComplemento)
         {
             List<String> detectado = new List<String>();
-            for (int i = 0; i < cfdi.comprobante33.Complemento.Length; i++)
+            for (int i = 0; cfdi.comprobante33.Complemento != null && i < cfdi.comprobante33.Complemento.Length; i++)
             {
                 for (int j = 0; j < cfdi.comprobante33.Complemento[i].Any.Length; j++)
                 {
@@ -562,11 +562,11 @@ namespace CfdiEltavo.Clases
             else
             {
                 // The last of the 18 characters is the expected check digit, and the first 17 are
-                // weighted. A non-digit here throws before the try block, so it is not caught.
-                digitoV = int.Parse(strClabe.ToString().Substring(strClabe.ToString().Length - 1, 1));
-                strClabe = strClabe.ToString().Substring(0, 17);
+                // weighted. A non-digit here is caught by the try block.
                 try
                 {
+                    digitoV = int.Parse(strClabe.ToString().Substring(strClabe.ToString().Length - 1, 1));
+                    strClabe = strClabe.ToString().Substring(0, 17);
                     for (int i = 0; i < strClabe.Length; i++)
                     {
                         // Each digit is multiplied by the weight at the same position. Only the
@@ -616,7 +616,7 @@ namespace CfdiEltavo.Clases
         public Boolean existeComplementoCFD33(CFDI cfdi,String complemento)
         {   //se inicializa Boolean 
             Boolean bResultado=false;
-             for (int i = 0; i < cfdi.comprobante33.Complemento.Length; i++)
+             for (int i = 0; cfdi.comprobante33.Complemento != null && i < cfdi.comprobante33.Complemento.Length; i++)
              {   // recorremos Length objeto comprobante33.Complemento.Any(i), objeto comprobante33
                 for (int j = 0; j < cfdi.comprobante33.Complemento[i].Any.Length; j++)
                 {    // si el nombre del nodo de CFDI objeto comprobante33.Complemento.Any(i) es igual a el complemento enviado
