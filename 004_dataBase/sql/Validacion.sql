@@ -188,7 +188,7 @@ BEGIN
 
     IF @opcion = 'getCp'
         SELECT clave, estado, municipio, localidad FROM cat_CodigoPostal
-        WHERE clave = @cp AND municipio = @municipio AND ISNULL(localidad, '') = ISNULL(@localidad, '')
+        WHERE clave = @cp AND estado = @estado AND municipio = @municipio AND ISNULL(localidad, '') = ISNULL(@localidad, '')
 
     IF @opcion = 'getUnidadMedida'
         SELECT clave, descripcion FROM cat_UnidadMedida WHERE clave = @unidadMedida

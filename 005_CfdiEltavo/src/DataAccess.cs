@@ -343,7 +343,7 @@ namespace CfdiEltavo
         }
 
         /// <summary>
-        /// Checks a postal code. The parameter array has exactly four slots, one per SqlParameter
+        /// Checks a postal code. The parameter array has exactly five slots, one per SqlParameter
         /// set below.
         /// </summary>
         public bool getCp(string _sqlConexion, string Cp, string estado, string municipio, string localidad, ref DataTable table)
@@ -351,7 +351,7 @@ namespace CfdiEltavo
             _error = string.Empty;
 
             table = new DataTable();
-            SqlParameter[] p = new SqlParameter[4];
+            SqlParameter[] p = new SqlParameter[5];
 
             try
             {
@@ -359,7 +359,7 @@ namespace CfdiEltavo
                 p[1] = new SqlParameter("@cp", Cp);
                 p[2] = new SqlParameter("@municipio", municipio);
                 p[3] = new SqlParameter("@localidad", localidad);
-                
+                p[4] = new SqlParameter("@estado", estado);
 
                 if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
                 {

@@ -65,6 +65,7 @@ namespace CfdiEltavo.Tests
             Assert.Equal(1, Filas(da.getLocalidad(Cadena, "01", "CMX", ref dt)));
             Assert.Equal(1, Filas(da.getColonia(Cadena, "0001", "44100", ref dt)));
             Assert.Equal(1, Filas(da.getCp(Cadena, "06600", "CMX", "015", "01", ref dt)));
+            Assert.Equal(0, Filas(da.getCp(Cadena, "64000", "JAL", "039", "07", ref dt)));
             Assert.Equal(1, Filas(da.getUnidadMedida(Cadena, "06", ref dt)));
         }
     }
