@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" CodeBehind="3.Logotipo.aspx.vb" Inherits="cfdWebRecepcion_Jalrovan.Logotipo" %>
+<%@ Page AutoEventWireup="false" CodeBehind="Logotipo.aspx.vb" Inherits="cfdWebRecepcion_Jalrovan.Logotipo" %>
 <!DOCTYPE html>
 <html>
 <head runat="server">
