@@ -44,7 +44,7 @@ namespace CfdiEltavo
                 p[2] = new SqlParameter("@noSerie", noSerie);
 
                 // The wait passed here is a fixed 30, whatever the caller supplies in _sqlTimeout.
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, 30))
                 {
                     // A false return from the helper is a reported failure, not an exception, so
                     // its message must be copied here or it is lost.
@@ -78,7 +78,7 @@ namespace CfdiEltavo
                 p[0] = new SqlParameter("@opcion", "getFolios");
                 p[1] = new SqlParameter("@rfc", rfc);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -109,7 +109,7 @@ namespace CfdiEltavo
                 p[0] = new SqlParameter("@opcion", "buscarCfdi");
                 p[1] = new SqlParameter("@uuid", uuid);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -141,7 +141,7 @@ namespace CfdiEltavo
                 p[2] = new SqlParameter("@folio", folio);
                 p[3] = new SqlParameter("@rfc", rfcEmisor);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref dt, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -170,7 +170,7 @@ namespace CfdiEltavo
 
                 p[0] = new SqlParameter("@opcion", "getMetodoPago");
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -204,7 +204,7 @@ namespace CfdiEltavo
                 p[1] = new SqlParameter("@estado", estado);
                 p[2] = new SqlParameter("@pais", pais);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -234,7 +234,7 @@ namespace CfdiEltavo
                 p[0] = new SqlParameter("@opcion", "getEstadoPais");
                 p[1] = new SqlParameter("@pais", pais);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -265,7 +265,7 @@ namespace CfdiEltavo
                 p[1] = new SqlParameter("@municipio", municipio);
                 p[2] = new SqlParameter("@estado", estado);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -296,7 +296,7 @@ namespace CfdiEltavo
                 p[1] = new SqlParameter("@localidad", localidad);
                 p[2] = new SqlParameter("@estado", estado);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -327,7 +327,7 @@ namespace CfdiEltavo
                 p[1] = new SqlParameter("@colonia", Colonia);
                 p[2] = new SqlParameter("@cp", Cp);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -361,7 +361,7 @@ namespace CfdiEltavo
                 p[3] = new SqlParameter("@localidad", localidad);
                 p[4] = new SqlParameter("@estado", estado);
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -393,7 +393,7 @@ namespace CfdiEltavo
                
                
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
@@ -424,7 +424,7 @@ namespace CfdiEltavo
                 p[1] = new SqlParameter("@pais", pais);
                 
 
-                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, Convert.ToInt32(30)))
+                if (!db.SqlExecuteSp(_sqlConexion, "sp_dllValidacion", p, ref table, 30))
                 {
                     _error = db._dbError;
                     return false;
