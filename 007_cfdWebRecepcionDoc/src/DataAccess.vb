@@ -267,12 +267,12 @@ Public Class DataAccess
             If db.SqlExecuteQuery(_sqlConexion, strSqlCmd.ToString(), 30) Then
                 Return True
             Else
-                _daError = db._dbError.ToString().Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "").ToString().ToString().Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
+                _daError = db._dbError.Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
                 Return False
             End If
 
         Catch ex As Exception
-            _daError = ex.Message.ToString().ToString().Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
+            _daError = ex.Message.Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
             Return False
         End Try
     End Function
