@@ -31,9 +31,9 @@ Public Class Logotipo
                 usrRfc = Session("usrRfc2").ToString.Trim
                 usrAdmin = Session("usrAdmin").ToString.Trim.ToLower
 
-                ' Only a stored value equal to "false" denies access; any other value lets the
-                ' page render.
-                If Session("usrAdmin").Equals("false") Then
+                ' Only a stored value equal to "false" in any case, or a Boolean False, denies access;
+                ' any other value lets the page render.
+                If usrAdmin.Equals("false") Then
                     Server.Transfer("AccessDenied.aspx?usuario=" + usuario + "&pagina=Logotipo.aspx", True)
                 End If
             End If
