@@ -6,8 +6,8 @@ Public Class AccessDenied
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         ' Filled from the query string set by the pages that transfer here.
-        usuario = Request.Params("usuario").Trim
-        pagina = Request.Params("pagina").Trim
+        usuario = If(Request.Params("usuario"), String.Empty).Trim
+        pagina = If(Request.Params("pagina"), String.Empty).Trim
 
     End Sub
 
