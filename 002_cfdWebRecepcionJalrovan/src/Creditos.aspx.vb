@@ -26,7 +26,7 @@ Public Class Creditos
                 usrAdmin = Session("usrAdmin").ToString.Trim().ToLower()
 
                 '***Verifica que tiene permisoss 
-                If (Session("usrAdmin").Equals("false")) Then
+                If (usrAdmin.Equals("false")) Then
                     Server.Transfer("AccessDenied.aspx?usuario=" + usuario + "&pagina=Creditos.aspx", True)
                 End If
 
