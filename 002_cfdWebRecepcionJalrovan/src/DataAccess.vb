@@ -85,7 +85,6 @@ Partial Public Class DataAccess
         Try
             ' If the user already has a permission row it is updated, otherwise one is inserted.
             If Not permisosUsuario(usrId, dtDatos) Then
-                _daError = db._dbError
                 Return False
             End If
 
@@ -322,6 +321,7 @@ Partial Public Class DataAccess
 
             If Not db.SqlExecuteSp(_sqlConexion, "sp_othCfd", objParameter, 30) Then
                 _daError = db._dbError
+                Return False
             End If
             Return True
         Catch ex As Exception
