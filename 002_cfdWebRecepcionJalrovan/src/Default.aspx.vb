@@ -306,7 +306,7 @@ Partial Public Class remote
                         .WriteStartObject()
                         For c = 0 To ExcelProcessor.headersInfoVouchers.Length - 1
                             .WriteMember(ExcelProcessor.headersInfoVouchers(c))
-                            .WriteString(CType(dt.Rows(i)(c), String))
+                            .WriteString(dt.Rows(i)(c).ToString())
                         Next
                         .WriteEndObject()
                     Next
