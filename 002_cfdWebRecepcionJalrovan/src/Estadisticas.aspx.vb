@@ -27,7 +27,7 @@ Public Class Estadisticas
                 usrAdmin = Session("usrAdmin").ToString.Trim().ToLower()
 
                 '***Verifica que tiene permisoss 
-                If (Session("usrAdmin").Equals("false")) Then
+                If (usrAdmin.Equals("false")) Then
                     Server.Transfer("AccessDenied.aspx?usuario=" + usuario + "&pagina=Estadisticas.aspx", True)
                 End If
 
