@@ -90,8 +90,9 @@ Public Module ExcelProcessor
     Private Function generarCSV() As Boolean
 
         ' This ID is 14 digits in the form yyyyMMddHHmmss, and every row of this file shares it.
-        ' The date and the time are read by two separate calls.
-        _vouIdProceso = Date.Today.ToString("yyyyMMdd") & Date.Now.ToString("HHmmss")
+        ' The date and the time come from a single read.
+        Dim _ahora As Date = Date.Now
+        _vouIdProceso = _ahora.ToString("yyyyMMdd") & _ahora.ToString("HHmmss")
 
         Dim extension As String = IO.Path.GetExtension(filePath)
         ' For an upload such as book.xlsx, this writes book.txt in the same folder. Any existing
@@ -117,15 +118,19 @@ Public Module ExcelProcessor
 
                 Using sw As New StreamWriter(csvFilePath)
 
+                    Dim _numCols As Integer = If(tipo = TipoArchivo.InformacionVouchers, headersInfoVouchers.Length, headersEstatusVouchers.Length)
+
                     For i As Integer = 0 To dt.Rows.Count - 1
                         Dim _texto = ""
+                        Dim _tieneValor As Boolean = False
                         For c As Integer = 0 To dt.Columns.Count - 1
 
                             If Not dt.Rows(i)(c) Is Nothing Then
-                                ' A blank cell adds no field at all, so every later value in that
-                                ' row shifts one position left. A row with only blank cells writes
-                                ' nothing.
+                                ' A blank cell within the expected columns adds an empty field, so
+                                ' later values keep their positions. A row with only blank cells
+                                ' writes nothing.
                                 If Not (String.IsNullOrEmpty(dt.Rows(i)(c).ToString.Trim)) Then
+                                    _tieneValor = True
 
                                     If tipo = TipoArchivo.InformacionVouchers Then
                                         ' Columns 2 and 8 hold FECHA_FACTURA and FECHA_VENCIMIENTO
@@ -146,10 +151,16 @@ Public Module ExcelProcessor
                                             _texto = _texto & dt.Rows(i)(c).ToString.Trim() & "|"
                                         End If
                                     End If
+                                ElseIf c < _numCols Then
+                                    _texto = _texto & "|"
                                 End If
                             End If
 
                         Next
+
+                        If Not _tieneValor Then
+                            _texto = ""
+                        End If
 
 
                         If tipo = TipoArchivo.InformacionVouchers Then
@@ -264,6 +275,7 @@ Public Module ExcelProcessor
 
         Catch ex As Exception
             _error = "Ocurrió un error al momento procesar el archivo en base de datos: " & Path.GetFileName(csvVouchersFile) & " Detalles: " & ex.Message
+            _registroErrIns = _registroErrIns & "<br>" & _error
             escribirLog(_error)
             Return False
         End Try
@@ -280,6 +292,7 @@ Public Module ExcelProcessor
     Private Function actualizaEstatusVoucher() As Boolean
 
         Dim _return As Boolean
+        Dim _lineaErronea As Boolean
         Dim fields() As String
         Dim currentField As Integer
         Dim updBuilder As StringBuilder
@@ -318,8 +331,11 @@ Public Module ExcelProcessor
 
                         If da.getVouchersByID(_tempVoucher, _dtGetVoucher, "1") Then
                             If _dtGetVoucher.Rows.Count > 0 Then
-                                da.updVoucherIdProceso(_tempVoucher, _vouIdProceso)
-                                updBuilder.AppendLine(_tempVoucher & "|" & _tempPagado & "|" & "1")
+                                If da.updVoucherIdProceso(_tempVoucher, _vouIdProceso) Then
+                                    updBuilder.AppendLine(_tempVoucher & "|" & _tempPagado & "|" & "1")
+                                Else
+                                    updBuilder.AppendLine(_tempVoucher & "|" & _tempPagado & "|" & "4")
+                                End If
                             Else
                                 If da.getVouchersByID(_tempVoucher, _dtUpdVoucherFechaPago, "2") Then
                                     If _dtUpdVoucherFechaPago.Rows.Count > 0 Then
@@ -353,13 +369,14 @@ Public Module ExcelProcessor
 
                     End If
 
-                    ' _return is overwritten on every line, so it reflects only the last line
-                    ' read. If the file name is empty, the function returns False.
-                    _return = True
+                    ' _return stays False once any line fails to parse. If the file name is
+                    ' empty, the function returns False.
+                    _return = Not _lineaErronea
 
                 Catch ex As  _
                     Microsoft.VisualBasic.FileIO.MalformedLineException
 
+                    _lineaErronea = True
                     _return = False
                     _error = "Error de archivo CVS: " + ex.Message
                     escribirLog(_error)
@@ -407,8 +424,8 @@ Public Module ExcelProcessor
 
                 For x As Integer = 0 To headersItem.Length - 1
                     ' Only the first headersItem.Length columns are compared, so extra trailing
-                    ' columns are accepted. Too few columns throws, which returns False without
-                    ' setting _error. The comparison ignores case, surrounding spaces and embedded
+                    ' columns are accepted. Too few columns throws, which returns False with the
+                    ' format message. The comparison ignores case, surrounding spaces and embedded
                     ' line breaks.
                     If Not pHeaders(x) Is Nothing Then
                         If Not String.Equals(headersItem(x), pHeaders(x).ToString().ToUpper.Trim.Replace(vbCr, "").Replace(vbLf, "")) Then
@@ -425,6 +442,9 @@ Public Module ExcelProcessor
             Return formatoCorrecto
 
         Catch ex As Exception
+            If TypeOf ex Is IndexOutOfRangeException Then
+                _error = "El formato del archivo excel es incorrecto o no coincide con el formato esperado. Favor de validar el archivo."
+            End If
             Return False
         End Try
 
