@@ -82,8 +82,10 @@ Public Class Funciones
 
             For Each nodoInicial As XmlNode In listNodosTemporales
                 System.Diagnostics.Debug.WriteLine("» Nodo" & vbTab & vbTab & nodoInicial.Name)
-                If (String.Compare(nodoInicial.Name.ToString.ToLower, "Version") Or String.Compare(nodoInicial.Name.ToString.ToLower, "cfdi:Version")) Then
+                If nodoInicial.Attributes("Version") IsNot Nothing Then
                     tmpVersion = nodoInicial.Attributes("Version").InnerXml
+                ElseIf nodoInicial.Attributes("version") IsNot Nothing Then
+                    tmpVersion = nodoInicial.Attributes("version").InnerXml
                 End If
                 listNodosWork = nodoInicial.ChildNodes
                 For Each nodoHijo As XmlNode In listNodosWork
