@@ -197,6 +197,8 @@ Public Class Viewer
                         reportDocument.SetDataSource(ds)
 
                         ms = CType(reportDocument.ExportToStream(ExportFormatType.PortableDocFormat), System.IO.MemoryStream)
+                        reportDocument.Close()
+                        reportDocument.Dispose()
 
                         Response.ClearContent()
                         Response.ClearHeaders()
@@ -520,6 +522,7 @@ Public Class Viewer
                     Response.Write(DataAccess._daError.Replace("'", ""))
                     Response.Flush()
                     Response.Close()
+                    Exit Sub
                 End If
 
                 If blob Then
@@ -548,20 +551,23 @@ Public Class Viewer
                             Dim ds As New DataSet
                             Dim reportDocument As New ReportDocument
 
-                            Dim xmlRead As XmlReader = XmlReader.Create(New StringReader(xmlDoc))
-                            If version.Equals("3.0") Or version.Equals("3.2") Or version.Equals("3.3") Then
-                                reportDocument.Load(System.Configuration.ConfigurationManager.AppSettings("RptCfdi"))
-                            Else
-                                reportDocument.Load(System.Configuration.ConfigurationManager.AppSettings("RptCfd"))
-                            End If
-                            ds.ReadXml(xmlRead)
+                            Try
+                                Dim xmlRead As XmlReader = XmlReader.Create(New StringReader(xmlDoc))
+                                If version.Equals("3.0") Or version.Equals("3.2") Or version.Equals("3.3") Then
+                                    reportDocument.Load(System.Configuration.ConfigurationManager.AppSettings("RptCfdi"))
+                                Else
+                                    reportDocument.Load(System.Configuration.ConfigurationManager.AppSettings("RptCfd"))
+                                End If
+                                ds.ReadXml(xmlRead)
 
-                            reportDocument.SetDataSource(ds)
-                            reportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, pdf)
-                            pdfs(i, 0) = pdf
+                                reportDocument.SetDataSource(ds)
+                                reportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, pdf)
+                                pdfs(i, 0) = pdf
 
-                            reportDocument.Close()
-                            reportDocument.Dispose()
+                            Finally
+                                reportDocument.Close()
+                                reportDocument.Dispose()
+                            End Try
                         End If
                     End If
                 End If
@@ -842,7 +848,7 @@ Public Class Viewer
             Dim row As String = items.Split(",")(9)
             Dim id As Integer = 0
 
-            If DataAccess.getFacturasImpuestos(fecInicial, fecFinal, estatusReport, filtroReport, diaInicial, mesInicial, columnas, orden, buscar, tipoBuscar, Session("usrRfc"), Session("usrRfc2"), Session("usrAdmin"), Session("usuario"), Session("usrAceptar"), row, dt) Then
+            If DataAccess.getFacturasImpuestos(fecInicial, fecFinal, estatusReport, filtroReport, diaInicial, mesInicial, columnas, orden, buscar, tipoBuscar, Session("usrRfc"), Session("usrRfc2"), Session("usrAdmin"), Session("usuario"), Session("usrAceptar"), row, dt) AndAlso dt.Rows.Count > 0 Then
                 If dt.Rows.Count > 0 Then
                     Dim Archivo As String
                     Dim Miarchivo As System.IO.FileInfo
