@@ -62,7 +62,7 @@ Partial Public Class remote
             _cadAu = "new|" & _usrName2 & "|" & _rfcEmisor & "|" & _usrName & "|" & _usrApP & "|" & _
                      _usrApM & "|" & _usrCorreo & "|" & _usrCC & "|" & _usrCCO
         Else
-            _response = "{ success:false, msg:'" & Me.DataAccess._daError & "'}"
+            _response = "{ success:false, msg:'" & Me.DataAccess._daError.Replace("'", String.Empty).Replace(Chr(13) & Chr(10), " ") & "'}"
         End If
 
         Response.ContentType = "text/html"
