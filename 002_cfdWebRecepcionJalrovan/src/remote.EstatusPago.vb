@@ -75,11 +75,13 @@ Partial Public Class remote
             permisos = Request.Params("valoresPermisosUsuarioRecepcionServicionPersonalizada")
             params = permisos.Split("|"c)
         End If
-        If params.Length = 0 Then
+        If params.Length < 9 Then
             error_Renamed = "{ success:false, msg:'• No se encontraron datos de usuario por procesar.'}"
         End If
 
-        tmpCadena = params(8).ToString()
+        If String.IsNullOrEmpty(error_Renamed) Then
+            tmpCadena = params(8).ToString()
+        End If
 
         If String.IsNullOrEmpty(error_Renamed) Then
             If params(0).ToString.Equals("1") Then
@@ -181,7 +183,7 @@ Partial Public Class remote
 
         For index = 0 To cadena.Length - 1
             If Not Me.DataAccess.updEstatusComprobante("4", cadena(index)) Then
-                msg = "{ success:false, msg:'" + Me.DataAccess._daError + "' }"
+                msg = "{ success:false, msg:'" + Me.DataAccess._daError.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n") + "' }"
                 Response.ContentType = "text/html"
                 Response.Write(msg)
                 Response.End()
@@ -201,7 +203,7 @@ Partial Public Class remote
 
         For index = 0 To cadena.Length - 1
             If Not Me.DataAccess.updPago(FechaPago, cadena(index)) Then
-                msg = "{ success:false, msg:'" + Me.DataAccess._daError + "' }"
+                msg = "{ success:false, msg:'" + Me.DataAccess._daError.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n") + "' }"
                 Response.ContentType = "text/html"
                 Response.Write(msg)
                 Response.End()
@@ -299,6 +301,17 @@ Partial Public Class remote
                             Next index
                         End If
                         .WriteEndArray()
+                        .WriteEndObject()
+                    End With
+                End Using
+            Else
+                Using jsonWriter
+                    With jsonWriter
+                        .WriteStartObject()
+                        .WriteMember("totalCount")
+                        .WriteString("-1")
+                        .WriteMember("message")
+                        .WriteString(Me.DataAccess._daError)
                         .WriteEndObject()
                     End With
                 End Using
@@ -431,6 +444,20 @@ Partial Public Class remote
                 End With
             End Using
 
+            Response.ContentType = "text/html"
+            Response.Write(sw.ToString())
+            Response.End()
+        Else
+            Using jsonWriter As New JsonTextWriter(sw)
+                With jsonWriter
+                    .WriteStartObject()
+                    .WriteMember("totalCount")
+                    .WriteString("-1")
+                    .WriteMember("message")
+                    .WriteString(Me.DataAccess._daError)
+                    .WriteEndObject()
+                End With
+            End Using
             Response.ContentType = "text/html"
             Response.Write(sw.ToString())
             Response.End()
