@@ -124,7 +124,7 @@ Partial Public Class remote
                 End If
             Else
                 Dim ErrMail As String
-                ErrMail = "Error al leer el documento del pago.<br><br>" + Err
+                ErrMail = "Error al leer el documento del pago.<br><br>" + HttpUtility.JavaScriptStringEncode(Err)
                 Resultado = "{ success:false, msg:'Error al leer el documento del pago. Favor de revisar el log de error.', detalle:'" + ErrMail + "' }"
             End If
         Else
