@@ -216,6 +216,9 @@ Partial Public Class remote
             strResponse = "{ success:true, msg:'Correcto'}"
         End If
 
+        Session.Clear()
+        Session.Abandon()
+
         Response.ContentType = "text/html"
         Response.Write(strResponse)
         Response.End()
@@ -262,7 +265,7 @@ Partial Public Class remote
                             .WriteMember("CCO")
                             .WriteString(row("201CCO").ToString.Trim)
                             .WriteMember("Password")
-                            .WriteString(row("201PASSWORD").ToString.Trim)
+                            .WriteString(String.Empty)
 
                             .WriteEndObject()
                         Next
@@ -290,14 +293,14 @@ Partial Public Class remote
             If dtInfo.Rows.Count > 0 Then
                 For Each row As DataRow In dtInfo.Rows
                     strJson.Append("{ success:true, msg:'Correcto', ")
-                    strJson.Append("usrId:'" & dtInfo.Rows(0)("201ID") & "', ")
-                    strJson.Append("usrNombre:'" & dtInfo.Rows(0)("201NOMBRE") & "', ")
-                    strJson.Append("usrUsuario:'" + dtInfo.Rows(0)("201USUARIO") + "', ")
-                    strJson.Append("usrApP:'" + dtInfo.Rows(0)("201APELLIDOP") + "', ")
-                    strJson.Append("usrApM:'" + dtInfo.Rows(0)("201APELLIDOM") + "', ")
-                    strJson.Append("usrCorreo:'" + dtInfo.Rows(0)("201CORREOELECTRONICO") + "', ")
-                    strJson.Append("usrCc:'" + dtInfo.Rows(0)("201CC") + "', ")
-                    strJson.Append("usrCco:'" + dtInfo.Rows(0)("201CCO") + "' ")
+                    strJson.Append("usrId:'" & HttpUtility.JavaScriptStringEncode(dtInfo.Rows(0)("201ID").ToString) & "', ")
+                    strJson.Append("usrNombre:'" & HttpUtility.JavaScriptStringEncode(dtInfo.Rows(0)("201NOMBRE").ToString) & "', ")
+                    strJson.Append("usrUsuario:'" & HttpUtility.JavaScriptStringEncode(dtInfo.Rows(0)("201USUARIO").ToString) & "', ")
+                    strJson.Append("usrApP:'" & HttpUtility.JavaScriptStringEncode(dtInfo.Rows(0)("201APELLIDOP").ToString) & "', ")
+                    strJson.Append("usrApM:'" & HttpUtility.JavaScriptStringEncode(dtInfo.Rows(0)("201APELLIDOM").ToString) & "', ")
+                    strJson.Append("usrCorreo:'" & HttpUtility.JavaScriptStringEncode(dtInfo.Rows(0)("201CORREOELECTRONICO").ToString) & "', ")
+                    strJson.Append("usrCc:'" & HttpUtility.JavaScriptStringEncode(dtInfo.Rows(0)("201CC").ToString) & "', ")
+                    strJson.Append("usrCco:'" & HttpUtility.JavaScriptStringEncode(dtInfo.Rows(0)("201CCO").ToString) & "' ")
                     strJson.Append("}")
 
                 Next
