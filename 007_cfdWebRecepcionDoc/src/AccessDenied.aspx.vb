@@ -6,10 +6,9 @@ Public Class AccessDenied
     Protected Version As String = String.Empty
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        ' Both query values must be present: if either is missing, Trim throws before the page
-        ' renders.
-        usuario = Request.Params("usuario").Trim()
-        pagina = Request.Params("pagina").Trim()
+        ' A missing query value is read as empty, so the page still renders.
+        usuario = If(Request.Params("usuario"), String.Empty).Trim()
+        pagina = If(Request.Params("pagina"), String.Empty).Trim()
         Version = Version.ToString()
     End Sub
 
