@@ -262,7 +262,7 @@ Public Class DataAccess
             strSqlCmd.Append("UPDATE recepcion_usuario ")
             strSqlCmd.Append("SET  recepcion_usuario.[usrEstatusListasNegras] = '" & Replace(estatusLN, "'", "''") & "'")
             strSqlCmd.Append("FROM  recepcion_usuario ")
-            strSqlCmd.Append("WHERE [usrRfc] like '%" & Replace(rcfEmisor, "'", "''") & "%'")
+            strSqlCmd.Append("WHERE ',' + REPLACE([usrRfc], ' ', '') + ',' like '%," & Replace(rcfEmisor, "'", "''") & ",%'")
 
             If db.SqlExecuteQuery(_sqlConexion, strSqlCmd.ToString(), 30) Then
                 Return True
