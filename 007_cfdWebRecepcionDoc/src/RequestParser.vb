@@ -5,7 +5,7 @@ Imports System.Collections
 
 Public Class RequestParser
     Private postedFiles As ArrayList = New ArrayList()
-    Private lineSeparator As Byte() = Encoding.ASCII.GetBytes("\r\n")
+    Private lineSeparator As Byte() = New Byte() {13, 10}
     Private elementSeparator As Byte() = New Byte(0) {}
     Private data As Byte() = New Byte(0) {}
 
@@ -21,7 +21,7 @@ Public Class RequestParser
 
         If Not (searchIn Is Nothing Or searchFor Is Nothing) Then
             If searchFor.Length > searchIn.Length Then
-                Return 0
+                Return -1
             End If
 
             For i = index To searchIn.Length - searchFor.Length
