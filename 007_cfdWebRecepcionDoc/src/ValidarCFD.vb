@@ -286,13 +286,13 @@ Public Class ValidarCFD
             xmlCorreo.Append("<Archivo nombre=""" + limpieza.limpiarAtributo(Me._strFileName) + """" + " fechaRecepcion=""" + DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss") + """ resultado=""" + limpieza.limpiarAtributo(resultado.Replace("<br>", "|")) + """" + "/>")
             xmlCorreo.Append("<Emisor rfc=""" + limpieza.limpiarAtributo(Me._dllValidacion.RfcEmisor) + """ nombre=""" + limpieza.limpiarAtributo(Me._dllValidacion.NombreEmisor) + """" + "/>")
             xmlCorreo.Append("<Receptor rfc=""" + limpieza.limpiarAtributo(Me._strRfcReceptor) + """ nombre=""" + limpieza.limpiarAtributo(Me._dllValidacion.NombreReceptor) + """" + "/>")
-            xmlCorreo.Append("<Comprobante serie=""" + Me._dllValidacion.Serie + """ folio=""" + _dllValidacion.Folio + """ fecha=""" + CStr(_dllValidacion.Fecha) + """")
+            xmlCorreo.Append("<Comprobante serie=""" + limpieza.limpiarAtributo(Me._dllValidacion.Serie) + """ folio=""" + limpieza.limpiarAtributo(_dllValidacion.Folio) + """ fecha=""" + CStr(_dllValidacion.Fecha) + """")
             xmlCorreo.Append(" version=""" + Me._dllValidacion.Version + """ digestion=""" + Me._dllValidacion.TipoEncriptacion + """")
             xmlCorreo.Append(" noCertificado=""" + Me._dllValidacion.NoCertificado + """ cadenaOriginal=""" + limpieza.limpiarAtributo(Me._dllValidacion.CadenaOriginal) + """" + "  sello=""" + limpieza.limpiarAtributo(Me._dllValidacion.Sello) + """")
 
             ' Stamp attributes are added only for a CFDI.
             If Me._boolCfdi Then
-                xmlCorreo.Append(" noCertificadoSat=""" + _dllValidacion.NoCertificadoSat + """ uuid=""" + _dllValidacion.Uuid + """ fechaTimbrado=""" + CStr(_dllValidacion.FechaTimbrado) + """ selloSat=""" + Me._dllValidacion.SelloSat + """")
+                xmlCorreo.Append(" noCertificadoSat=""" + limpieza.limpiarAtributo(_dllValidacion.NoCertificadoSat) + """ uuid=""" + limpieza.limpiarAtributo(_dllValidacion.Uuid) + """ fechaTimbrado=""" + CStr(_dllValidacion.FechaTimbrado) + """ selloSat=""" + limpieza.limpiarAtributo(Me._dllValidacion.SelloSat) + """")
             End If
 
             xmlCorreo.Append(" />")
@@ -317,23 +317,26 @@ Public Class ValidarCFD
                 docPath = ConfigurationManager.AppSettings("PathTemporal") + nombreArchivo(Me._dllValidacion.RfcEmisor) + "_" + nombreArchivo(_dllValidacion.Serie) + "_" + nombreArchivo(_dllValidacion.Folio) + "_correo.pdf"
             End If
 
-            ' Cargamos el reporte y lo llenamos
-            _objRptDoc.Load(System.Configuration.ConfigurationManager.AppSettings("RptMail"))
-            ' ReadXml infers one table per element (Archivo, Emisor, Receptor, Comprobante) with
-            ' attributes as columns; renaming either changes what the report in RptMail receives.
-            _dtsReporte.ReadXml(r)
+            Try
+                ' Cargamos el reporte y lo llenamos
+                _objRptDoc.Load(System.Configuration.ConfigurationManager.AppSettings("RptMail"))
+                ' ReadXml infers one table per element (Archivo, Emisor, Receptor, Comprobante) with
+                ' attributes as columns; renaming either changes what the report in RptMail receives.
+                _dtsReporte.ReadXml(r)
 
-            ' Configuramos el datasource del documento usando el DataSet
-            _objRptDoc.SetDataSource(_dtsReporte)
+                ' Configuramos el datasource del documento usando el DataSet
+                _objRptDoc.SetDataSource(_dtsReporte)
 
-            ' Exportamos nuestro reporte
-            _objRptDoc.ExportToDisk(ExportFormatType.PortableDocFormat, docPath)
+                ' Exportamos nuestro reporte
+                _objRptDoc.ExportToDisk(ExportFormatType.PortableDocFormat, docPath)
 
-            'libera los recursos del reporte
-            _objRptDoc.Close()
-            ' The exported PDF stays at docPath for the mail attachment.
-            _objRptDoc.Dispose()
-            _dtsReporte.Dispose()
+            Finally
+                'libera los recursos del reporte
+                _objRptDoc.Close()
+                ' The exported PDF stays at docPath for the mail attachment.
+                _objRptDoc.Dispose()
+                _dtsReporte.Dispose()
+            End Try
 
             If Not Me.Mail.sendMail(_strRfcReceptor, strMensajeCorreo.ToString(), strMensaje, correo, cc, cco, docPath, True) Then
                 strError.Append("Modulo:Envia Correo<br><br>")
@@ -466,9 +469,10 @@ Public Class ValidarCFD
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub limpiarVariables()
-        ' _EstatusLN, _strAppId and the Eltavo object are not reset here, so their values carry
+        ' _strAppId and the Eltavo object are not reset here, so their values carry
         ' over until overwritten.
         _arrValidacion = Nothing
+        _EstatusLN = String.Empty
         xmlDoc = New XmlDocument()
         _resultado = String.Empty
         _strFileName = String.Empty
@@ -615,9 +619,10 @@ Public Class ValidarCFD
             ' _EstatusLN.
             If Not Me.DataAccess.updateEstatusLN(rfcEmisor, estatusListasNegras.ToString(), _strAppId) Then
                 ' _resultado carries the DB error into the log written next.
+                Dim resultadoPrevio As String = _resultado
                 _resultado = Me.DataAccess._daError
                 Me.escribirLog("ValidarCFD", "DataAccess", "updateEstatusLN", _strFileName)
-                _resultado = String.Empty
+                _resultado = resultadoPrevio
             End If
         End If
 
