@@ -185,6 +185,8 @@ Public Class Viewer
                     dsDatos.ReadXml(xmlReaderDatos)
                     myReportDocument.SetDataSource(dsDatos)
                     miPdf = myReportDocument.ExportToStream(ExportFormatType.PortableDocFormat)
+                    myReportDocument.Close()
+                    myReportDocument.Dispose()
 
                     Response.ClearContent()
                     Response.ClearHeaders()
@@ -373,8 +375,9 @@ Public Class Viewer
             End If
 
             For i = 0 To items.Split("&").Length - 1
+                pathActual = Nothing
                 If DataAccess.getPdfFile(items.Split("&")(i), dt_file) Then
-                    If dt_file.Rows.Count > 0 Then
+                    If dt_file.Rows.Count > 0 AndAlso CType(dt_file.Rows(0)(0), Byte()).Length <> 1 Then
                         Dim myByteArray As Byte() = CType(dt_file.Rows(0)(0), Byte())
                         RfcEmisor = dt_file.Rows(0)("cfdEmisorRfc").ToString().Trim()
                         pathActual = pathFiles + RfcEmisor & "_" & items.Split("&")(i).ToString().Trim() & ".pdf"
@@ -428,23 +431,26 @@ Public Class Viewer
                             Dim myPdf As New CrystalDecisions.CrystalReports.Engine.ReportDocument
                             Dim xmlReaderDatos As XmlReader = XmlReader.Create(New StringReader(xmlDoc))
 
-                            If String.Equals(version, "3.0") Or String.Equals(version, "3.2") Or String.Equals(version, "3.3") Then
-                                If Not Funciones.validarPath(ConfigurationManager.AppSettings("RptCfdi")) Then
-                                    Throw New Exception("Path ""RptCfdi"" invalido. Contacte al equipo de soporte tecnico")
+                            Try
+                                If String.Equals(version, "3.0") Or String.Equals(version, "3.2") Or String.Equals(version, "3.3") Then
+                                    If Not Funciones.validarPath(ConfigurationManager.AppSettings("RptCfdi")) Then
+                                        Throw New Exception("Path ""RptCfdi"" invalido. Contacte al equipo de soporte tecnico")
+                                    End If
+                                    myPdf.Load(ConfigurationManager.AppSettings("RptCfdi").Replace("..", ""))
+                                Else
+                                    If Not Funciones.validarPath(ConfigurationManager.AppSettings("RptCfd")) Then
+                                        Throw New Exception("Path ""RptCfd"" invalido. Contacte al equipo de soporte tecnico")
+                                    End If
+                                    myPdf.Load(ConfigurationManager.AppSettings("RptCfd").Replace("..", ""))
                                 End If
-                                myPdf.Load(ConfigurationManager.AppSettings("RptCfdi").Replace("..", ""))
-                            Else
-                                If Not Funciones.validarPath(ConfigurationManager.AppSettings("RptCfd")) Then
-                                    Throw New Exception("Path ""RptCfd"" invalido. Contacte al equipo de soporte tecnico")
-                                End If
-                                myPdf.Load(ConfigurationManager.AppSettings("RptCfd").Replace("..", ""))
-                            End If
 
-                            myDs.ReadXml(xmlReaderDatos)
-                            myPdf.SetDataSource(myDs)
-                            myPdf.ExportToDisk(ExportFormatType.PortableDocFormat, myPathPDF)
-                            myPdf.Close()
-                            myPdf.Dispose()
+                                myDs.ReadXml(xmlReaderDatos)
+                                myPdf.SetDataSource(myDs)
+                                myPdf.ExportToDisk(ExportFormatType.PortableDocFormat, myPathPDF)
+                            Finally
+                                myPdf.Close()
+                                myPdf.Dispose()
+                            End Try
                         End If
 
                     End If
@@ -870,7 +876,7 @@ Public Class Viewer
                     xmlString.Append("<Archivo nombre=""" + uuid + ".xml"" fechaRecepcion=""" + fechaRecepcion + """ resultado=""Comprobante Valido""/>")
                     xmlString.Append("<Emisor rfc=""" + limpieza.limpiarAtributo(EmisorRFC) + """ nombre=""" + limpieza.limpiarAtributo(EmisorNombre) + """/>")
                     xmlString.Append("<Receptor rfc=""" + limpieza.limpiarAtributo(ReceptorRFC) + """ nombre=""" + limpieza.limpiarAtributo(ReceptorNombre) + """/>")
-                    xmlString.Append("<Comprobante serie=""" + serie + """ folio=""" + folio + """ fecha=""" + fechaEmision + """")
+                    xmlString.Append("<Comprobante serie=""" + limpieza.limpiarAtributo(serie) + """ folio=""" + limpieza.limpiarAtributo(folio) + """ fecha=""" + fechaEmision + """")
 
                     xmlString.Append(" version=""" & version_cfd & """ digestion=""SHA1""")
                     xmlString.Append(" noCertificado=""" + noCertificado + """ cadenaOriginal=""" + limpieza.limpiarAtributo(cadenaOrignal) + """" + "  sello=""" + limpieza.limpiarAtributo(sello) + """")
@@ -888,6 +894,18 @@ Public Class Viewer
                     Response.Write(_respuesta)
                     System.Web.HttpContext.Current.ApplicationInstance.CompleteRequest()
                 End If
+            Else
+                logE.ErrorProceso = "Load Pdf Validacion"
+                logE.ErrorModulo = "DataAccess"
+                logE.ErrorMetodo = "getQueryxmlcorreo"
+                logE.ErrorCodigo = ""
+                logE.ErrorDesc = DataAccess._daError
+                logE.logTxt("1")
+                _respuesta = "Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico"
+                Response.AddHeader("Content-Length", _respuesta.Length)
+                Response.ContentType = "text/html; charset=utf-8"
+                Response.Write(_respuesta)
+                System.Web.HttpContext.Current.ApplicationInstance.CompleteRequest()
             End If
 
             '##########################################################################################################################################################################################
@@ -902,6 +920,8 @@ Public Class Viewer
                 dsDatos.ReadXml(xmlReaderDatos)
                 myReportDocument.SetDataSource(dsDatos)
                 miPdf = myReportDocument.ExportToStream(ExportFormatType.PortableDocFormat)
+                myReportDocument.Close()
+                myReportDocument.Dispose()
 
                 Response.ClearContent()
                 Response.ClearHeaders()
