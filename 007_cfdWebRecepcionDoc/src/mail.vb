@@ -24,8 +24,8 @@ Public Class Mail
         Dim usrDo As String = String.Empty
         Dim usrSsl As Boolean = False
         Dim dtsSmtp As DataTable
-        Dim cSmtpClient As SmtpClient
-        Dim cMailMessaje As MailMessage
+        Dim cSmtpClient As SmtpClient = Nothing
+        Dim cMailMessaje As MailMessage = Nothing
         Dim cMailAttachment As Attachment
 
         Try
@@ -114,6 +114,9 @@ Public Class Mail
         Catch ex As Exception
             _mailError = ex.Message
             Return False
+        Finally
+            If cMailMessaje IsNot Nothing Then cMailMessaje.Dispose()
+            If cSmtpClient IsNot Nothing Then cSmtpClient.Dispose()
         End Try
     End Function
 End Class
