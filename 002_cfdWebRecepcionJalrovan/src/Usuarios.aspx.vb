@@ -26,7 +26,7 @@ Partial Public Class Usuarios
                 usrAdmin = Session("usrAdmin").ToString.Trim
                 cantUsr = Session("strCantUsr").ToString.Trim.ToLower
 
-                If Session("usrAdmin").Equals("false") Then
+                If usrAdmin.ToLower.Equals("false") Then
                     Server.Transfer("AccessDenied.aspx?usuario=" + usuario + "&pagina=Usuarios.aspx", True)
 
 
