@@ -19,8 +19,8 @@ Public Class Mail
                              ByVal archivoAdjunto3 As String, _
                              ByVal borrarAdjuntos As Boolean) As Boolean
 
-        Dim cSmtpClient As System.Net.Mail.SmtpClient
-        Dim cMailMessaje As System.Net.Mail.MailMessage
+        Dim cSmtpClient As System.Net.Mail.SmtpClient = Nothing
+        Dim cMailMessaje As System.Net.Mail.MailMessage = Nothing
         Dim usrName As String = System.Configuration.ConfigurationManager.AppSettings("mailUserName")
         Dim usrPass As String = System.Configuration.ConfigurationManager.AppSettings("mailUserPass")
         Dim usrDo As String = System.Configuration.ConfigurationManager.AppSettings("mailUserDom")
@@ -60,6 +60,9 @@ Public Class Mail
         Catch ex As Exception
             _mailError = ex.Message
             Return False
+        Finally
+            If cMailMessaje IsNot Nothing Then cMailMessaje.Dispose()
+            If cSmtpClient IsNot Nothing Then cSmtpClient.Dispose()
         End Try
     End Function
 End Class
