@@ -214,13 +214,16 @@ Public Class ValidarCFD
             Dim objRptDoc As New CrystalDecisions.CrystalReports.Engine.ReportDocument()
             Dim docPath As String = System.Configuration.ConfigurationManager.AppSettings("PathTemporal") + System.IO.Path.GetFileNameWithoutExtension(_strFileName) + "_correo.pdf"
 
-            objRptDoc.Load(System.Configuration.ConfigurationManager.AppSettings("RptMail"))
-            dtsReporte.ReadXml(New System.IO.StringReader(_strXMLCorreo))
-            objRptDoc.SetDataSource(dtsReporte)
-            objRptDoc.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, docPath)
-            objRptDoc.Close()
-            objRptDoc.Dispose()
-            dtsReporte.Dispose()
+            Try
+                objRptDoc.Load(System.Configuration.ConfigurationManager.AppSettings("RptMail"))
+                dtsReporte.ReadXml(New System.IO.StringReader(_strXMLCorreo))
+                objRptDoc.SetDataSource(dtsReporte)
+                objRptDoc.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, docPath)
+            Finally
+                objRptDoc.Close()
+                objRptDoc.Dispose()
+                dtsReporte.Dispose()
+            End Try
 
             If Not Mail.sendMail(strMensajeCorreo.ToString(), strMensaje, Correo, Cc, Cco, docPath, "", "", True) Then
                 _resultado = "Clase Correo Modulo:Envia Correo<br><br>Descripcion:<br>" + Mail._mailError + "<br>"
