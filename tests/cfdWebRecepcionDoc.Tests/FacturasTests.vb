@@ -140,6 +140,10 @@ Public Class FacturasTests
             Assert.Contains($"{rfcE}_{id1}.{tipo.ToLower}", zip)
             Assert.Contains($"{rfcE}_{id2}.{tipo.ToLower}", zip)
         Next
+        ' Una factura que ya no esta no repite en el zip el PDF de la anterior.
+        Dim r2 = s.Viewer("downloadPdf", id1 & "&0")
+        Assert.Equal("application/zip", r2.Content.Headers.ContentType.MediaType)
+        Assert.Contains($"{rfcE}_{id1}.pdf", Sitio.Bytes(r2))
     End Sub
 
     <Fact>

@@ -34,6 +34,7 @@ Public Class SesionTests
 
         ' logout cierra la sesion: se vuelve a entrar, ya con el password nuevo.
         Assert.Contains("success:true", otro.Remote("logout"))
+        Assert.Contains("ha finalizado", otro.Remote("ValidaUsuario"))
         Assert.Contains("Password incorrecto", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
         Assert.Contains("success:true", otro.Remote("login", "user", n.Usuario, "pass", "Nueva123#"))
     End Sub

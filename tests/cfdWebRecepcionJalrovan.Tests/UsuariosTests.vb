@@ -35,6 +35,10 @@ Public Class UsuariosTests
         Assert.Contains("Usuario Actualizado Correctamente", n.Remote("updUsuario", "id", id, "nombre", "Ana Maria", "app", "Lopez", "apm", "Ruiz", "correo", "ana@localhost", "cc", "cc@localhost", "cco", ""))
         Dim fila = Navegador.Datos(n.Remote("loadUsr")).Single(Function(u) u("Id").ToString() = id)
         Assert.Equal({"Ana Maria", "Ruiz", "ana@localhost", "cc@localhost", "Activo"}, {fila("Nombre"), fila("ApellidoM"), fila("Correo"), fila("CC"), fila("Estatus")})
+        Assert.Equal("", fila("Password"))
+        ' Un apellido con apostrofo llega entero a getUsr.
+        Assert.Contains("Usuario Actualizado Correctamente", n.Remote("updUsuario", "id", id, "nombre", "Ana Maria", "app", "O'Brien", "apm", "Ruiz", "correo", "ana@localhost", "cc", "cc@localhost", "cco", ""))
+        Assert.Equal("O'Brien", Navegador.Json(ana.Remote("getUsr"))("usrApP"))
 
         Assert.Contains("sesión activa", n.Remote("delUsuario", "usrId", IdDe(n, n.Usuario)))
         Assert.Contains("Usuario Eliminado Correctamente", n.Remote("delUsuario", "usrId", id))

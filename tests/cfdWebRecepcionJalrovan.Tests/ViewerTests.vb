@@ -102,6 +102,7 @@ Public Class ViewerTests
                 Assert.Equal(p(2), String.Concat(Enumerable.Range(2, ws.Dimension.End.Row - 1).Select(Function(r) ws.Cells(r, 1).Text)))
             End Using
         Next
+        Assert.Contains("No se encontro Informacion", Navegador.Texto(n.Viewer("generarXLSImpuestos", periodo & "X,1,,,,,,")))
     End Sub
 
     <Fact>

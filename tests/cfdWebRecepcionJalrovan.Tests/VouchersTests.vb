@@ -30,6 +30,13 @@ Public Class VouchersTests
         Assert.Equal({v1, f(1).Substring(29), "20240131", "20240301", "IN"}, {archivo(0)("VOUCHER"), archivo(0)("FACTURA"), archivo(0)("FECHA_FACTURA"), archivo(0)("FECHA_VENCIMIENTO"), archivo(0)("IHTYPE")})
         Assert.Equal(3, archivo.Count)
         Assert.Contains("Voucher duplicado", n.Subir("uploadVoucherFile", "info.xlsx", Navegador.Libro(encabezado, Voucher(v2, "X", "1", "IN")), xlsx, "tipo", "InformacionVouchers"))
+        ' Una celda vacia deja su columna vacia: las siguientes no se recorren.
+        Dim v4 = "V4" & u, sinTerminos = Voucher(v4, "OPQRSTU", "50.00", "IN")
+        sinTerminos(7) = ""
+        r = Navegador.Json(n.Subir("uploadVoucherFile", "info.xlsx", Navegador.Libro(encabezado, sinTerminos), xlsx, "tipo", "InformacionVouchers"))
+        Assert.True(CBool(r("success")), r("msg").ToString())
+        archivo = Navegador.Datos(n.Remote("loadInfoVoucher", "proceso", "InformacionVouchersFile", "archivo", r("archivo").ToString()))
+        Assert.Equal({v4, "", "20240301", "IN"}, {archivo(0)("VOUCHER"), archivo(0)("TERMINOS_PAGO"), archivo(0)("FECHA_VENCIMIENTO"), archivo(0)("IHTYPE")})
 
         Assert.Equal({v1, v2, v3}, Vouchers(n.Remote("loadInfoVoucher", "proceso", "InformacionVouchers", "archivo", ""), v1, v2, v3).Select(Function(v) v("VOUCHER")))
         Assert.Equal({v1, v2}, Vouchers(n.Remote("loadFindInfoVoucher"), v1, v2, v3).Select(Function(v) v("VOUCHER")))
