@@ -45,7 +45,7 @@ Partial Public Class remote
 #Region "JALROVAN"
 #Region "Alta Usuario Jalrovan"
     Private Sub insUpdUsuarioPermisosExtraRecepcionServicioPersonalizada()
-        Dim error_Renamed As String = String.Empty
+        Dim respuesta As String = String.Empty
         Dim params() As String = New String(0) {}
         Dim nuevoUsuario As Boolean = False
         Dim usuarioId As String = String.Empty
@@ -76,23 +76,23 @@ Partial Public Class remote
             params = permisos.Split("|"c)
         End If
         If params.Length < 9 Then
-            error_Renamed = "{ success:false, msg:'• No se encontraron datos de usuario por procesar.'}"
+            respuesta = "{ success:false, msg:'• No se encontraron datos de usuario por procesar.'}"
         End If
 
-        If String.IsNullOrEmpty(error_Renamed) Then
+        If String.IsNullOrEmpty(respuesta) Then
             tmpCadena = params(8).ToString()
         End If
 
-        If String.IsNullOrEmpty(error_Renamed) Then
+        If String.IsNullOrEmpty(respuesta) Then
             If params(0).ToString.Equals("1") Then
                 nuevoUsuario = True
             ElseIf params(0).ToString.Equals("2") Then
                 nuevoUsuario = False
             Else
-                error_Renamed = "{ success:false, msg:'• No se identifico el tipo de operacion a realizar.'}"
+                respuesta = "{ success:false, msg:'• No se identifico el tipo de operacion a realizar.'}"
             End If
         End If
-        If String.IsNullOrEmpty(error_Renamed) Then
+        If String.IsNullOrEmpty(respuesta) Then
             If nuevoUsuario Then
                 Dim MyPass As New GenPass.GeneradorPassword()
                 MyPass.LongitudPassword = 10
@@ -101,12 +101,12 @@ Partial Public Class remote
                 MyPass.PorcentajeNumeros = 10
                 usuarioPassword = MyPass.GetNewPassword()
                 If String.IsNullOrEmpty(usuarioPassword) Then
-                    error_Renamed = "{ success:false, msg:'• No se pudo generar el Password Generico.'}"
+                    respuesta = "{ success:false, msg:'• No se pudo generar el Password Generico.'}"
                 End If
             End If
         End If
 
-        If String.IsNullOrEmpty(error_Renamed) Then
+        If String.IsNullOrEmpty(respuesta) Then
             If nuevoUsuario Then
                 appId = ConfigurationManager.AppSettings("idAp").ToString
                 URL = ConfigurationManager.AppSettings("urlRecepcion").ToString
@@ -134,34 +134,34 @@ Partial Public Class remote
             End If
         End If
 
-        If String.IsNullOrEmpty(error_Renamed) Then
+        If String.IsNullOrEmpty(respuesta) Then
             If nuevoUsuario Then
                 '--Crear Usuario
                 If Not Me.DataAccess.insUsuarioRecepcionServicioPersonalizada(bdId, appId, tmpCadena, params, usuarioPassword, usuarioId) Then
-                    error_Renamed = "{ success:false, msg:'• Error al crear el nuevo usuario.<br>• Detalles:<br>" & Me.DataAccess._daError.ToString & "'}"
+                    respuesta = "{ success:false, msg:'• Error al crear el nuevo usuario.<br>• Detalles:<br>" & Me.DataAccess._daError.ToString & "'}"
                 Else
                     '-- Guarda los Permisos de Recepcion.
                     If Not Me.DataAccess.insPermisoRecepcion(usuarioId, tmpUsuarioBloqueado, tmpAplicaReglasComerciales, tmpUsrCargaPago) Then
-                        error_Renamed = "{ success:false, msg:'• Error al guardar permisos del nuevo usuario.<br>• Detalles:<br>" & Me.DataAccess._daError.ToString & "'}"
+                        respuesta = "{ success:false, msg:'• Error al guardar permisos del nuevo usuario.<br>• Detalles:<br>" & Me.DataAccess._daError.ToString & "'}"
                     Else
                         '-- Envia Notificacion de Alta
                         If Not Me.Mail.sendMail(sHTML.ToString, "Alta Usuario en Aplicacion : " + Asunto, params(5).ToString, params(6).ToString, params(7).ToString, "", "", "", False) Then
-                            error_Renamed = "{ success:true, msg:'• Usuario creado correctamente con el id: " & usuarioId & ".<br>• No se envio el correo al usuario.'}"
+                            respuesta = "{ success:true, msg:'• Usuario creado correctamente con el id: " & usuarioId & ".<br>• No se envio el correo al usuario.'}"
                         Else
-                            error_Renamed = "{ success:true, msg:'• Usuario creado correctamente con el id: " & usuarioId & ".<br>• Se envio Correo de notificacion al usuario.'}"
+                            respuesta = "{ success:true, msg:'• Usuario creado correctamente con el id: " & usuarioId & ".<br>• Se envio Correo de notificacion al usuario.'}"
                         End If
                     End If
                 End If
             Else
                 'Ubdate Permisos
                 If Not Me.DataAccess.updPermisosUsuarioRecepcionServicioPersonalizada(params) Then
-                    error_Renamed = "{ success:false, msg:'• Error al actualizar los permisos del usuario.<br>• Detalles:<br>" & Me.DataAccess._daError.ToString & "'}"
+                    respuesta = "{ success:false, msg:'• Error al actualizar los permisos del usuario.<br>• Detalles:<br>" & Me.DataAccess._daError.ToString & "'}"
                 Else
                     Dim usuarioId1 As String = params(params.Length - 1).ToString()
                     If Not Me.DataAccess.updPermisoRecepcion(usuarioId1, tmpUsuarioBloqueado, tmpAplicaReglasComerciales, tmpUsrCargaPago) Then
-                        error_Renamed = "{ success:false, msg:'• Error al actualizar los permisos recepcipon del usuario.<br>• Detalles:<br>" & Me.DataAccess._daError.ToString & "'}"
+                        respuesta = "{ success:false, msg:'• Error al actualizar los permisos recepcipon del usuario.<br>• Detalles:<br>" & Me.DataAccess._daError.ToString & "'}"
                     Else
-                        error_Renamed = "{ success:true, msg:'• Permisos de Usuario actualizados correctamente.'}"
+                        respuesta = "{ success:true, msg:'• Permisos de Usuario actualizados correctamente.'}"
                     End If
                 End If
             End If
@@ -169,7 +169,7 @@ Partial Public Class remote
 
         Response.Clear()
         Response.ContentType = "text/html"
-        Response.Write(error_Renamed)
+        Response.Write(respuesta)
         Response.End()
 
     End Sub
