@@ -12,7 +12,6 @@ Partial Public Class Usuarios
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim objVer As New Version
         version = CStr(objVer.Version)
-        Dim usrPdf As String = String.Empty
 
         Dim objStart As New Start
         If Not (Session("usuario") Is Nothing) Then
@@ -22,7 +21,6 @@ Partial Public Class Usuarios
                 usuario = Session("usuario").ToString.Trim
                 nombre = Session("nombre").ToString.Trim
                 usrRfc = Session("usrRfc2").ToString.Trim
-                usrPdf = Session("usrAdmin").ToString.Trim.ToLower
                 usrAdmin = Session("usrAdmin").ToString.Trim
                 cantUsr = Session("strCantUsr").ToString.Trim.ToLower
 
