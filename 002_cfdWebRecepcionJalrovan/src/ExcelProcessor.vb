@@ -91,8 +91,7 @@ Public Module ExcelProcessor
 
         ' This ID is 14 digits in the form yyyyMMddHHmmss, and every row of this file shares it.
         ' The date and the time come from a single read.
-        Dim _ahora As Date = Date.Now
-        _vouIdProceso = _ahora.ToString("yyyyMMdd") & _ahora.ToString("HHmmss")
+        _vouIdProceso = Date.Now.ToString("yyyyMMddHHmmss")
 
         Dim extension As String = IO.Path.GetExtension(filePath)
         ' For an upload such as book.xlsx, this writes book.txt in the same folder. Any existing

@@ -183,7 +183,7 @@ Partial Public Class remote
 
         For index = 0 To cadena.Length - 1
             If Not Me.DataAccess.updEstatusComprobante("4", cadena(index)) Then
-                msg = "{ success:false, msg:'" + Me.DataAccess._daError.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n") + "' }"
+                msg = "{ success:false, msg:'" + HttpUtility.JavaScriptStringEncode(Me.DataAccess._daError) + "' }"
                 Response.ContentType = "text/html"
                 Response.Write(msg)
                 Response.End()
@@ -203,7 +203,7 @@ Partial Public Class remote
 
         For index = 0 To cadena.Length - 1
             If Not Me.DataAccess.updPago(FechaPago, cadena(index)) Then
-                msg = "{ success:false, msg:'" + Me.DataAccess._daError.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n") + "' }"
+                msg = "{ success:false, msg:'" + HttpUtility.JavaScriptStringEncode(Me.DataAccess._daError) + "' }"
                 Response.ContentType = "text/html"
                 Response.Write(msg)
                 Response.End()
