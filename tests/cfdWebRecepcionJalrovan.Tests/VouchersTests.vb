@@ -33,9 +33,9 @@ Public Class VouchersTests
         ' Una celda vacia deja su columna vacia: las siguientes no se recorren.
         Dim v4 = "V4" & u, sinTerminos = Voucher(v4, "OPQRSTU", "50.00", "IN")
         sinTerminos(7) = ""
-        r = Navegador.Json(n.Subir("uploadVoucherFile", "info.xlsx", Navegador.Libro(encabezado, sinTerminos), xlsx, "tipo", "InformacionVouchers"))
-        Assert.True(CBool(r("success")), r("msg").ToString())
-        archivo = Navegador.Datos(n.Remote("loadInfoVoucher", "proceso", "InformacionVouchersFile", "archivo", r("archivo").ToString()))
+        Dim r4 = Navegador.Json(n.Subir("uploadVoucherFile", "info.xlsx", Navegador.Libro(encabezado, sinTerminos), xlsx, "tipo", "InformacionVouchers"))
+        Assert.True(CBool(r4("success")), r4("msg").ToString())
+        archivo = Navegador.Datos(n.Remote("loadInfoVoucher", "proceso", "InformacionVouchersFile", "archivo", r4("archivo").ToString()))
         Assert.Equal({v4, "", "20240301", "IN"}, {archivo(0)("VOUCHER"), archivo(0)("TERMINOS_PAGO"), archivo(0)("FECHA_VENCIMIENTO"), archivo(0)("IHTYPE")})
 
         Assert.Equal({v1, v2, v3}, Vouchers(n.Remote("loadInfoVoucher", "proceso", "InformacionVouchers", "archivo", ""), v1, v2, v3).Select(Function(v) v("VOUCHER")))
