@@ -2130,7 +2130,7 @@ namespace CfdiEltavo.Clases
                                     boolRegFiscal = true; 
                                 }
                             }
-                            if (!boolRegFiscal) { _strResultado = "El certificado contiene el rfc del SAT SAT970701NN3 lo cual es incorrecto dado que no se tiene el Complemento de Registro Fiscal"; _strRechazoId = "1501-5"; }
+                            if (!boolRegFiscal) { _strResultado = "El certificado contiene el rfc del SAT SAT970701NN3 lo cual es incorrecto dado que no se tiene el Complemento de Registro Fiscal"; _strRechazoId = "1501-5"; return false; }
                         }
                     }
                     else
@@ -2171,7 +2171,7 @@ namespace CfdiEltavo.Clases
                     }
                 }
 
-                if (!Equals(Convert.ToDouble(_strversion), 2) && !Equals(Convert.ToDouble(_strversion), 2.2))
+                if (!Equals(Convert.ToDouble(_strversion), 2.0) && !Equals(Convert.ToDouble(_strversion), 2.2))
                 {
                     if (!String.Equals(_strSello, _strSelloCfd))
                     {
@@ -3297,6 +3297,7 @@ namespace CfdiEltavo.Clases
                             {
                                 _strRechazoId = "2001-7";
                                 _strResultado = "La estructura del comprobante es incorrecta<br>El Complemento Comercio Exterior esta fuera de fecha <br> Vigencia hasta el 28 de Febrero de 2017";
+                                return false;
                             }
                             _boolComplementoCCE = true;
                         }
