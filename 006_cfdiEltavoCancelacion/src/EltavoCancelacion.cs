@@ -165,9 +165,6 @@ namespace cfdiEltavoCancelacion
                 }
                 else
                 {
-                    jt.WriteString(dt.Rows.Count.ToString());
-                    jt.WriteMember("data");
-                    jt.WriteStartArray();
                     jt.WriteEndArray();
                     jt.WriteEndObject();
                     error = "No se encontraron registros en la tabla de recepcion_EstatusCancelacion";
@@ -902,7 +899,7 @@ namespace cfdiEltavoCancelacion
                     jt.WriteString(dt.Rows[0]["HORAEJECUCION"].ToString());
                     jt.WriteMember("ejecucionHora");
                     jt.WriteBoolean(bool.Parse(dt.Rows[0]["EJECUCIONH"].ToString()));
-                    jt.WriteMember("ejecucionHora");
+                    jt.WriteMember("rangoHora");
                     jt.WriteString(dt.Rows[0]["RANGOHORA"].ToString());
                     jt.WriteMember("fecha");
                     jt.WriteString(dt.Rows[0]["FECHA"].ToString());
@@ -979,7 +976,7 @@ namespace cfdiEltavoCancelacion
                                     error = oAceptacionRechazo.AceptacionRechazo[i].Uuid + ": " + ex.Message;
                                     boolProceso = false;
                                     respuestaPeticion.Append(oAceptacionRechazo.AceptacionRechazo[i].Uuid + ": No se pudo realizar la petición.<br><br>Favor de validar la información y/o contactar al equipo de Soporte.<br><br>");
-                                    return respuesta;
+                                    continue;
                                 }
                                 AsymmetricKeyParameter passPhraseSecure = PrivateKeyFactory.DecryptKey(passPhrase.ToCharArray(), (byte[])dt.Rows[0][3]);
                                 var rsaParameters = DotNetUtilities.ToRSAParameters((RsaPrivateCrtKeyParameters)passPhraseSecure);

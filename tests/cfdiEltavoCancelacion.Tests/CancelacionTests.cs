@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.Data.SqlClient;
 using System.IO;
 using System.Text.RegularExpressions;
@@ -75,6 +76,19 @@ namespace cfdiEltavoCancelacion.Tests
             var e = Ejecuta("getEstatusCancelacion", "");
             Assert.True(e.BoolProceso, e.Error);
             Assert.Contains("{\"ESTATUS\":\"2\",\"ESTATUSDESC\":\"Aceptada\"}", e.Respuesta);
+            // With no statuses stored the grid is still well formed, and empty.
+            var estatus = new DataTable();
+            new SqlDataAdapter("SELECT ESTATUS, ESTATUSDESC FROM recepcion_EstatusCancelacion", Cadena).Fill(estatus);
+            Sql("DELETE FROM recepcion_EstatusCancelacion");
+            try
+            {
+                Assert.Equal("{\"totalCount\":\"0\",\"data\":[]}", Ejecuta("getEstatusCancelacion", "").Respuesta);
+            }
+            finally
+            {
+                foreach (DataRow fila in estatus.Rows)
+                    Sql("INSERT INTO recepcion_EstatusCancelacion (ESTATUS, ESTATUSDESC) VALUES (@p0, @p1)", fila[0], fila[1]);
+            }
         }
 
         [Fact]
@@ -131,7 +145,7 @@ namespace cfdiEltavoCancelacion.Tests
             Assert.StartsWith("{\"success\":true,\"ejecucionDiaria\":", Ejecuta("getConfiguracionPeticiones", "").Respuesta);
             Assert.Equal("{ success:true, msg:'Estatus actualizado correctamente.'}", Ejecuta("configuracionPeticiones",
                 "{\"EjecucionDiaria\":true,\"HoraEjecucion\":\"23:00\",\"EjecucionHora\":false,\"RangoHora\":\"02\",\"Usuario\":\"prueba\"}").Respuesta);
-            Assert.Equal("{\"success\":true,\"ejecucionDiaria\":true,\"horaEjecucion\":\"23:00\",\"ejecucionHora\":false,\"ejecucionHora\":\"02\",\"fecha\":\""
+            Assert.Equal("{\"success\":true,\"ejecucionDiaria\":true,\"horaEjecucion\":\"23:00\",\"ejecucionHora\":false,\"rangoHora\":\"02\",\"fecha\":\""
                 + DateTime.Now.ToString("yyyyMMdd") + "\",\"usuario\":\"prueba\"}", Ejecuta("getConfiguracionPeticiones", "").Respuesta);
         }
 
