@@ -89,13 +89,15 @@ Public Class UsuariosTests
     Public Sub Receptores_alta_cambio_y_baja()
         Dim s As New Sitio, rfc = "R" & Sitio.Unico() & "XY1"
         Assert.Equal("{ success:true, msg:'Receptor registrado correctamente'}", s.Receptor(rfc))
-        Assert.Contains($"{{""recRfc"":""{rfc}"",""recNombre"":""Receptor {rfc}"",""recLicencia"":""LIC-{rfc}"",""recSmtpDir"":""127.0.0.1"",""recSmtpPort"":""2525"",""recMailFrom"":""recepcion@localhost"",""recMailPass"":""clave-correo"",""recMailSsl"":""False"",""recMailUserName"":"""",""recMailUserPass"":"""",""recMailDominio"":""""}}",
+        Assert.Contains($"{{""recRfc"":""{rfc}"",""recNombre"":""Receptor {rfc}"",""recLicencia"":""LIC-{rfc}"",""recSmtpDir"":""127.0.0.1"",""recSmtpPort"":""2525"",""recMailFrom"":""recepcion@localhost"",""recMailPass"":"""",""recMailSsl"":""False"",""recMailUserName"":"""",""recMailUserPass"":"""",""recMailDominio"":""""}}",
                         s.Remote("loadReceptores"))
 
         Assert.Equal("{ success:true, msg:'Receptor actualizado correctamente'}", s.Remote("updReceptor", "rfc", rfc, "razonS", "Otra", "licencia", "LIC-2", "smtpD", "smtp.local", "smtpP", "587",
                      "mail", "otra@localhost", "mailP", "p2", "mailA", "true", "mailUser", "usr", "mailPass", "up", "mailDominio", "dom"))
-        Assert.Contains($"{{""recRfc"":""{rfc}"",""recNombre"":""Otra"",""recLicencia"":""LIC-2"",""recSmtpDir"":""smtp.local"",""recSmtpPort"":""587"",""recMailFrom"":""otra@localhost"",""recMailPass"":""p2"",""recMailSsl"":""True"",""recMailUserName"":""usr"",""recMailUserPass"":""up"",""recMailDominio"":""dom""}}",
+        Assert.Contains($"{{""recRfc"":""{rfc}"",""recNombre"":""Otra"",""recLicencia"":""LIC-2"",""recSmtpDir"":""smtp.local"",""recSmtpPort"":""587"",""recMailFrom"":""otra@localhost"",""recMailPass"":"""",""recMailSsl"":""True"",""recMailUserName"":""usr"",""recMailUserPass"":"""",""recMailDominio"":""dom""}}",
                         s.Remote("loadReceptores"))
+        ' Las contrasenas de correo se guardan, pero no se envian al navegador.
+        Assert.Equal(New Object() {"p2", "up"}, Sitio.Sql("CfdRecepcionDoc", "SELECT recMailPass, recMailUserPass FROM recepcion_receptor WHERE recRfc = @p0", rfc).Rows(0).ItemArray)
 
         Assert.Equal("{ success:true, msg:'Receptor actualizado correctamente'}", s.Remote("delReceptor", "rfc", rfc))
         Assert.DoesNotContain(rfc, s.Remote("loadReceptores"))
