@@ -510,6 +510,11 @@ Partial Public Class remote
         Try
             responseData = "{ success:true, msg:'La sesion del usuario " & HttpUtility.HtmlEncode(user) & " ha sido finalizada correctamente'}"
 
+            If Not String.Equals(captcha, sesionCaptcha) Then
+                responseData = "{ success:false, msg:'Caracteres capturados no son iguales a la imagen.'}"
+                ok = False
+            End If
+
             If ok Then
 
                 If Me.DataAccess.validaUsuario(grupo, user, pwd, dtUser) Then

@@ -70,6 +70,7 @@ Partial Public Class remote
             Case "cargarPago" : cargarPago()
             Case "recuperacionPass" : crearPassGenericoDeRecuperacionPassword()
             Case "checkCaptcha" : checkCaptcha()
+            Case "loadCaptcha" : loadCaptcha()
             Case "generaTicketZoho" : generaTicketZoho()
         End Select
 

@@ -21,8 +21,10 @@ Public Class SesionTests
     Public Sub Logout_LogoutUser_Y_CambioPass_GobiernanLaSesionAbierta()
         Dim n = Navegador.Entrar()
         Dim otro As New Navegador With {.Usuario = n.Usuario}
-        ' Con la sesion abierta no se entra de nuevo hasta que logoutUser la termina con las credenciales.
+        ' Con la sesion abierta no se entra de nuevo hasta que logoutUser (desde Start) la termina con las credenciales y el captcha.
         Assert.Contains("ya tiene una sesion activa", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
+        otro.Pagina("Start.aspx")
+        Assert.Contains("Caracteres capturados no son iguales", otro.Remote("logoutUser", "user", n.Usuario, "pass", Navegador.Clave, "pass2", "", "captcha", "x"))
         Assert.Contains("credenciales proporcionadas", otro.Remote("logoutUser", "user", n.Usuario, "pass", "", "pass2", "", "captcha", ""))
         Assert.Contains("ha sido finalizada correctamente", otro.Remote("logoutUser", "user", n.Usuario, "pass", Navegador.Clave, "pass2", "", "captcha", ""))
         Assert.Contains("success:true", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
@@ -37,6 +39,10 @@ Public Class SesionTests
         Assert.Contains("ha finalizado", otro.Remote("ValidaUsuario"))
         Assert.Contains("Password incorrecto", otro.Remote("login", "user", n.Usuario, "pass", Navegador.Clave))
         Assert.Contains("success:true", otro.Remote("login", "user", n.Usuario, "pass", "Nueva123#"))
+
+        ' Con un captcha mostrado (loadCaptcha) el vacio ya no basta.
+        Assert.Contains("success:true, bytes:", otro.Remote("loadCaptcha"))
+        Assert.Contains("Caracteres capturados no son iguales", otro.Remote("logoutUser", "user", n.Usuario, "pass", "Nueva123#", "pass2", "", "captcha", ""))
     End Sub
 
 End Class
