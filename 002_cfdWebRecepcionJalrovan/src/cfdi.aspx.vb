@@ -63,8 +63,8 @@ Partial Public Class remote
             If Not String.Equals(ext.ToLower, "pdf") Then
                 responseData = "El archivo que esta intentando cargar en CFD - CFDi no es un archivo PDF<br>Favor de Validar"
                 uploadOk2 = False
-            End If
-            If pdfLength > 500 Then
+                buffer = New Byte() {0}
+            ElseIf pdfLength > 500 Then
                 responseData = "Archivo CFD - CFDi excede el Tamaño Permitido<br>Tamaño Maximo 500KB"
                 uploadOk2 = False
                 buffer = New Byte() {0}
@@ -86,8 +86,8 @@ Partial Public Class remote
                     responseData = responseData & "<br><br>" & "El archivo que esta intentando cargar en Documento Complementario no es un archivo PDF<br>Favor de Validar"
                     uploadOk3 = False
                 End If
-            End If
-            If pdfLength2 > 500 Then
+                buffer2 = New Byte() {0}
+            ElseIf pdfLength2 > 500 Then
                 uploadOk3 = False
                 buffer2 = New Byte() {0}
                 If responseData.Length > 1 Then
