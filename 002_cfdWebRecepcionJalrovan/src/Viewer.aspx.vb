@@ -543,6 +543,16 @@ Public Class Viewer
                             xmlDoc = xmlDoc.Replace(vbTab, "")
                             xmlDoc = xmlDoc.Replace(vbLf, "")
                             xmlDoc = xmlDoc.Replace(vbCr, "")
+                            xmlDoc = Funciones.removeAddenda(xmlDoc)
+                            xmlDoc = Funciones.removeComplementoConcepto(xmlDoc)
+                            If version.Equals("3.3") Or version.Equals("4.0") Then
+                                xmlDoc = xmlDoc.Insert(xmlDoc.IndexOf("Sello") - 1, " cadena=""" + cadena.Replace("""", "&quot;") + """")
+                            Else
+                                xmlDoc = xmlDoc.Insert(xmlDoc.IndexOf("sello") - 1, " cadena=""" + cadena.Replace("""", "&quot;") + """")
+                                If version.Equals("3.0") Then
+                                    xmlDoc = xmlDoc.Insert(xmlDoc.IndexOf("sello") - 1, " selloSat=""" + selloSat + """")
+                                End If
+                            End If
 
                             If Not System.IO.Directory.Exists(folderPdf) Then
                                 System.IO.Directory.CreateDirectory(folderPdf)
@@ -559,6 +569,11 @@ Public Class Viewer
                                     reportDocument.Load(System.Configuration.ConfigurationManager.AppSettings("RptCfd"))
                                 End If
                                 ds.ReadXml(xmlRead)
+                                Dim dtLogo As New DataTable("Logo")
+                                dtLogo.Columns.Add("logotipo", GetType(Byte()))
+                                dtLogo.Columns.Add("comprobante_id", GetType(String))
+                                dtLogo.Rows.Add(If(IsDBNull(dt2.Rows(0)("fileLogotipo")), New Byte() {}, dt2.Rows(0)("fileLogotipo")), "0")
+                                ds.Tables.Add(dtLogo)
 
                                 reportDocument.SetDataSource(ds)
                                 reportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, pdf)

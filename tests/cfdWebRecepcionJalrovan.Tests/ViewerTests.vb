@@ -63,10 +63,18 @@ Public Class ViewerTests
         Dim a = Navegador.Factura("Z", "1", "20240105", 116D, xml:=Encoding.UTF8.GetString(FacturasTests.Cfdi33("I", Guid.NewGuid().ToString())))
         Dim b = Navegador.Factura("Z", "2", "20240105", 116D)
         Navegador.Sql("CfdRecepcion", "EXEC sp_othCfd @opcion = 'insPdfOc', @cfdId = @p0, @pdf = @p1", b(0), Encoding.ASCII.GetBytes("%PDF-1.4"))
+        Navegador.Sql("CfdRecepcion", "UPDATE recepcion_xml SET coDetalle = '||3.3|A|10||' WHERE xmlCfdId = @p0", a(0))
         For Each tipo In {"Pdf", "Xml"}
             Using zip As New ZipArchive(New MemoryStream(Bytes(n.Viewer("download" & tipo, a(0) & "&" & b(0)), "application/zip")))
                 Dim nombres = If(tipo = "Pdf", {Left(a(1), 8) & "_1.pdf", Left(b(1), 8) & "_2.pdf"}, {"AAA010101AAA_" & a(0) & ".xml", "AAA010101AAA_" & b(0) & ".xml"})
                 Assert.Equal(nombres.OrderBy(Function(e) e), zip.Entries.Select(Function(e) e.FullName).OrderBy(Function(e) e))
+                ' El PDF armado del comprobante lleva la cadena original, como el de la vista.
+                If tipo = "Pdf" Then
+                    Using s = zip.GetEntry(nombres(0)).Open(), m As New MemoryStream()
+                        s.CopyTo(m)
+                        Assert.Contains("(cadena: ||3.3|A|10||) Tj", Navegador.TextoPdf(m.ToArray()))
+                    End Using
+                End If
             End Using
         Next
     End Sub
