@@ -353,19 +353,21 @@ Partial Public Class remote
             If Not (String.Equals(extension.ToLower, ".xls") Or String.Equals(extension.ToLower, ".xlsx")) Then
                 resultado = "{ success:false, msg:'Extensión de archivo inválida. debe selecionar un archivo Excel.'}"
             Else
-                archivoExcel = "InfVou" & System.DateTime.Today.ToString("yyyyMMdd") & "_" & System.DateTime.Now.ToString("hhmmss") & extension
+                archivoExcel = "InfVou" & System.DateTime.Today.ToString("yyyyMMdd") & "_" & System.DateTime.Now.ToString("hhmmss") & "_" & Guid.NewGuid().ToString("N").Substring(0, 8) & extension
                 Request.Files(0).SaveAs(System.Configuration.ConfigurationManager.AppSettings("PathTemporal") & archivoExcel)
-                If ExcelProcessor.Main(System.Configuration.ConfigurationManager.AppSettings("PathTemporal") & archivoExcel, tipo) Then
-                    If ExcelProcessor.TIPO_ARCHIVO = 1 Then
-                        resultado = "{ success:true, msg:'Archivo Procesado Correctamente', archivo:'" & archivoExcel & "', vouIDProceso:'" & ExcelProcessor.ID_PROCESO & "'}"
+                SyncLock GetType(ExcelProcessor)
+                    If ExcelProcessor.Main(System.Configuration.ConfigurationManager.AppSettings("PathTemporal") & archivoExcel, tipo) Then
+                        If ExcelProcessor.TIPO_ARCHIVO = 1 Then
+                            resultado = "{ success:true, msg:'Archivo Procesado Correctamente', archivo:'" & archivoExcel & "', vouIDProceso:'" & ExcelProcessor.ID_PROCESO & "'}"
+                        Else
+                            resultado = "{ success:true, msg:'Archivo Procesado Correctamente', archivo:'" & archivoExcel & "'}"
+                        End If
                     Else
-                        resultado = "{ success:true, msg:'Archivo Procesado Correctamente', archivo:'" & archivoExcel & "'}"
-                    End If
-                Else
-                    resultado = "{ success:false, msg:'Error durante el procesamiento del archivo. " & ExcelProcessor.ExcelProcessorError & "...'}"
+                        resultado = "{ success:false, msg:'Error durante el procesamiento del archivo. " & ExcelProcessor.ExcelProcessorError & "...'}"
 
-                    System.IO.File.Delete(System.Configuration.ConfigurationManager.AppSettings("PathTemporal") & archivoExcel.Replace(extension, ".txt"))
-                End If
+                        System.IO.File.Delete(System.Configuration.ConfigurationManager.AppSettings("PathTemporal") & archivoExcel.Replace(extension, ".txt"))
+                    End If
+                End SyncLock
                 System.IO.File.Delete(System.Configuration.ConfigurationManager.AppSettings("PathTemporal") & archivoExcel)
             End If
         Else

@@ -62,6 +62,21 @@ Public Class VouchersTests
 
         Assert.Contains("Voucher Eliminado correctamente", n.Remote("deleteVoucher", "voucher", v2))
         Assert.Contains("success:false, msg:'No existe el voucher " & v2, n.Remote("deleteVoucher", "voucher", v2))
+
+        ' Un archivo de informacion y uno de estatus subidos a la vez desde dos sesiones no se mezclan.
+        Dim otra = Navegador.Entrar(), hoja As New List(Of Object()) From {encabezado}
+        Dim ids = Enumerable.Range(10, 40).Select(Function(i) "V" & i & u).ToArray()
+        hoja.AddRange(ids.Select(Function(id) CType(Voucher(id, "F" & id, "1.00", "IN"), Object())))
+        Dim libroInfo = Navegador.Libro(hoja.ToArray()), libroPagos = Navegador.Libro({"VOUCHER", "FECHAPAGO"}, {"Y" & u, "03/17/2024"})
+        Dim info = Task.Run(Function() n.Subir("uploadVoucherFile", "info.xlsx", libroInfo, xlsx, "tipo", "InformacionVouchers"))
+        Threading.Thread.Sleep(500)
+        Dim pagos = Task.Run(Function() otra.Subir("uploadVoucherFile", "estatus.xlsx", libroPagos, xlsx, "tipo", "EstatusVouchers"))
+        r = Navegador.Json(info.Result)
+        Assert.True(CBool(r("success")), r("msg").ToString())
+        Assert.Equal(ids.Length, Vouchers(n.Remote("loadEstatusVoucher", "idProceso", r("vouIDProceso").ToString()), ids).Count)
+        r = Navegador.Json(pagos.Result)
+        Assert.True(CBool(r("success")), r("msg").ToString())
+        Assert.Equal({"Y" & u & "|5"}, Navegador.Datos(otra.Remote("loadEstatusVoucherFromFile", "archivo", r("archivo").ToString())).Select(Function(v) v("VOUCHER").ToString() & "|" & v("ESTATUS").ToString()))
     End Sub
 
 End Class
